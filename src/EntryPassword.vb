@@ -1,0 +1,3 @@
+Public Enum passwordentryresult
+    quit
+End Enum

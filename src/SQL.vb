@@ -1,0 +1,2 @@
+Module SQL
+End Module

@@ -1,0 +1,4 @@
+Public Class classinstrument
+    Public Class classInformation
+    End Class
+End Class

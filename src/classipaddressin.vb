@@ -1,0 +1,2 @@
+Public Class classipaddressin
+End Class

@@ -1,0 +1,3 @@
+Public Structure structuremenuitem
+    Dim name As String
+End Structure

@@ -1,0 +1,4 @@
+Public Class classscales
+    Public Class classscale
+    End Class
+End Class

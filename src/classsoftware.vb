@@ -1,0 +1,2 @@
+Public Class classsoftware
+End Class

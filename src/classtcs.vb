@@ -1,0 +1,2 @@
+Public Class classtcs
+End Class

@@ -1,0 +1,2 @@
+Module sqlcommon
+End Module

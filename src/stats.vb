@@ -1,0 +1,4 @@
+Module stats
+    Public Class classStatsForm
+    End Class
+End Module

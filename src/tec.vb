@@ -1,0 +1,2 @@
+Module tec
+End Module

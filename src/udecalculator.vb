@@ -1,0 +1,2 @@
+Module udecalculator
+End Module

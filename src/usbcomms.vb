@@ -1,0 +1,2 @@
+Module usbcomms
+End Module
