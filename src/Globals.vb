@@ -1527,7 +1527,7 @@ Module globals
         If validreading(reading, numformat) = False Then
 
             integerdigits = StrDup(numformat And &H7, "-")
-            resolndigits = StrDup((numformat And &HF0) / 16, "-")
+            resolndigits = StrDup((numformat And &HF0) \ 16, "-")
             locstring = integerdigits
             If resolndigits <> "" Then locstring = locstring & "." & resolndigits
 
@@ -2529,7 +2529,7 @@ Module globals
         Dim dataLen As Integer
         ' Hashes the UTF-8 bytes of input and returns lowercase hex, two digits per byte: 32
         ' characters for MD5.
-        data = md5Hash.ComputeHash(Encoding.UTF8.GetBytes(input))
+        data = md5Hash.ComputeHash(Text.Encoding.UTF8.GetBytes(input))
         dataLen = data.Length
         ' Create a new Stringbuilder to collect the bytes and create a string.
         Dim sBuilder As New StringBuilder()

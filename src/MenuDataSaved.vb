@@ -69,7 +69,7 @@ Public Class MenuDataSaved
         listviewResults.Columns.Add(lstring, 80, HorizontalAlignment.Center)
         For i = 0 To listviewResults.Columns.Count - 1
             ' Colons are stripped from every column header.
-            listviewResults.Columns.Item(i).Text = listviewResults.Columns.Item(i).Text.Replace(":", "")
+            listviewResults.Columns.Item(CInt(i)).Text = listviewResults.Columns.Item(CInt(i)).Text.Replace(":", "")
         Next
 
         _noofsavedresults = result.noofsavedresults(False)

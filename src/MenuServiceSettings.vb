@@ -73,9 +73,9 @@ Public Class MenuServiceSettings
                     Case 4
 
                     Case 5
-                        alist.autolist(config.service.setupwizard, menus.item(menus.curpos).name, 2)
+                        alist.autolist(config.service.setupwizard, menus.item(menus.curpos).name, 2, 2)
                     Case 6
-                        alist.autolist(config.service.startuplock, menus.item(menus.curpos).name, 2)
+                        alist.autolist(config.service.startuplock, menus.item(menus.curpos).name, 2, 2)
                 End Select
                 menus.action = classmenu.menuaction.none
             ElseIf (menus.action And (classmenu.menuaction.multiup Or classmenu.menuaction.multidown)) <> 0 Then

@@ -899,8 +899,8 @@ Public Class classusers
 
         size = g.MeasureString(s.ToString, stdfont)
         size.Width = size.Width + 30
-        g.FillRectangle(stdinvbrush, screenwidth / 2 - size.Width / 2 - 4, screenheight / 2 - size.Height / 2 - 4, size.Width + 8, size.Height + 8)
-        g.DrawRectangle(stdpen, screenwidth / 2 - size.Width / 2 - 4, screenheight / 2 - size.Height / 2 - 4, size.Width + 8, size.Height + 8)
+        g.FillRectangle(stdinvbrush, screenwidth \ 2 - size.Width / 2 - 4, screenheight \ 2 - size.Height / 2 - 4, size.Width + 8, size.Height + 8)
+        g.DrawRectangle(stdpen, screenwidth \ 2 - size.Width / 2 - 4, screenheight \ 2 - size.Height / 2 - 4, size.Width + 8, size.Height + 8)
         Dim iconrect As New Rectangle(0, 60, 14, 20)
         r = New Rectangle(screenwidth / 2 - size.Width / 2 + 2, screenheight / 2 - size.Height / 2 + 3, 14, 20)
         g.DrawImage(My.Resources.bm_usericons, r, iconrect, GraphicsUnit.Pixel)

@@ -2014,7 +2014,7 @@ Public Class frmMeasurementDisplay
                     If saved Then statsreadings.recordreading(pol.phaseavg)
                     If config.record.mode = 4 Then My.Forms.frmPrintStatistics.ShowDialog()
                     If status Then result.saved = 3
-                    If config.record.mode = 5 Then My.Forms.frmMulti.ShowDialog()
+                    If config.record.mode = 5 Then My.Forms.frmMultiResults.ShowDialog()
                     If status And config.record.mode <> 5 And config.record.mode <> 4 Then
                         If config.record.limsformat > 0 Then
                             outputlimsresult("")

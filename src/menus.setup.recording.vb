@@ -357,7 +357,7 @@ Public Class MenuSetupRecording
         flags = 0
         menus.item(3).setup(lang.names(302), flags, "")
 
-        menus.count() = 4
+        menus.count = 4
 
         labTitle.Font() = stdfont
 

@@ -94,16 +94,14 @@ Module special_jaldevan
         End If
     End Sub
     Public Sub special_jaldevan_outputextradetails24col()
-        With globals
             ' The Sample ID and Analyst lines appear only when the matching GLP options are on.
-            .sendstringtoprinter(.format24coldata("Log No:", special_jaldevan_details(SPECIAL_JALDEVAN_LOGNO), 0, 11), 255)
-            If config.glp.batch <> 0 Then .sendstringtoprinter(.format24coldata("Sample ID:", result.batch, 0, 11), 255)
-            .sendstringtoprinter(.format24coldata("Proj/Cat:", special_jaldevan_details(SPECIAL_JALDEVAN_PROJCATNO), 0, 11), 255)
-            If config.glp.loguser <> 0 Then .sendstringtoprinter(.format24coldata("Analyst:", result.user, 0, 11), 255)
-            .sendstringtoprinter(.format24coldata("Lit. Rot:", special_jaldevan_details(SPECIAL_JALDEVAN_LITROT), 0, 11), 255)
-            .sendstringtoprinter(.format24coldata("Prev. Rot:", special_jaldevan_details(SPECIAL_JALDEVAN_PREVROT), 0, 11), 255)
-            .sendstringtoprinter(.format24coldata("Solvent:", special_jaldevan_details(SPECIAL_JALDEVAN_SOLVENT), 0, 11), 255)
-        End With
+            sendstringtoprinter(format24coldata("Log No:", special_jaldevan_details(SPECIAL_JALDEVAN_LOGNO), 0, 11), 255)
+            If config.glp.batch <> 0 Then sendstringtoprinter(format24coldata("Sample ID:", result.batch, 0, 11), 255)
+            sendstringtoprinter(format24coldata("Proj/Cat:", special_jaldevan_details(SPECIAL_JALDEVAN_PROJCATNO), 0, 11), 255)
+            If config.glp.loguser <> 0 Then sendstringtoprinter(format24coldata("Analyst:", result.user, 0, 11), 255)
+            sendstringtoprinter(format24coldata("Lit. Rot:", special_jaldevan_details(SPECIAL_JALDEVAN_LITROT), 0, 11), 255)
+            sendstringtoprinter(format24coldata("Prev. Rot:", special_jaldevan_details(SPECIAL_JALDEVAN_PREVROT), 0, 11), 255)
+            sendstringtoprinter(format24coldata("Solvent:", special_jaldevan_details(SPECIAL_JALDEVAN_SOLVENT), 0, 11), 255)
     End Sub
     ''' <summary>
     ''' currY is ByRef and ends one blank line below the last row, so the caller continues drawing
