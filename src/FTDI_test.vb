@@ -22,6 +22,15 @@ Public Class classnumin
         exponent = 3
         negativeexp = 4
         blank = 5
+        ' Modes passed as both minst and maxst: off = digits only, positive = point, value..limit(exclusive) = sign and point;
+        ' scientificnotation and dd are widened by the entry form to negative..negativeexp and negative..decimalpoint.
+        off = 0
+        positive = decimalpoint
+        value = negative
+        limit = decimalpoint
+        limitexclusive = decimalpoint
+        scientificnotation = 6
+        dd = 7
     End Enum
 
     Enum actionresults As Byte

@@ -96,8 +96,8 @@ Public Class MenuSetupMethodItem
         For n = 0 To kinds.Count - 1
             Select Case kinds(n)
                 Case itemkinds.name : menus.item(n).setup(lang.names(76).TrimEnd(":"c), 1, "")
-                Case itemkinds.scale : menus.item(n).setup(lang.names(102), 1, "")
-                Case itemkinds.tc : menus.item(n).setup(lang.names(90), 1, "")
+                Case itemkinds.scale : menus.item(n).setup(lang.names(102).TrimEnd(":"c), 1, "")
+                Case itemkinds.tc : menus.item(n).setup(lang.names(90).TrimEnd(":"c), 1, "")
                 Case itemkinds.settemp : menus.item(n).setup(lang.names(52), 1, "")
                 Case itemkinds.resol : menus.item(n).setup(lang.names(27), 3, "")
                 Case itemkinds.tubelength : menus.item(n).setup(lang.names(330), 1, "")
@@ -105,9 +105,9 @@ Public Class MenuSetupMethodItem
                 Case itemkinds.range : menus.item(n).setup(lang.names(176), 3, "")
                 Case itemkinds.eqconst
                     If equation() = 102 Then
-                        menus.item(n).setup(lang.names(191), 1, "")
+                        menus.item(n).setup(lang.names(191).TrimEnd(":"c), 1, "")
                     Else
-                        menus.item(n).setup(lang.names(193), 1, "")
+                        menus.item(n).setup(lang.names(193).TrimEnd(":"c), 1, "")
                     End If
                 Case itemkinds.stability : menus.item(n).setup(lang.names(358), 3, "")
                 Case itemkinds.limits : menus.item(n).setup(lang.names(359), 1, "")
@@ -236,11 +236,11 @@ Public Class MenuSetupMethodItem
         methodtoedit.secmode = CType(mode, classmethods.classmethod.secomodes)
         If methodtoedit.secmode = classmethods.classmethod.secomodes.sec Then
             i = Math.Max(scales.findindex(methodtoedit.secscale, True), 0)
-            alist.autolistfromarray(i, lang.names(102), scalenames(), False)
-            methodtoedit.secscale = scales.items(i).name
+            alist.autolistfromarray(i, lang.names(102).TrimEnd(":"c), scalenames(), False)
+            If alist.action = classalist.actionresult.selected Then methodtoedit.secscale = scales.items(i).name
             i = Math.Max(tcs.findindex(methodtoedit.sectc, True), 0)
-            alist.autolistfromarray(i, lang.names(90), tcnames(), False)
-            methodtoedit.sectc = tcs.items(i).name
+            alist.autolistfromarray(i, lang.names(90).TrimEnd(":"c), tcnames(), False)
+            If alist.action = classalist.actionresult.selected Then methodtoedit.sectc = tcs.items(i).name
             alist.autolist(methodtoedit.secresol, lang.names(27), 23, instrument.maxresol + 1)
         End If
     End Sub
@@ -263,11 +263,11 @@ Public Class MenuSetupMethodItem
                     Case itemkinds.scale
                         i = Math.Max(scales.findindex(methodtoedit.scale, True), 0)
                         alist.autolistfromarray(i, menus.item(menus.curpos).name, scalenames(), False)
-                        methodtoedit.scale = scales.items(i).name
+                        If alist.action = classalist.actionresult.selected Then methodtoedit.scale = scales.items(i).name
                     Case itemkinds.tc
                         i = Math.Max(tcs.findindex(methodtoedit.tc, True), 0)
                         alist.autolistfromarray(i, menus.item(menus.curpos).name, tcnames(), False)
-                        methodtoedit.tc = tcs.items(i).name
+                        If alist.action = classalist.actionresult.selected Then methodtoedit.tc = tcs.items(i).name
                     Case itemkinds.settemp
                         selectsettemp()
                     Case itemkinds.resol
@@ -295,7 +295,7 @@ Public Class MenuSetupMethodItem
                     Case itemkinds.secondary
                         editsecondary()
                     Case itemkinds.delete
-                        If msgpopup.showdialog(lang.dialogs(9), lang.dialogs(2) & lang.dialogs(3), lang.keyrefsmuli(1, 0, 18, 19), 4, False, False, False, False, False) = 4 Then
+                        If msgpopup.showdialog(lang.dialogs(9), lang.dialogs(582) & lang.dialogs(3), lang.keyrefsmuli(1, 0, 18, 19), 4, False, False, False, False, False) = 4 Then
                             deletemethod = True
                             menus.action = classmenu.menuaction.quit
                         End If

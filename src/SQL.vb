@@ -99,7 +99,7 @@ Module SQL
 
     ' Text for a '...' literal.
     Public Function FormatString(ByVal text As String) As String
-        Return Replace(text, "'", "''")
+        Return (text & "").Replace("'", "''")
     End Function
 
     ' Read back with CType(text, Date) in any culture.
@@ -107,7 +107,7 @@ Module SQL
         Return d.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
     End Function
 
-    Private Function wherepart(ByVal where As String) As String
+    Friend Function wherepart(ByVal where As String) As String
         If where = "" Then Return ""
         Return " WHERE " & where
     End Function

@@ -9,13 +9,22 @@ Public Class classmenu
 
     Public dma As String            'shortcut string, defined for each menu (Direct Menu Action)
 
-    Public Enum menuaction As Byte
+    Public Enum menuaction As Integer
         none = 0
         quit = 1
         selected = 2
         left = 4
         right = 8
         dma = 16
+        up = 32
+        down = 64
+        keys = 128
+        multiup = 256
+        multidown = 512
+        incby1 = 1024
+        decby1 = 2048
+        incby10 = 4096
+        decby10 = 8192
     End Enum
 
     '*****************************************************************
@@ -470,9 +479,9 @@ Public Class classmenu
         ' An empty dma turns off shortcut matching in Menu_KeyPress.
         menus.dma = ""
         menus.count = 0
-        For Each item As PRILATEC.structuremenuitem In menus.item
-            item.name = ""
-            item.flags = 0
+        For i As Integer = 0 To menus.item.Length - 1
+            menus.item(i).name = ""
+            menus.item(i).flags = 0
         Next
         menus.action = menuaction.none
     End Sub

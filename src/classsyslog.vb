@@ -19,6 +19,17 @@ Public Class classsyslog
         LOGENTRY_FACTSAVE = 6
         LOGENTRY_INFO = 7
         LOGENTRY_SECURITY = 8
+        ' Names the callers use, each stored as the LOGENTRY_ type of its kind of event.
+        calib = LOGENTRY_CALIB
+        config = LOGENTRY_CONFIG : config626 = LOGENTRY_CONFIG : CONFIG_CHANGE = LOGENTRY_CONFIG : settings = LOGENTRY_CONFIG
+        settingchange = LOGENTRY_CONFIG : settingschanged = LOGENTRY_CONFIG : applicationsetting = LOGENTRY_CONFIG
+        methodchange = LOGENTRY_CONFIG : sys = LOGENTRY_CONFIG
+        errors = LOGENTRY_ERROR : warning = LOGENTRY_ERROR
+        poweroff = LOGENTRY_POWER
+        info = LOGENTRY_INFO : information = LOGENTRY_INFO : systemstatus = LOGENTRY_INFO : system = LOGENTRY_INFO
+        system_activity = LOGENTRY_INFO : update = LOGENTRY_INFO : utilities = LOGENTRY_INFO : actionsonly = LOGENTRY_INFO
+        usbdiskinserted = LOGENTRY_INFO : backupofdata = LOGENTRY_INFO
+        security = LOGENTRY_SECURITY : securitychanged = LOGENTRY_SECURITY
     End Enum
 
     ''' <summary>
@@ -396,14 +407,14 @@ Public Class classsyslog
             End If
         Else
             If colourandconnect.usbdisk.noofusbdisks(True) = 0 Then
-                msgpopup.showdialog(lang.dialogs(9), lang.dialogsnext(218, 1), "", 2, False, False, False, False, False)
+                msgpopup.showdialog(lang.dialogs(9), lang.dialogsnext(218, 1), lang.keyrefsmuli(1, 0, 0, 0), 2, False, False, False, False, False)
             Else
-                msgpopup.showdialog(lang.dialogs(9), lang.dialogsnext(224, 2), "", 2, False, False, False, False, False)
+                msgpopup.showdialog(lang.dialogs(9), lang.dialogsnext(224, 2), lang.keyrefsmuli(1, 0, 0, 0), 2, False, False, False, False, False)
             End If
         End If
 
         If usberror Then
-            msgpopup.showdialog(lang.dialogs(9), lang.dialogs(282), "", 3, False, False, False, False, False)
+            msgpopup.showdialog(lang.dialogs(9), lang.dialogs(282), lang.keyrefsmuli(1, 0, 0, 0), 3, False, False, False, False, False)
             exporttousb = False
         End If
 

@@ -160,7 +160,7 @@ Module colourandconnect
 
             dirs = di.GetDirectories()
             For Each diTemp As DirectoryInfo In dirs
-                If (((diTemp.FullName) Like "\USBDisk*") Or ((diTemp.FullName) Like "\USBStick*")) = True Then
+                If (((diTemp.FullName) Like "?USBDisk*") Or ((diTemp.FullName) Like "?USBStick*")) = True Then
                     Try
                         files = System.IO.Directory.GetFiles(diTemp.FullName)
                         discount += 1
@@ -187,7 +187,7 @@ Module colourandconnect
 
             dirs = di.GetDirectories()
             For Each diTemp As DirectoryInfo In dirs
-                If ((diTemp.FullName Like "\USBDisk*") Or (diTemp.FullName Like "\USBStick*")) = True Then
+                If ((diTemp.FullName Like "?USBDisk*") Or (diTemp.FullName Like "?USBStick*")) = True Then
                     discount += 1
                     foundusbdiskname = diTemp.FullName
                 End If

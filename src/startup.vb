@@ -9,6 +9,8 @@ Module startup
         RFID_Open()
         init7segbitmaps()
         frmPowerUpLoading.ShowDialog()
+        ' Power-up loading reads ENGLISH first; the language chosen in the set-up is the one shown.
+        lang.loadlanguage(config.disp.language)
         ' The adaptors are matched to their roles by the serial numbers that power-up loading read.
         ftdi_openserialports()
         frmSplashScreen.ShowDialog()

@@ -29,6 +29,7 @@ Public Class structlang
     End Sub
 
     'Reads the languages held in the database: each language's English key and its own name for itself.
+    'The list is read every time; the one caller passes False.
     Public Sub loadavailable(ByVal reload As Boolean)
         Dim result As String = ""
         Dim rows() As String
@@ -57,13 +58,15 @@ Public Class structlang
         Dim rows(), fields(), cells() As String
         Dim i As Integer
         If Not DB_Open(True, languagefile, "") Then Exit Sub
-        Get_Text_GenericMulti("lang,arr,i,text", "language", "lower(lang)='" & FormatString(name.ToLower) & "'", result)
+        Get_Text_GenericMulti("lang,arr,i,text", "language", "", result)
         DB_Open(False, "", "")
         rows = result.Split(Chr(4))
-        If rows.Length < 2 Then Exit Sub
+        If Not Array.Exists(rows, Function(row) row.ToLower.StartsWith(name.ToLower & Chr(9))) Then Exit Sub
         clear()
         For r As Integer = 0 To rows.Length - 2
             fields = rows(r).Split(Chr(9))
+            If fields(0).ToLower <> name.ToLower Then Continue For
+            loaded = fields(0)
             i = CInt(fields(2))
             Select Case fields(1)
                 Case "names" : names(i) = fields(3)
@@ -72,10 +75,16 @@ Public Class structlang
                 Case "titles" : titles(i) = fields(3)
                 Case "keyrefs" : keyrefs(i) = fields(3)
                 Case "menusetup"
-                    'One row per menu: title, item count, item names, then (from column 12) item flags.
-                    cells = fields(3).Split(","c)
-                    For c As Integer = 0 To cells.Length - 1
-                        menusetup(i, c) = CInt(cells(c))
+                    'One row per menu: "title,count,item names|item flags"; the flags start at column 12.
+                    cells = fields(3).Replace("|", ",|,").Split(","c)
+                    Dim c As Integer = 0
+                    For Each cell As String In cells
+                        If cell = "|" Then
+                            c = MENUSETUP_FLAGS
+                        ElseIf cell <> "" Then
+                            menusetup(i, c) = CInt(cell)
+                            c += 1
+                        End If
                     Next
                 Case "info"
                     Select Case i
@@ -85,7 +94,6 @@ Public Class structlang
                     End Select
             End Select
         Next
-        loaded = fields(0)
     End Sub
 
     'Joins dialogs(start) to dialogs(start + more), the pieces of one long text.

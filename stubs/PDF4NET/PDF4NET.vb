@@ -127,7 +127,7 @@ Namespace Global.O2S.Components.PDF4NET.Graphics
             Dim format As XStringFormat = XStringFormats.BaseLineLeft
             If align = PDFTextAlign.VerticalCenter Then format = XStringFormats.CenterLeft
             If align = PDFTextAlign.BottomRight Then format = XStringFormats.BottomRight
-            gfx.DrawString(text, font.xfont(text), brush.brush, x, y, format)
+            gfx.DrawString(text, font.xfont(), brush.brush, x, y, format)
         End Sub
 
         Public Sub DrawLine(ByVal pen As PDFPen, ByVal x1 As Double, ByVal y1 As Double, ByVal x2 As Double, ByVal y2 As Double)
@@ -161,18 +161,18 @@ Namespace Global.O2S.Components.PDF4NET.Graphics.Fonts
             GlobalFontSettings.FontResolver = New fontresolver
         End Sub
 
-        Friend Overridable Function family(ByVal text As String) As String
+        Friend Overridable Function family() As String
             Return "DejaVu Sans"
         End Function
 
-        Friend Function xfont(ByVal text As String) As XFont
-            Return New XFont(family(text), Size, If(Bold, XFontStyleEx.Bold, XFontStyleEx.Regular), New XPdfFontOptions(PdfFontEncoding.Unicode))
+        Friend Function xfont() As XFont
+            Return New XFont(family(), Size, If(Bold, XFontStyleEx.Bold, XFontStyleEx.Regular), New XPdfFontOptions(PdfFontEncoding.Unicode))
         End Function
 
         ' Width in points
         Public Function MeasureString(ByVal text As String) As Double
             If measurecontext Is Nothing Then measurecontext = XGraphics.CreateMeasureContext(New XSize(595, 842), XGraphicsUnit.Point, XPageDirection.Downwards)
-            Return measurecontext.MeasureString(text, xfont(text)).Width
+            Return measurecontext.MeasureString(text, xfont()).Width
         End Function
     End Class
 
@@ -192,7 +192,7 @@ Namespace Global.O2S.Components.PDF4NET.Graphics.Fonts
             MyBase.New(PDFFontFace.Standard, _size)
         End Sub
 
-        Friend Overrides Function family(ByVal text As String) As String
+        Friend Overrides Function family() As String
             Return "WenQuanYi Micro Hei"
         End Function
     End Class

@@ -3,7 +3,7 @@
 ' SQLite file. The password in the connection string is ignored. A Windows path such as
 ' \SDMemory\PRILATEC\Databases\CONFIG.SDF is used with the system's separator, and a file of the same name in
 ' another case (config.sdf) is taken as the same file. A missing file is created, with its folder, and filled by
-' the scripts <file name>.*.sql in the Databases folder next to the program, in ordinal order of their names.
+' the scripts <file name>.sql, then <file name>.*.sql, from the Databases folder next to the program.
 Imports System.IO
 Imports Mono.Data.Sqlite
 
@@ -47,8 +47,8 @@ Namespace Global.System.Data.SqlServerCe
                 Dim scriptname As String = Path.GetFileName(script)
                 If scriptname.StartsWith(name & ".", StringComparison.OrdinalIgnoreCase) And scriptname.EndsWith(".sql", StringComparison.OrdinalIgnoreCase) Then scripts.Add(scriptname.Substring(0, scriptname.Length - 4))
             Next
-            ' Names are compared without ".sql", so <file name>.sql comes before <file name>.scales.sql.
-            scripts.Sort(AddressOf String.CompareOrdinal)
+            ' Names are compared without ".sql" and case, so <file name>.sql comes before <file name>.scales.sql.
+            scripts.Sort(StringComparer.OrdinalIgnoreCase)
             Using transaction As SqliteTransaction = connection.BeginTransaction
                 For Each script As String In scripts
                     Using command As New SqliteCommand(IO.File.ReadAllText(Path.Combine(folder, script & ".sql")), connection, transaction)
