@@ -56,7 +56,7 @@ Public Class classconfig
         temp.load(True)
         calib.load(True)
         closedb(False)
-        If disp.language <> "" And disp.language <> lang.loaded Then lang.loadlanguage(disp.language)
+        If disp.language <> "" And disp.language.ToLower <> lang.loaded.ToLower Then lang.loadlanguage(disp.language)
     End Sub
 
     ' Factory settings of the groups of the READING, RECORDING and SYSTEM setup menus, stored.
@@ -335,7 +335,7 @@ Public Class classconfig
         Public configuration As Byte = 1
         Public temp As Byte = 1
         Public od As Byte = 1
-        Public language As String = "ENGLISH"
+        Public language As String = "English"
         Public backlight As Integer = 100 '%
 
         Public Sub load(Optional ByVal keepdbopen As Boolean = False)

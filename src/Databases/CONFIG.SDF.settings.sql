@@ -38,7 +38,7 @@ INSERT INTO config (lookup, value) VALUES ('disp_reading', '0');
 INSERT INTO config (lookup, value) VALUES ('disp_configuration', '1');
 INSERT INTO config (lookup, value) VALUES ('disp_temp', '1');
 INSERT INTO config (lookup, value) VALUES ('disp_od', '1');
-INSERT INTO config (lookup, value) VALUES ('disp_language', 'ENGLISH');
+INSERT INTO config (lookup, value) VALUES ('disp_language', 'English');
 INSERT INTO config (lookup, value) VALUES ('disp_backlight', '100');
 INSERT INTO config (lookup, value) VALUES ('read_response', '1');
 INSERT INTO config (lookup, value) VALUES ('read_rfmipaddress', '0.0.0.0');
