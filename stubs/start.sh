@@ -26,7 +26,7 @@ mkdir -p "$INSTRUMENT_STUBS" "$INSTRUMENT_PORTS"
 # lets Mono's SerialPort open the pseudo-terminals
 lib=$bin/libinstrumentstubs.so
 if [ ! -e "$lib" ] || [ -n "$(find "$root/stubs/native" -name '*.c' -newer "$lib")" ]; then
-    gcc -shared -fPIC -O2 -o "$lib" "$root"/stubs/native/*.c -ldl
+    gcc -shared -fPIC -O2 -o "$lib.new" "$root"/stubs/native/*.c -ldl && mv "$lib.new" "$lib"
 fi
 sensor=$root/stubs/sensor/bin/Debug/net48/sensor.exe
 if [ ! -e "$sensor" ] || [ "$root/stubs/sensor/sensor.vb" -nt "$sensor" ]; then
