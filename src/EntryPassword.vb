@@ -39,6 +39,8 @@ Public Class EntryPassword
         result = passwordentryresult.quit
         enteredpin = ""
         showpin()
+        ' Mono keeps the last DialogResult into the next ShowDialog, which would stop timerRFID.
+        Me.DialogResult = Windows.Forms.DialogResult.None
         timerRFID.Enabled = allowrfid
         timerUpdateHeader_Tick(sender, e)
         timerUpdateHeader.Enabled = True

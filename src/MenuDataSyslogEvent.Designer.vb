@@ -88,7 +88,7 @@ Partial Class MenuDataSyslogEvent
         Me.labTimeCaption.ForeColor = System.Drawing.Color.Black
         Me.labTimeCaption.Location = New System.Drawing.Point(10, 54)
         Me.labTimeCaption.Name = "labTimeCaption"
-        Me.labTimeCaption.Size = New System.Drawing.Size(94, 19)
+        Me.labTimeCaption.Size = New System.Drawing.Size(94, 25)
         Me.labTimeCaption.Text = "Time:"
         '
         'labDateCaption
@@ -124,7 +124,7 @@ Partial Class MenuDataSyslogEvent
         Me.labTextCaption.ForeColor = System.Drawing.Color.Black
         Me.labTextCaption.Location = New System.Drawing.Point(10, 124)
         Me.labTextCaption.Name = "labTextCaption"
-        Me.labTextCaption.Size = New System.Drawing.Size(94, 20)
+        Me.labTextCaption.Size = New System.Drawing.Size(94, 25)
         Me.labTextCaption.Text = "Text:"
         '
         'labText

@@ -34,7 +34,7 @@ Public Class MenuMaintenanceDiagnostics
     End Sub
 
     Sub menuupdate()
-        If Not instrument.usepeltier Then
+        If instrument.usepeltier = 0 Then
             menus.item(2).flags = menus.item(2).flags Or 4
             menus.item(3).flags = menus.item(3).flags Or 4
         End If

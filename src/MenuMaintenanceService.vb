@@ -43,7 +43,7 @@ Public Class MenuMaintenanceService
         menus.item(0).value = maintenance.serviceinspection.daysuntilnextdue(True)
         ' The sensor tools need the sensor on; the Peltier tools need a Peltier.
         For i = 4 To 7
-            If standbymode Or (i = 5 Or i = 6) And Not instrument.usepeltier Then menus.item(i).flags = menus.item(i).flags Or 4
+            If standbymode Or (i = 5 Or i = 6) And instrument.usepeltier = 0 Then menus.item(i).flags = menus.item(i).flags Or 4
         Next
     End Sub
 

@@ -49,6 +49,8 @@ Public Class MenuSetupUsersUserPairRFID
         ' Fills the header at once, not after the first 1000 ms tick.
         timerUpdateHeader_Tick(sender, e)
         timerUpdateHeader.Enabled = True
+        ' Mono keeps the last DialogResult into the next ShowDialog, which would stop timerCheckRFID.
+        DialogResult = Windows.Forms.DialogResult.None
         timerCheckRFID.Enabled = True
         rfidpurge()
         timerRFIDSymbolFlash.Interval = 500

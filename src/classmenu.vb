@@ -40,7 +40,7 @@ Public Class classmenu
     '*
     '*****************************************************************
     Friend Sub drawmenu(ByVal g As Graphics)
-        Dim n As Byte                    'counter for items
+        Dim n As Integer                 'counter for items
         Dim i As Byte                    'counter for screen
         Dim BGC As SolidBrush
         Dim MaskImage As Bitmap

@@ -304,8 +304,8 @@ Module colourandconnect
                             instrument.serialno & "\" & _
                             pdfresultstr & "\" & _
                             currenttime.ToString("yyMMdd_HHmmss") & "\" & _
-                            serialnos(k1).ToString & "\" & _
-                            types(k2).ToString
+                            serialnos(k1).Name & "\" & _
+                            types(k2).Name
                         outdate = New DirectoryInfo(outfolderstr)
                         If outdate.Exists = False Then
                             outdate.Create()
@@ -676,11 +676,11 @@ Module colourandconnect
         Public Function clonefoldercompatible(ByVal _path As String, ByVal sameserialno As Boolean) As Boolean
             Dim result As Boolean = False
 
-            If File.Exists(_path & "config.sdf") Then
+            If File.Exists(_path & "CONFIG.SDF") Then
                 If Not Directory.Exists("\SDMemory\PRILATEC\Temp") Then
                     Directory.CreateDirectory("\SDMemory\PRILATEC\Temp")
                 End If
-                File.Copy(_path & "config.sdf", "\SDMemory\PRILATEC\Temp\config.sdf", True)
+                File.Copy(_path & "CONFIG.SDF", "\SDMemory\PRILATEC\Temp\config.sdf", True)
                 result = config.checkcompatibility("\SDMemory\PRILATEC\Temp\config.sdf", "B&SRFM340-12", False)
             End If
 
@@ -737,7 +737,7 @@ Module colourandconnect
             Try
                 Dim dis() = diSource.GetDirectories
                 Dim fis() As FileInfo
-                Dim diDest As String = diSource.FullName.Replace(usbstick & "\", "\SDMemory\PRILATEC\User\")
+                Dim diDest As String = diSource.FullName.Replace(usbstick & Path.DirectorySeparatorChar, "\SDMemory\PRILATEC\User\")
                 If Not Directory.Exists(diDest) Then
                     Directory.CreateDirectory(diDest)
                 End If
@@ -746,7 +746,7 @@ Module colourandconnect
                 Next
                 fis = diSource.GetFiles
                 For Each fi In fis
-                    File.Copy(fi.FullName, fi.FullName.Replace(usbstick & "\", "\SDMemory\PRILATEC\User\"), True)
+                    File.Copy(fi.FullName, fi.FullName.Replace(usbstick & Path.DirectorySeparatorChar, "\SDMemory\PRILATEC\User\"), True)
                 Next
             Catch ex As Exception
 

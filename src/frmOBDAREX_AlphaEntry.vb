@@ -189,6 +189,8 @@ Partial Public Class frmOBDAREX_AlphaEntry
         timerRFIDSymbolFlash.Interval = 500
         timerRFIDSymbolFlash.Enabled = alphain.allowrfid
 
+        ' Mono keeps the last DialogResult into the next ShowDialog, which would stop timerRFID.
+        Me.DialogResult = Windows.Forms.DialogResult.None
         timerRFID.Enabled = alphain.allowrfid
         ' Form timers tick on this thread, so the purge runs before the first RFID tick even
         ' though the timer was enabled first.
@@ -367,7 +369,7 @@ Partial Public Class frmOBDAREX_AlphaEntry
             e.Handled = True
         Else
             If Not allowable.IndexOf(UCase(e.KeyChar)) > -1 Then e.Handled = True
-            If txtValue.Text.Length >= alphain.maxtextlen Then e.Handled = True
+            If txtValue.Text.Length >= alphain.maxtextlen And Not defaulttext Then e.Handled = True
 
             If Not e.Handled And defaulttext Then
                 txtValue.BackColor = backgroundcolour

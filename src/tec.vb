@@ -26,11 +26,12 @@ Module tec
     Public TECtemperr As Integer
     Public PsuVer As String = "-"
     ' PID on the stage temperature, and per set (A below ambient, B near, C above) the band beyond
-    ' which the aim is pushed (diffToSet, by slopeToSet per degree), the band within which the
-    ' integral builds while the temperature moves less than slopeFromSet per second (diffFromSet)
-    ' and the number of seconds the slope is taken over (slopeqty). Saved with tempconsts.
+    ' which the aim is pushed instead (diffToSet, by slopeToSet per degree; the integral is held),
+    ' the band within which the integral builds while the temperature moves less than
+    ' slopeFromSet per second (diffFromSet) and the number of seconds the slope is taken over
+    ' (slopeqty). Saved with tempconsts.
     Public tecP As Double = 2.0
-    Public tecI As Double = 0.02
+    Public tecI As Double = 0.05
     Public tecD As Double = 10.0
     Public setA_diffToSet As Double = 2.0
     Public setA_diffFromSet As Double = 0.5
@@ -158,7 +159,7 @@ Module tec
             slope = (previoustemps(4, 0) - previoustemps(4, n)) / n
             e = setpoint - tempdegc(4)
 
-            If active And commerrors = 0 And TECtemperr = 0 And Math.Abs(e) <= instrument.peltieraccuracylimit Then
+            If active And commerrors = 0 And TECtemperr = 0 And Math.Abs(setpoint - tempdegc(4)) <= instrument.peltieraccuracylimit Then
                 peltier.status = 0
                 peltier.prevcount += 1
             Else
@@ -179,7 +180,6 @@ Module tec
                 aim = setpoint + (setpoint - tempdegc(1)) * config.service.tecadjust / 100
                 If Math.Abs(e) > diffToSet Then
                     aim += e * slopeToSet
-                    integral = 0
                 Else
                     If Math.Abs(e) < diffFromSet And Math.Abs(slope) <= slopeFromSet Then integral += e * CYCLEMS / 1000
                     aim += tecP * e + tecI * integral - tecD * slope
@@ -373,6 +373,8 @@ Module tec
             teccontrol.setpoint = t
             teccontrol.reached = False
             integral = 0
+            peltier.status = 1
+            peltier.prevcount = 0
         End If
     End Sub
 

@@ -20,13 +20,17 @@ bin=$(cd "$bin" && pwd)
 export INSTRUMENT_STUBS=${INSTRUMENT_STUBS:-/SDMemory/PRILATEC/stubs}
 export INSTRUMENT_PORTS=${INSTRUMENT_PORTS:-$bin}
 export MONO_IOMAP=all
+# stubs/services stands in for the OS command the program runs to start and stop telnet
+export PATH=$root/stubs:$PATH
 mkdir -p "$INSTRUMENT_STUBS" "$INSTRUMENT_PORTS"
+# stubs/softwareupdate stands in for the updater the program starts from \SDMemory\Tools
+mkdir -p /SDMemory/Tools && ln -sf "$root/stubs/softwareupdate" "/SDMemory/Tools/Software Update.exe" 2>/dev/null || true
 
 # the native stand-in library, next to the exe where the dllmap entries find it; preloaded, it
 # lets Mono's SerialPort open the pseudo-terminals
 lib=$bin/libinstrumentstubs.so
 if [ ! -e "$lib" ] || [ -n "$(find "$root/stubs/native" -name '*.c' -newer "$lib")" ]; then
-    gcc -shared -fPIC -O2 -o "$lib.new" "$root"/stubs/native/*.c -ldl && mv "$lib.new" "$lib"
+    gcc -shared -fPIC -O2 -Wl,-soname,libinstrumentstubs.so -o "$lib.new" "$root"/stubs/native/*.c -ldl && mv "$lib.new" "$lib"
 fi
 sensor=$root/stubs/sensor/bin/Debug/net48/sensor.exe
 if [ ! -e "$sensor" ] || [ "$root/stubs/sensor/sensor.vb" -nt "$sensor" ]; then

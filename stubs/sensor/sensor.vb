@@ -22,6 +22,9 @@ Module sensor
     Dim av As Integer = 6
     Dim polbuf As Integer
     Dim lastsample As String
+    ' "Z" (low-level zero) makes the sensor measure from the angle it sees now.
+    Dim zero As Double
+    Dim lastangle As String = "0"
 
     Sub Main(ByVal args As String())
         If args.Length > 0 AndAlso args(0) = "--registry" Then
@@ -52,7 +55,7 @@ Module sensor
                                       "probevariant", "spancu", "spanfc", "vledsp", "vledspfc", "wavconst"}
                         reply(name & "," & nv(name))
                     Next
-                Case AscW("Z"c) : reply("zero")
+                Case AscW("Z"c) : zero = number(lastangle) : reply("zero")
                 Case 21
                     File.WriteAllLines(nvfile, nv.Select(Function(item) item.Key & "=" & item.Value))
                     reply("saved")
@@ -128,7 +131,8 @@ Module sensor
         lastsample = sample
         polbuf = Math.Min(polbuf + 1, av)
         Dim values() As String = sample.Split(CType(Nothing, Char()), StringSplitOptions.RemoveEmptyEntries)
-        Dim angle As Double = If(values.Length > 0, number(values(0)), 0)
+        If values.Length > 0 Then lastangle = values(0)
+        Dim angle As Double = If(values.Length > 0, number(values(0)), 0) - zero
         Dim temperature As Double = If(values.Length > 1, number(values(1)), 20)
         Return String.Format(inv, "{0},{0},20,20,{1},{2},0,{3},0.1,0.1,0,0,{4},20", angle, nv("vledsp"), polbuf, nv("absod"), temperature)
     End Function

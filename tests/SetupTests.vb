@@ -1,0 +1,405 @@
+Imports System.Drawing
+Imports System.IO
+Imports System.Linq
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports PRILATEC
+Imports Stopwatch = System.Diagnostics.Stopwatch
+
+' Runs a chain of modal screens: each step waits until its form is the top modal form (seen on two
+' ticks, past any key guard), then acts on it, mostly with keys sent as the keyboard sends them.
+' A screen the steps do not expect is closed after a few seconds, so a fault fails and never hangs.
+Module setupdriver
+    Class setupstep
+        Public kind As Type
+        Public act As Action(Of Form)
+    End Class
+
+    Function on_(Of T As Form)(ByVal act As Action(Of T)) As setupstep
+        Return New setupstep With {.kind = GetType(T), .act = Sub(f) act(CType(f, T))}
+    End Function
+
+    Sub runscreens(ByVal show As Action, ByVal ParamArray steps() As setupstep)
+        Dim index As Integer = 0, seen As Form = Nothing, failure As Exception = Nothing
+        Dim idle As Stopwatch = Stopwatch.StartNew
+        Dim timer As New Timer With {.Interval = 120}
+        AddHandler timer.Tick, Sub()
+                                   Dim top As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Visible AndAlso f.Modal)
+                                   If top Is Nothing Then Return
+                                   If index < steps.Length AndAlso steps(index).kind.IsInstanceOfType(top) Then
+                                       If top IsNot seen Then seen = top : Return
+                                       Dim s As setupstep = steps(index)
+                                       index += 1 : seen = Nothing : idle.Restart()
+                                       Try
+                                           s.act(top)
+                                       Catch ex As Exception
+                                           If failure Is Nothing Then failure = ex
+                                       End Try
+                                   ElseIf idle.ElapsedMilliseconds > 4000 Then
+                                       If failure Is Nothing Then failure = New Exception("unexpected screen " & top.Name & " at step " & index)
+                                       idle.Restart()
+                                       top.DialogResult = DialogResult.Abort
+                                   End If
+                               End Sub
+        timer.Start()
+        Try
+            show()
+        Finally
+            timer.Dispose()
+        End Try
+        If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
+        Assert.Equal(steps.Length, index)
+    End Sub
+
+    ' One press and release of k (with the character it types) on the form's focused control.
+    Sub key(ByVal f As Form, ByVal k As Keys, Optional ByVal c As Char = ChrW(0))
+        Dim target As Control = If(f.ActiveControl, f)
+        message(target, &H100, k)
+        If c <> ChrW(0) Then message(target, &H102, AscW(c))
+        If Not target.IsDisposed Then message(target, &H101, k)
+        Application.DoEvents()
+    End Sub
+
+    Sub keys(ByVal f As Form, ByVal text As String, ByVal ParamArray ks() As Keys)
+        For Each c As Char In text
+            key(f, CType(AscW(Char.ToUpper(c)), Keys), c)
+        Next
+        For Each k As Keys In ks
+            key(f, k)
+        Next
+    End Sub
+
+    Private Sub message(ByVal target As Control, ByVal msg As Integer, ByVal wparam As Integer)
+        Dim args() As Object = {Message.Create(target.Handle, msg, New IntPtr(wparam), IntPtr.Zero)}
+        GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, args)
+    End Sub
+
+    ' A fresh CONFIG.SDF as shipped, in English, nobody logged in, PINs on (administrator 777).
+    Sub freshinstrument()
+        If lang.loaded = "" Then
+            lang.loadavailable(False)
+            lang.loadlanguage("ENGLISH")
+        End If
+        testsupport.freshdatabases()
+        users.loadfromdatabase()
+        methods.loadfromdatabase()
+        users.member(2).pin = "777"
+        users.loggedin = 0
+        users.timeloggedin = Date.MinValue
+    End Sub
+
+    Function newuser(ByVal name As String, ByVal pin As String, ByVal rights As classusers.enumrights) As Integer
+        Dim member As New classusers.classmember With {.name = name, .actualname = name, .pin = pin, .rights = rights}
+        users.add(member)
+        Return users.member.Count - 1
+    End Function
+End Module
+
+' Setup as a new user meets it: the main menu's rights, methods, users and PINs, recording and the
+' stored settings, and the scale and TC catalogues the methods name.
+Public Class SetupTests
+    Public Sub New()
+        freshinstrument()
+    End Sub
+
+    <Fact>
+    Public Sub main_menu_opens_setup_only_for_a_user_with_the_setup_right()
+        Dim opened As Integer = 0
+        Dim afterrefusal As Integer = -1
+        users.loggedin = 4 ' the operator: change method only
+        runscreens(Sub() Global.PRILATEC.My.MyProject.Forms.Menu_.ShowDialog(),
+            on_(Of Menu_)(Sub(f) keys(f, "3")),
+            on_(Of EntryPassword)(Sub(f) keys(f, "123", Keys.Enter)),
+            on_(Of frmOBDAREX_Msgpopup)(Sub(f) key(f, Keys.F1)),
+            on_(Of Menu_)(Sub(f)
+                              afterrefusal = users.loggedin
+                              keys(f, "3")
+                          End Sub),
+            on_(Of EntryPassword)(Sub(f) keys(f, "777", Keys.Enter)),
+            on_(Of MenuSetup)(Sub(f)
+                                  opened += 1
+                                  key(f, Keys.Escape)
+                              End Sub),
+            on_(Of Menu_)(Sub(f) key(f, Keys.Escape)))
+        Assert.Equal(4, afterrefusal)
+        Assert.Equal(1, opened)
+        Assert.Equal(2, users.loggedin)
+    End Sub
+
+    <Fact>
+    Public Sub methods_added_edited_and_deleted_are_kept_in_the_database()
+        Dim m As New classmethods.classmethod
+        methods.copycontents(methods.items(0), m)
+        m.name = "sucrose" : m.scale = "iss (°z)" : m.tc = "sugar" : m.settemp = 25 : m.resol = 2
+        methods.add(m)
+        Dim edited As New classmethods.classmethod
+        methods.copycontents(methods.items(methods.findindex("sucrose")), edited)
+        edited.limits.items.Add(New classmethods.classmethod.classlimits.classlimititem With {.parameter = 0, .lower = -5, .upper = 90})
+        edited.stability.mode = classmethods.classmethod.classstability.STABDELAY : edited.stability.noof = 7
+        methods.edit(edited, methods.findindex("sucrose"))
+        methods.usemethods = 1 : methods.selected = 2
+        methods.savesettingstodatabase()
+
+        methods.loadfromdatabase()
+        Dim loaded As classmethods.classmethod = methods.items(methods.findindex("sucrose"))
+        Assert.Equal(3, methods.items.Count)
+        Assert.Equal("iss (°z)", loaded.scale)
+        Assert.Equal("sugar", loaded.tc)
+        Assert.Equal(25.0F, loaded.settemp)
+        Assert.Equal(2, CInt(loaded.resol))
+        Assert.Single(loaded.limits.items)
+        Assert.Equal(90.0F, loaded.limits.items(0).upper)
+        Assert.Equal(7, CInt(loaded.stability.noof))
+        Assert.False(edited.different(loaded))
+        Assert.Equal(2, CInt(methods.selected))
+        Assert.Equal("sucrose", methods.selectedmethod.name)
+
+        ' Deleting the selected method falls back to the default one, also after a reload.
+        methods.remove("sucrose")
+        Assert.Equal(-1, methods.findindex("sucrose"))
+        methods.loadfromdatabase()
+        Assert.Equal(2, methods.items.Count)
+        Assert.Equal(-1, methods.findindex("sucrose"))
+        Assert.Equal(0, CInt(methods.selected))
+    End Sub
+
+    <Fact>
+    Public Sub method_settings_turn_methods_off_back_to_the_mode_of_method_zero()
+        methods.usemethods = 1 : methods.selected = 1 : methods.hidenom = 0
+        Dim greyed As Boolean
+        runscreens(Sub() Global.PRILATEC.My.MyProject.Forms.MenuSetupMethodSettings.ShowDialog(),
+            on_(Of MenuSetupMethodSettings)(Sub(f)
+                                                key(f, Keys.Down)
+                                                key(f, Keys.Right) ' hide built-in: on
+                                                key(f, Keys.Up)
+                                                key(f, Keys.Left) ' use methods: off
+                                                greyed = (menus.item(1).flags And 4) <> 0 And (menus.item(2).flags And 4) <> 0
+                                                key(f, Keys.Escape)
+                                            End Sub))
+        Assert.True(greyed, "with methods off, the other two settings are greyed")
+        Assert.Equal(0, CInt(methods.usemethods))
+        Assert.Equal(0, CInt(methods.selected))
+        Assert.Equal(1, CInt(methods.hidenom))
+    End Sub
+
+    <Fact>
+    Public Sub a_new_user_is_kept_and_logs_in_with_the_pin()
+        Dim jane As Integer = newuser("jane", "468", classusers.enumrights.CHANGEPROD Or classusers.enumrights.SETUP)
+        users.member(jane).tagid = "0A1B2C3D4E"
+        users.member(jane).save(False)
+        users.loadfromdatabase()
+        Assert.Equal("jane", users.member(jane).name)
+        Assert.Equal("468", users.member(jane).pin)
+        Assert.Equal(9, CInt(users.member(jane).rights))
+        Dim owner As Integer
+        users.findtagid("0A1B2C3D4E", owner)
+        Assert.Equal(jane + 1, owner)
+
+        users.member(2).pin = "777"
+        Dim ok As Boolean
+        runscreens(Sub() ok = users.login("Login", Color.Red, "PIN:"),
+            on_(Of EntryPassword)(Sub(f) keys(f, "468", Keys.Enter)))
+        Assert.True(ok)
+        Assert.Equal(jane, users.loggedin)
+        Assert.True(login(classusers.enumrights.SETUP, "Setup"))
+
+        users.remove("jane")
+        users.loadfromdatabase()
+        Assert.Equal(5, users.member.Count)
+        Assert.Equal(0, users.loggedin)
+    End Sub
+
+    <Fact>
+    Public Sub pin_change_refuses_a_duplicate_a_mismatch_and_a_recycled_pin()
+        Dim jane As Integer = newuser("jane", "468", classusers.enumrights.CHANGEPROD)
+        users.prohibitrecycling = 1
+        Dim result As Boolean = True
+        ' In PIN-only selection a PIN names its user, so another user's PIN is refused.
+        runscreens(Sub() result = users.changepin(jane),
+            on_(Of EntryPassword)(Sub(f) keys(f, "123", Keys.Enter)),
+            on_(Of frmOBDAREX_Msgpopup)(Sub(f) key(f, Keys.F1)))
+        Assert.False(result)
+        runscreens(Sub() result = users.changepin(jane),
+            on_(Of EntryPassword)(Sub(f) keys(f, "111", Keys.Enter)),
+            on_(Of EntryPassword)(Sub(f) keys(f, "112", Keys.Enter)),
+            on_(Of frmOBDAREX_Msgpopup)(Sub(f) key(f, Keys.F1)))
+        Assert.False(result)
+        Assert.Equal("468", users.member(jane).pin)
+        runscreens(Sub() result = users.changepin(jane),
+            on_(Of EntryPassword)(Sub(f) keys(f, "555", Keys.Enter)),
+            on_(Of EntryPassword)(Sub(f) keys(f, "555", Keys.Enter)))
+        Assert.True(result)
+        Assert.Equal("468", users.member(jane).prevpins(0))
+        runscreens(Sub() result = users.changepin(jane),
+            on_(Of EntryPassword)(Sub(f) keys(f, "468", Keys.Enter)),
+            on_(Of EntryPassword)(Sub(f) keys(f, "468", Keys.Enter)),
+            on_(Of frmOBDAREX_Msgpopup)(Sub(f) key(f, Keys.F1)))
+        Assert.False(result)
+        users.loadfromdatabase()
+        Assert.Equal("555", users.member(jane).pin)
+    End Sub
+
+    <Fact>
+    Public Sub five_wrong_pins_lock_a_user_out_but_not_the_administrator()
+        Dim jane As Integer = newuser("jane", "468", classusers.enumrights.SETUP)
+        users.selectiontype = classusers.selectiontypes.userpin
+        users.userlockout = 1
+        users.rememberlastuser = 0
+        users.member(jane).failedlogin = 4
+        users.member(2).failedlogin = 9
+        Dim ok As Boolean = True
+        runscreens(Sub() ok = users.login("Login", Color.Red, "User:"),
+            on_(Of frmOBDAREX_AlphaEntry)(Sub(f) keys(f, "jane", Keys.Enter)),
+            on_(Of EntryPassword)(Sub(f) keys(f, "999", Keys.Enter)),
+            on_(Of frmOBDAREX_Msgpopup)(Sub(f) key(f, Keys.F1)))
+        Assert.False(ok)
+        Assert.Equal(5, CInt(users.member(jane).failedlogin))
+        runscreens(Sub() ok = users.login("Login", Color.Red, "User:"),
+            on_(Of frmOBDAREX_AlphaEntry)(Sub(f) keys(f, "jane", Keys.Enter)),
+            on_(Of EntryPassword)(Sub(f) keys(f, "468", Keys.Enter)),
+            on_(Of frmOBDAREX_Msgpopup)(Sub(f) key(f, Keys.F1)))
+        Assert.False(ok)
+        Assert.Equal(0, users.loggedin)
+        runscreens(Sub() ok = users.login("Login", Color.Red, "User:"),
+            on_(Of frmOBDAREX_AlphaEntry)(Sub(f) keys(f, "administrator", Keys.Enter)),
+            on_(Of EntryPassword)(Sub(f) keys(f, "777", Keys.Enter)))
+        Assert.True(ok)
+        Assert.Equal(2, users.loggedin)
+    End Sub
+
+    <Fact>
+    Public Sub security_level_presets_and_custom_settings_are_reloaded()
+        Dim before As New classusers
+        users.protectionlevel = classusers.protectionlevels.high_cfr
+        users.setpresetprotectionlevel()
+        Assert.Equal(classusers.selectiontypes.userpin, CType(users.selectiontype, classusers.selectiontypes))
+        Assert.Equal(4, CInt(users.pinlength))
+        Assert.Equal(0, CInt(users.keeploggedin))
+        users.protectionlevel = classusers.protectionlevels.custom
+        users.maxage = 30 : users.userlockout = 1 : users.pinlength = 5
+        users.savesettingtodatabase()
+        users.copysettings(before)
+        users.protectionlevel = classusers.protectionlevels.low
+        users.setpresetprotectionlevel()
+        Assert.True(users.different(before))
+        users.loadfromdatabase()
+        Assert.False(users.different(before))
+        Assert.Equal("00000", users.disablingpin())
+    End Sub
+
+    <Fact>
+    Public Sub user_rights_screen_sets_the_right_bits_in_memory()
+        Dim jane As Integer = newuser("jane", "468", classusers.enumrights.NONE)
+        Global.PRILATEC.My.MyProject.Forms.MenuSetupUsersRights.userindex = jane
+        runscreens(Sub() Global.PRILATEC.My.MyProject.Forms.MenuSetupUsersRights.ShowDialog(),
+            on_(Of MenuSetupUsersRights)(Sub(f)
+                                             key(f, Keys.Right) ' change method
+                                             keys(f, "", Keys.Down, Keys.Down, Keys.Down, Keys.Right) ' setup
+                                             keys(f, "", Keys.Down, Keys.Right, Keys.Left) ' maintenance on and off
+                                             key(f, Keys.Escape)
+                                         End Sub))
+        Assert.Equal(classusers.enumrights.CHANGEPROD Or classusers.enumrights.SETUP, users.member(jane).rights)
+        users.loadfromdatabase()
+        Assert.Equal(classusers.enumrights.NONE, users.member(jane).rights)
+    End Sub
+
+    <Fact>
+    Public Sub pairing_stores_a_new_tag_and_refuses_one_of_another_user()
+        Dim jane As Integer = newuser("jane", "468", classusers.enumrights.NONE)
+        Dim tagfile As String = Path.Combine(Environment.GetEnvironmentVariable("INSTRUMENT_STUBS"), "rfid-tag")
+        Dim present As Action(Of String) = Sub(tag)
+                                               File.WriteAllText(tagfile, tag & vbLf)
+                                               Dim watch As Stopwatch = Stopwatch.StartNew
+                                               While Global.PRILATEC.My.MyProject.Forms.MenuSetupUsersUserPairRFID.DialogResult = DialogResult.None And watch.ElapsedMilliseconds < 3000
+                                                   Application.DoEvents()
+                                                   Threading.Thread.Sleep(20)
+                                               End While
+                                           End Sub
+        Global.PRILATEC.My.MyProject.Forms.MenuSetupUsersUserPairRFID.userindex = jane
+        runscreens(Sub() Global.PRILATEC.My.MyProject.Forms.MenuSetupUsersUserPairRFID.ShowDialog(), on_(Of MenuSetupUsersUserPairRFID)(Sub(f) present("0A1B2C3D4E")))
+        Assert.Equal(MenuSetupUsersUserPairRFID.results.pairsuccessful, Global.PRILATEC.My.MyProject.Forms.MenuSetupUsersUserPairRFID.result)
+        Assert.Equal("0A1B2C3D4E", users.member(jane).tagid)
+        Global.PRILATEC.My.MyProject.Forms.MenuSetupUsersUserPairRFID.userindex = 4
+        runscreens(Sub() Global.PRILATEC.My.MyProject.Forms.MenuSetupUsersUserPairRFID.ShowDialog(), on_(Of MenuSetupUsersUserPairRFID)(Sub(f) present("0A1B2C3D4E")))
+        Assert.Equal(MenuSetupUsersUserPairRFID.results.notunique, Global.PRILATEC.My.MyProject.Forms.MenuSetupUsersUserPairRFID.result)
+        Assert.Equal("", users.member(4).tagid)
+        ' Soft key D unpairs.
+        Global.PRILATEC.My.MyProject.Forms.MenuSetupUsersUserPairRFID.userindex = jane
+        runscreens(Sub() Global.PRILATEC.My.MyProject.Forms.MenuSetupUsersUserPairRFID.ShowDialog(), on_(Of MenuSetupUsersUserPairRFID)(Sub(f) key(f, Keys.F4)))
+        Assert.Equal("", users.member(jane).tagid)
+    End Sub
+
+    <Fact>
+    Public Sub recording_refuses_to_quit_a_print_mode_without_a_printer_then_saves_the_change()
+        config.loadfromdatabase()
+        config.record.mode = 1 : config.record.printer = 0 : config.record.limsformat = 0
+        Dim stillopen As Boolean
+        runscreens(Sub() Global.PRILATEC.My.MyProject.Forms.MenuSetupRecording.ShowDialog(),
+            on_(Of MenuSetupRecording)(Sub(f) key(f, Keys.Escape)),
+            on_(Of frmOBDAREX_Msgpopup)(Sub(f) key(f, Keys.F4)),
+            on_(Of MenuSetupRecording)(Sub(f)
+                                           stillopen = f.DialogResult = DialogResult.None
+                                           keys(f, "", Keys.Left, Keys.Left)
+                                           key(f, Keys.Escape)
+                                       End Sub))
+        Assert.True(stillopen)
+        Assert.Equal(0, CInt(config.record.mode))
+        config.record.mode = 5
+        config.loadfromdatabase()
+        Assert.Equal(0, CInt(config.record.mode))
+    End Sub
+
+    <Fact>
+    Public Sub setting_groups_are_saved_and_reloaded_unchanged()
+        config.loadfromdatabase()
+        config.record.mode = 3 : config.record.printer = 4 : config.record.printeripaddress = Net.IPAddress.Parse("192.168.1.50")
+        config.serial.baud = 4800 : config.serial.wordlen = 0
+        config.glp.batch = 1 : config.glp.loguser = 3
+        config.datetime.format = 1
+        config.disp.reading = 1 : config.read.response = 2
+        config.record.save() : config.serial.save() : config.glp.save() : config.datetime.save()
+        config.disp.save(False) : config.read.save()
+        Dim record As New classconfig.classrecord, serial As New classconfig.classserial
+        Dim glp As New classconfig.classglp, datetime As New classconfig.classdatetime
+        config.record.copycontents(record) : config.serial.copycontents(serial)
+        config.glp.copycontents(glp) : config.datetime.copycontents(datetime)
+        config.record.printeripaddress = Net.IPAddress.Parse("192.168.1.51")
+        Assert.True(config.record.different(record))
+        config.loadfromdatabase()
+        Assert.False(config.record.different(record))
+        Assert.False(config.serial.different(serial))
+        Assert.False(config.glp.different(glp))
+        Assert.False(config.datetime.different(datetime))
+        Assert.Equal(1, CInt(config.disp.reading))
+        Assert.Equal(2, CInt(config.read.response))
+        Assert.Equal("MM/dd/yy", config.datetime.currentdateformat())
+    End Sub
+
+    <Fact>
+    Public Sub scales_and_tcs_are_found_by_name_and_by_id()
+        scales.loadfromdatabase()
+        tcs.loadfromdatabase()
+        Dim z As Integer = scales.findindex("iss (°z)", True)
+        Assert.True(z >= 0)
+        Assert.Equal(z, scales.findindex(scales.returnid("iss (°z)"), False))
+        Assert.Equal(101, scales.items(z).equation)
+        Assert.Equal(-1, scales.findindex("iss (°z)", False))
+        Assert.Equal(-1, scales.findindex("no scale", True))
+        Dim sugar As Integer = tcs.findindex("sugar", True)
+        Assert.True(sugar >= 0)
+        Assert.Equal(sugar, tcs.findindex(tcs.returnid("sugar"), False))
+        Assert.Equal(-1, tcs.findindex("no tc", True))
+    End Sub
+
+    <Fact>
+    Public Sub an_empty_menu_can_be_drawn_again()
+        Dim backup As New classmenu
+        menus.backupto(backup)
+        Using picture As New Bitmap(480, 272), g As Graphics = Graphics.FromImage(picture)
+            menus.count = 0 : menus.curpos = 0 : menus.toppos = 0
+            menus.drawmenu(g)
+            menus.drawmenu(g)
+        End Using
+        menus.restorefrom(backup)
+    End Sub
+End Class
