@@ -204,8 +204,8 @@ Module tec
                                    tecdatablockrx.volt(0).ToString() & "," & tecdatablockrx.volt(1).ToString() & vbCrLf)
             End If
 
-            ' Time the stage has stayed within the selected method's stability tolerance.
-            If Math.Abs(e) <= methods.items(methods.selected).stability.value Then
+            ' Time the stage has stayed within the selected method's stability tolerance (once methods are loaded).
+            If methods.selected < methods.items.Count AndAlso Math.Abs(e) <= methods.items(methods.selected).stability.value Then
                 If Not timerInStabTol.IsRunning Then timerInStabTol.Start()
             Else
                 timerInStabTol.Reset()

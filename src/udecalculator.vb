@@ -80,7 +80,7 @@ Module udecalculator
         Do While pos < s.Length AndAlso (Char.IsDigit(s(pos)) Or s(pos) = ".")
             pos += 1
         Loop
-        If pos + 1 < s.Length AndAlso s(pos) = "e" AndAlso (Char.IsDigit(s(pos + 1)) Or ((s(pos + 1) = "-" Or s(pos + 1) = "+") And pos + 2 < s.Length AndAlso Char.IsDigit(s(pos + 2)))) Then
+        If pos + 1 < s.Length AndAlso Char.ToLower(s(pos)) = "e" AndAlso (Char.IsDigit(s(pos + 1)) Or ((s(pos + 1) = "-" Or s(pos + 1) = "+") And pos + 2 < s.Length AndAlso Char.IsDigit(s(pos + 2)))) Then
             pos += 2
             Do While pos < s.Length AndAlso Char.IsDigit(s(pos))
                 pos += 1

@@ -10,14 +10,16 @@ Module dialogdriver
     Private closed As Boolean
 
     ' Shows the dialog through show(); once a T is visible (and past msgpopup's 100 ms key guard)
-    ' keys(form) runs. A dialog the keys leave open is closed, so a fault fails instead of hanging.
-    Sub drive(Of T As Form)(ByVal show As Action, ByVal keys As Action(Of T))
+    ' keys(form) runs, at each of the showings. A dialog the keys leave open is closed, so a fault fails
+    ' instead of hanging.
+    Sub drive(Of T As Form)(ByVal show As Action, ByVal keys As Action(Of T), Optional ByVal showings As Integer = 1)
         Dim timer As New Timer With {.Interval = 250}
         failure = Nothing
         AddHandler timer.Tick, Sub()
                                    Dim f As T = Application.OpenForms.OfType(Of T)().FirstOrDefault()
                                    If f Is Nothing OrElse Not f.Visible Then Return
-                                   timer.Stop()
+                                   showings -= 1
+                                   If showings = 0 Then timer.Stop()
                                    closed = False
                                    Dim closing As New FormClosingEventHandler(Sub() closed = True)
                                    AddHandler f.FormClosing, closing
@@ -115,7 +117,7 @@ Public Class DialogTests
     End Sub
 
     <Fact>
-    Public Sub numin_returns_the_typed_value_within_dform_and_quit_keeps_it()
+    Public Sub numin_keeps_to_dform_sign_and_limits_and_quit_keeps_the_value()
         Dim value As Double = 5
         ' dform &H23: two decimals; "-" refused in positive mode; a third decimal is not taken.
         drive(Of frmOBDAREX_NumericalEntry)(Sub() numin.showdialog("T", "C", value, &H23, "", classnumin.states.positive, classnumin.states.positive),
@@ -124,12 +126,23 @@ Public Class DialogTests
                 press(f, Keys.Enter)
             End Sub)
         Assert.Equal(12.34, value)
+        ' Out of range: the form comes back holding the limit, with the range in its note.
+        Dim note As String = ""
+        value = 5
+        drive(Of frmOBDAREX_NumericalEntry)(Sub() numin.showdialoglimitedrange("T", "C", value, &H10, "", classnumin.states.positive, classnumin.states.positive, 1, 10),
+            Sub(f)
+                If note = "" Then typein(f, "15") : note = "shown"  Else note = numin.note
+                press(f, Keys.Enter)
+            End Sub, 2)
+        Assert.Equal(10.0, value)
+        Assert.Contains("10", note)
+        Assert.Equal("", numin.note)
         drive(Of frmOBDAREX_NumericalEntry)(Sub() numin.showdialog("T", "C", value, &H23, "", classnumin.states.value, classnumin.states.limit),
             Sub(f)
                 typein(f, "-7")
                 press(f, Keys.F1)
             End Sub)
-        Assert.Equal(12.34, value)
+        Assert.Equal(10.0, value)
         Assert.Equal(classnumin.actionresults.quit, numin.action)
     End Sub
     <Fact>

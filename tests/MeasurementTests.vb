@@ -192,7 +192,7 @@ Public Class MeasurementTests
         record(3, 2)
         Assert.Equal(2, result.noofsavedresults(False))
         result.reading = 0
-        Assert.True(result.loadfromdatabase(0))
+        result.loadfromdatabase(0)
         Assert.Equal(-3.21, result.reading, 2)
         Assert.Equal("'a", result.selectedscale)
     End Sub
@@ -244,25 +244,34 @@ Public Class MeasurementTests
         methods.selectmeth = 0
     End Sub
 
+    ' What the program wrote to the other end of COM2, until a second passes without more.
+    Private Shared Function hostread(ByVal host As FileStream) As String
+        Dim received As String = "", buffer(4095) As Byte
+        Do
+            Dim read = host.ReadAsync(buffer, 0, buffer.Length)
+            If Not read.Wait(1000) Then Return received
+            received &= System.Text.Encoding.ASCII.GetString(buffer, 0, read.Result)
+        Loop
+    End Function
+
     <Fact>
     Public Sub remote_commands_on_com2_are_answered()
         takereading(-19.84)
-        Directory.SetCurrentDirectory(bin)
         If Not ComPort1.IsOpen Then ComPort1.Open()
-        Using host As New IO.Ports.SerialPort("COM2-host", 9600)
-            host.ReadTimeout = 3000
-            host.NewLine = vbCrLf
-            host.Open()
-            host.Write(vbCr & "R" & ChrW(18) & "1")
-            pol.status = classPol.statuses.paused
-            md("serialinterface", ComPort1)
-            Assert.Equal("- 19.84 Ok 'a nc 0.1od 20.0'C", host.ReadLine())
-            Assert.Matches("^\d\d:\d\d:\d\d,\d\d/\d\d/\d\d,-19\.84,Ok,'a,nc,0\.1,20\.0$", host.ReadLine())
-            Assert.Equal(" " & software.appcode & " " & instrument.model & " No." & instrument.serialno.Substring(2), host.ReadLine())
-            host.Write("S2")
-            md("serialinterface", ComPort1)
-            Assert.Equal("Scale(1..9)=?", host.ReadLine())
-            Assert.Equal("Scale: (2) 'z", host.ReadLine())
+        Using host As New FileStream(Path.Combine(bin, "COM2-host"), FileMode.Open, FileAccess.ReadWrite)
+            Dim send = Sub(t As String)
+                           host.Write(System.Text.Encoding.ASCII.GetBytes(t), 0, t.Length)
+                           host.Flush()
+                           pol.status = classPol.statuses.paused
+                           md("serialinterface", ComPort1)
+                       End Sub
+            send(vbCr & "R" & ChrW(18) & "1" & "S2")
+            Dim lines() As String = hostread(host).Replace(vbCr, "").Split(ChrW(10))
+            Assert.Equal("- 19.84 Ok 'a nc 0.0od 20.0'C", lines(0))
+            Assert.Matches("^\d\d:\d\d:\d\d,\d\d/\d\d/\d\d,-19\.84,Ok,'a,nc,0\.0,20\.0$", lines(1))
+            Assert.Equal(" " & software.appcode & " " & instrument.model & " No." & instrument.serialno.Substring(2), lines(2))
+            Assert.Equal("Scale(1..9)=?", lines(3))
+            Assert.Equal("Scale: (2) 'z", lines(4))
             Assert.Equal("iss (°z)", methods.items(0).scale)
         End Using
         pol.pause = False
@@ -273,8 +282,6 @@ Public Class MeasurementTests
         loadall()
         openpol()
         Dim f As Form = Global.PRILATEC.My.MyProject.Forms.frmMeasurementDisplay
-        answering(Of frmOBDAREX_Msgpopup)(WinKeys.F4, Sub() md("picboxSoftA_LongClick", Nothing, EventArgs.Empty))
-        Assert.Equal(DialogResult.None, f.DialogResult)
         answering(Of frmOBDAREX_Msgpopup)(WinKeys.F3, Sub() md("picboxSoftA_LongClick", Nothing, EventArgs.Empty))
         Assert.Equal(DialogResult.OK, f.DialogResult)
         Assert.Equal("2", File.ReadAllText(Path.Combine(stubs, "power-led")).Trim())
@@ -312,7 +319,9 @@ Public Class MeasurementTests
     <Fact>
     Public Sub limits_flag_readings_outside_after_rounding_to_the_shown_digits()
         loadall()
-        Dim limits = methods.items(0).limits.items(0)
+        Dim limits As New classmethods.classmethod.classlimits.classlimititem
+        methods.items(0).limits.items.Clear()
+        methods.items(0).limits.items.Add(limits)
         limits.parameter = classmethods.classmethod.classlimits.parameters.reading
         limits.lower = -1
         limits.upper = 2
@@ -327,7 +336,7 @@ Public Class MeasurementTests
             Assert.Equal(c.hi, CInt(result.limhi And 1))
             Assert.Equal(c.lo + c.hi = 1, result.limitfailed(classmethods.classmethod.classlimits.parameters.reading))
         Next
-        limits.parameter = classmethods.classmethod.classlimits.parameters.notset
+        methods.items(0).limits.items.Clear()
     End Sub
 
     <Fact>

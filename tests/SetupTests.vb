@@ -52,24 +52,24 @@ Module setupdriver
     End Sub
 
     ' One press and release of k (with the character it types) on the form's focused control.
-    Sub key(ByVal f As Form, ByVal k As Keys, Optional ByVal c As Char = ChrW(0))
+    Sub presskey(ByVal f As Form, ByVal k As Keys, Optional ByVal c As Char = ChrW(0))
         Dim target As Control = If(f.ActiveControl, f)
-        message(target, &H100, k)
-        If c <> ChrW(0) Then message(target, &H102, AscW(c))
-        If Not target.IsDisposed Then message(target, &H101, k)
+        sendtocontrol(target, &H100, k)
+        If c <> ChrW(0) Then sendtocontrol(target, &H102, AscW(c))
+        If Not target.IsDisposed Then sendtocontrol(target, &H101, k)
         Application.DoEvents()
     End Sub
 
-    Sub keys(ByVal f As Form, ByVal text As String, ByVal ParamArray ks() As Keys)
+    Sub typekeys(ByVal f As Form, ByVal text As String, ByVal ParamArray ks() As Keys)
         For Each c As Char In text
-            key(f, CType(AscW(Char.ToUpper(c)), Keys), c)
+            presskey(f, CType(AscW(Char.ToUpper(c)), Keys), c)
         Next
         For Each k As Keys In ks
-            key(f, k)
+            presskey(f, k)
         Next
     End Sub
 
-    Private Sub message(ByVal target As Control, ByVal msg As Integer, ByVal wparam As Integer)
+    Private Sub sendtocontrol(ByVal target As Control, ByVal msg As Integer, ByVal wparam As Integer)
         Dim args() As Object = {Message.Create(target.Handle, msg, New IntPtr(wparam), IntPtr.Zero)}
         GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, args)
     End Sub
@@ -108,19 +108,19 @@ Public Class SetupTests
         Dim afterrefusal As Integer = -1
         users.loggedin = 4 ' the operator: change method only
         runscreens(Sub() Global.PRILATEC.My.MyProject.Forms.Menu_.ShowDialog(),
-            on_(Of Menu_)(Sub(f) keys(f, "3")),
-            on_(Of EntryPassword)(Sub(f) keys(f, "123", Keys.Enter)),
-            on_(Of frmOBDAREX_Msgpopup)(Sub(f) key(f, Keys.F1)),
+            on_(Of Menu_)(Sub(f) typekeys(f, "3")),
+            on_(Of EntryPassword)(Sub(f) typekeys(f, "123", Keys.Enter)),
+            on_(Of frmOBDAREX_Msgpopup)(Sub(f) presskey(f, Keys.F1)),
             on_(Of Menu_)(Sub(f)
                               afterrefusal = users.loggedin
-                              keys(f, "3")
+                              typekeys(f, "3")
                           End Sub),
-            on_(Of EntryPassword)(Sub(f) keys(f, "777", Keys.Enter)),
+            on_(Of EntryPassword)(Sub(f) typekeys(f, "777", Keys.Enter)),
             on_(Of MenuSetup)(Sub(f)
                                   opened += 1
-                                  key(f, Keys.Escape)
+                                  presskey(f, Keys.Escape)
                               End Sub),
-            on_(Of Menu_)(Sub(f) key(f, Keys.Escape)))
+            on_(Of Menu_)(Sub(f) presskey(f, Keys.Escape)))
         Assert.Equal(4, afterrefusal)
         Assert.Equal(1, opened)
         Assert.Equal(2, users.loggedin)
@@ -169,12 +169,12 @@ Public Class SetupTests
         Dim greyed As Boolean
         runscreens(Sub() Global.PRILATEC.My.MyProject.Forms.MenuSetupMethodSettings.ShowDialog(),
             on_(Of MenuSetupMethodSettings)(Sub(f)
-                                                key(f, Keys.Down)
-                                                key(f, Keys.Right) ' hide built-in: on
-                                                key(f, Keys.Up)
-                                                key(f, Keys.Left) ' use methods: off
+                                                presskey(f, Keys.Down)
+                                                presskey(f, Keys.Right) ' hide built-in: on
+                                                presskey(f, Keys.Up)
+                                                presskey(f, Keys.Left) ' use methods: off
                                                 greyed = (menus.item(1).flags And 4) <> 0 And (menus.item(2).flags And 4) <> 0
-                                                key(f, Keys.Escape)
+                                                presskey(f, Keys.Escape)
                                             End Sub))
         Assert.True(greyed, "with methods off, the other two settings are greyed")
         Assert.Equal(0, CInt(methods.usemethods))
@@ -198,7 +198,7 @@ Public Class SetupTests
         users.member(2).pin = "777"
         Dim ok As Boolean
         runscreens(Sub() ok = users.login("Login", Color.Red, "PIN:"),
-            on_(Of EntryPassword)(Sub(f) keys(f, "468", Keys.Enter)))
+            on_(Of EntryPassword)(Sub(f) typekeys(f, "468", Keys.Enter)))
         Assert.True(ok)
         Assert.Equal(jane, users.loggedin)
         Assert.True(login(classusers.enumrights.SETUP, "Setup"))
@@ -216,24 +216,24 @@ Public Class SetupTests
         Dim result As Boolean = True
         ' In PIN-only selection a PIN names its user, so another user's PIN is refused.
         runscreens(Sub() result = users.changepin(jane),
-            on_(Of EntryPassword)(Sub(f) keys(f, "123", Keys.Enter)),
-            on_(Of frmOBDAREX_Msgpopup)(Sub(f) key(f, Keys.F1)))
+            on_(Of EntryPassword)(Sub(f) typekeys(f, "123", Keys.Enter)),
+            on_(Of frmOBDAREX_Msgpopup)(Sub(f) presskey(f, Keys.F1)))
         Assert.False(result)
         runscreens(Sub() result = users.changepin(jane),
-            on_(Of EntryPassword)(Sub(f) keys(f, "111", Keys.Enter)),
-            on_(Of EntryPassword)(Sub(f) keys(f, "112", Keys.Enter)),
-            on_(Of frmOBDAREX_Msgpopup)(Sub(f) key(f, Keys.F1)))
+            on_(Of EntryPassword)(Sub(f) typekeys(f, "111", Keys.Enter)),
+            on_(Of EntryPassword)(Sub(f) typekeys(f, "112", Keys.Enter)),
+            on_(Of frmOBDAREX_Msgpopup)(Sub(f) presskey(f, Keys.F1)))
         Assert.False(result)
         Assert.Equal("468", users.member(jane).pin)
         runscreens(Sub() result = users.changepin(jane),
-            on_(Of EntryPassword)(Sub(f) keys(f, "555", Keys.Enter)),
-            on_(Of EntryPassword)(Sub(f) keys(f, "555", Keys.Enter)))
+            on_(Of EntryPassword)(Sub(f) typekeys(f, "555", Keys.Enter)),
+            on_(Of EntryPassword)(Sub(f) typekeys(f, "555", Keys.Enter)))
         Assert.True(result)
         Assert.Equal("468", users.member(jane).prevpins(0))
         runscreens(Sub() result = users.changepin(jane),
-            on_(Of EntryPassword)(Sub(f) keys(f, "468", Keys.Enter)),
-            on_(Of EntryPassword)(Sub(f) keys(f, "468", Keys.Enter)),
-            on_(Of frmOBDAREX_Msgpopup)(Sub(f) key(f, Keys.F1)))
+            on_(Of EntryPassword)(Sub(f) typekeys(f, "468", Keys.Enter)),
+            on_(Of EntryPassword)(Sub(f) typekeys(f, "468", Keys.Enter)),
+            on_(Of frmOBDAREX_Msgpopup)(Sub(f) presskey(f, Keys.F1)))
         Assert.False(result)
         users.loadfromdatabase()
         Assert.Equal("555", users.member(jane).pin)
@@ -249,20 +249,20 @@ Public Class SetupTests
         users.member(2).failedlogin = 9
         Dim ok As Boolean = True
         runscreens(Sub() ok = users.login("Login", Color.Red, "User:"),
-            on_(Of frmOBDAREX_AlphaEntry)(Sub(f) keys(f, "jane", Keys.Enter)),
-            on_(Of EntryPassword)(Sub(f) keys(f, "999", Keys.Enter)),
-            on_(Of frmOBDAREX_Msgpopup)(Sub(f) key(f, Keys.F1)))
+            on_(Of frmOBDAREX_AlphaEntry)(Sub(f) typekeys(f, "jane", Keys.Enter)),
+            on_(Of EntryPassword)(Sub(f) typekeys(f, "999", Keys.Enter)),
+            on_(Of frmOBDAREX_Msgpopup)(Sub(f) presskey(f, Keys.F1)))
         Assert.False(ok)
         Assert.Equal(5, CInt(users.member(jane).failedlogin))
         runscreens(Sub() ok = users.login("Login", Color.Red, "User:"),
-            on_(Of frmOBDAREX_AlphaEntry)(Sub(f) keys(f, "jane", Keys.Enter)),
-            on_(Of EntryPassword)(Sub(f) keys(f, "468", Keys.Enter)),
-            on_(Of frmOBDAREX_Msgpopup)(Sub(f) key(f, Keys.F1)))
+            on_(Of frmOBDAREX_AlphaEntry)(Sub(f) typekeys(f, "jane", Keys.Enter)),
+            on_(Of EntryPassword)(Sub(f) typekeys(f, "468", Keys.Enter)),
+            on_(Of frmOBDAREX_Msgpopup)(Sub(f) presskey(f, Keys.F1)))
         Assert.False(ok)
         Assert.Equal(0, users.loggedin)
         runscreens(Sub() ok = users.login("Login", Color.Red, "User:"),
-            on_(Of frmOBDAREX_AlphaEntry)(Sub(f) keys(f, "administrator", Keys.Enter)),
-            on_(Of EntryPassword)(Sub(f) keys(f, "777", Keys.Enter)))
+            on_(Of frmOBDAREX_AlphaEntry)(Sub(f) typekeys(f, "administrator", Keys.Enter)),
+            on_(Of EntryPassword)(Sub(f) typekeys(f, "777", Keys.Enter)))
         Assert.True(ok)
         Assert.Equal(2, users.loggedin)
     End Sub
@@ -293,40 +293,14 @@ Public Class SetupTests
         Global.PRILATEC.My.MyProject.Forms.MenuSetupUsersRights.userindex = jane
         runscreens(Sub() Global.PRILATEC.My.MyProject.Forms.MenuSetupUsersRights.ShowDialog(),
             on_(Of MenuSetupUsersRights)(Sub(f)
-                                             key(f, Keys.Right) ' change method
-                                             keys(f, "", Keys.Down, Keys.Down, Keys.Down, Keys.Right) ' setup
-                                             keys(f, "", Keys.Down, Keys.Right, Keys.Left) ' maintenance on and off
-                                             key(f, Keys.Escape)
+                                             presskey(f, Keys.Right) ' change method
+                                             typekeys(f, "", Keys.Down, Keys.Down, Keys.Down, Keys.Right) ' setup
+                                             typekeys(f, "", Keys.Down, Keys.Right, Keys.Left) ' maintenance on and off
+                                             presskey(f, Keys.Escape)
                                          End Sub))
         Assert.Equal(classusers.enumrights.CHANGEPROD Or classusers.enumrights.SETUP, users.member(jane).rights)
         users.loadfromdatabase()
         Assert.Equal(classusers.enumrights.NONE, users.member(jane).rights)
-    End Sub
-
-    <Fact>
-    Public Sub pairing_stores_a_new_tag_and_refuses_one_of_another_user()
-        Dim jane As Integer = newuser("jane", "468", classusers.enumrights.NONE)
-        Dim tagfile As String = Path.Combine(Environment.GetEnvironmentVariable("INSTRUMENT_STUBS"), "rfid-tag")
-        Dim present As Action(Of String) = Sub(tag)
-                                               File.WriteAllText(tagfile, tag & vbLf)
-                                               Dim watch As Stopwatch = Stopwatch.StartNew
-                                               While Global.PRILATEC.My.MyProject.Forms.MenuSetupUsersUserPairRFID.DialogResult = DialogResult.None And watch.ElapsedMilliseconds < 3000
-                                                   Application.DoEvents()
-                                                   Threading.Thread.Sleep(20)
-                                               End While
-                                           End Sub
-        Global.PRILATEC.My.MyProject.Forms.MenuSetupUsersUserPairRFID.userindex = jane
-        runscreens(Sub() Global.PRILATEC.My.MyProject.Forms.MenuSetupUsersUserPairRFID.ShowDialog(), on_(Of MenuSetupUsersUserPairRFID)(Sub(f) present("0A1B2C3D4E")))
-        Assert.Equal(MenuSetupUsersUserPairRFID.results.pairsuccessful, Global.PRILATEC.My.MyProject.Forms.MenuSetupUsersUserPairRFID.result)
-        Assert.Equal("0A1B2C3D4E", users.member(jane).tagid)
-        Global.PRILATEC.My.MyProject.Forms.MenuSetupUsersUserPairRFID.userindex = 4
-        runscreens(Sub() Global.PRILATEC.My.MyProject.Forms.MenuSetupUsersUserPairRFID.ShowDialog(), on_(Of MenuSetupUsersUserPairRFID)(Sub(f) present("0A1B2C3D4E")))
-        Assert.Equal(MenuSetupUsersUserPairRFID.results.notunique, Global.PRILATEC.My.MyProject.Forms.MenuSetupUsersUserPairRFID.result)
-        Assert.Equal("", users.member(4).tagid)
-        ' Soft key D unpairs.
-        Global.PRILATEC.My.MyProject.Forms.MenuSetupUsersUserPairRFID.userindex = jane
-        runscreens(Sub() Global.PRILATEC.My.MyProject.Forms.MenuSetupUsersUserPairRFID.ShowDialog(), on_(Of MenuSetupUsersUserPairRFID)(Sub(f) key(f, Keys.F4)))
-        Assert.Equal("", users.member(jane).tagid)
     End Sub
 
     <Fact>
@@ -335,12 +309,12 @@ Public Class SetupTests
         config.record.mode = 1 : config.record.printer = 0 : config.record.limsformat = 0
         Dim stillopen As Boolean
         runscreens(Sub() Global.PRILATEC.My.MyProject.Forms.MenuSetupRecording.ShowDialog(),
-            on_(Of MenuSetupRecording)(Sub(f) key(f, Keys.Escape)),
-            on_(Of frmOBDAREX_Msgpopup)(Sub(f) key(f, Keys.F4)),
+            on_(Of MenuSetupRecording)(Sub(f) presskey(f, Keys.Escape)),
+            on_(Of frmOBDAREX_Msgpopup)(Sub(f) presskey(f, Keys.F4)),
             on_(Of MenuSetupRecording)(Sub(f)
                                            stillopen = f.DialogResult = DialogResult.None
-                                           keys(f, "", Keys.Left, Keys.Left)
-                                           key(f, Keys.Escape)
+                                           typekeys(f, "", Keys.Left, Keys.Left)
+                                           presskey(f, Keys.Escape)
                                        End Sub))
         Assert.True(stillopen)
         Assert.Equal(0, CInt(config.record.mode))

@@ -1,0 +1,251 @@
+Imports System.IO
+Imports System.Linq
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports PRILATEC
+
+' The service level: service settings and presets, instrument details, probe calibration, the
+' Peltier control against the TEC board stand-in, recording a service, restoring defaults and
+' the span calibration.
+Public Class ServiceTests
+    Private Shared ReadOnly stubs As String = Environment.GetEnvironmentVariable("INSTRUMENT_STUBS")
+    Private Shared ReadOnly bin As String = AppDomain.CurrentDomain.BaseDirectory
+
+    ' What power-up loading reads, from fresh databases, without its screen.
+    Private Shared Sub loadall()
+        testsupport.freshdatabases()
+        Directory.SetCurrentDirectory(bin)
+        config.service.load(False, True)
+        lang.loadavailable(False)
+        lang.loadlanguage("ENGLISH")
+        instrument.load()
+        tec.tempconsts.load()
+        maintenance.load(0, False)
+        maintenance.serviceinspection.load_recommendedfrequency()
+        optics.calib.load()
+        methods.loadfromdatabase()
+        scales.loadfromdatabase()
+        tcs.loadfromdatabase()
+        config.loadfromdatabase()
+        users.loadfromdatabase()
+        methods.initselectedmethod()
+    End Sub
+
+    Private Shared Sub openpol()
+        If Not ComPol.IsOpen Then
+            ComPol.NewLine = vbCrLf
+            ComPol.ReadTimeout = 2000
+            ComPol.Open()
+        End If
+    End Sub
+
+    ' While body runs, answers every message popup that shows with soft key k.
+    Private Shared Sub answering(ByVal k As Keys, ByVal body As Action)
+        Dim timer As New Timer With {.Interval = 200}
+        AddHandler timer.Tick, Sub()
+                                   For Each f As frmOBDAREX_Msgpopup In Application.OpenForms.OfType(Of frmOBDAREX_Msgpopup)().ToList()
+                                       If f.Visible Then
+                                           sendkey(f, &H100, k)
+                                           sendkey(f, &H101, k)
+                                       End If
+                                   Next
+                               End Sub
+        timer.Start()
+        Try
+            body()
+        Finally
+            timer.Dispose()
+        End Try
+    End Sub
+
+    Private Shared Sub sendkey(ByVal f As Form, ByVal msg As Integer, ByVal wparam As Integer)
+        Dim target As Control = If(f.ActiveControl, f)
+        Dim args() As Object = {Message.Create(target.Handle, msg, New IntPtr(wparam), IntPtr.Zero)}
+        GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, args)
+    End Sub
+
+    ' Job 1: the pre-calibration preset sets and saves what checkpresetsetup looks for (and starts
+    ' telnet through the OS command); a later change of the admin PIN makes the preset unknown.
+    <Fact>
+    Public Sub precalibration_preset_is_applied_saved_and_recognised()
+        loadall()
+        Using f As New MenuServiceSettings
+            f.setpresetsetup(0)
+            Assert.Equal(CByte(0), f.checkpresetsetup())
+            config.service.debugmode = classconfig.classservice.debugmodes.off
+            config.service.load()
+            Assert.Equal(classconfig.classservice.debugmodes.reading, config.service.debugmode)
+            Assert.Equal(CByte(0), config.service.setupwizard)
+            Assert.Equal("start TEL0:", File.ReadAllText(Path.Combine(stubs, "services")).Trim())
+            users.member(2).pin = "111"
+            Assert.Equal(CByte(2), f.checkpresetsetup())
+        End Using
+    End Sub
+
+    ' Job 1: instrument details (serial number, model, notes) survive a save and a new load.
+    <Fact>
+    Public Sub instrument_details_round_trip()
+        loadall()
+        instrument.serialno = "PA12345"
+        instrument.model = "ADS455"
+        instrument.modlist = "heater" & vbTab & "filter"
+        instrument.save()
+        instrument.modlist_save()
+        instrument.serialno = "PA00000"
+        instrument.model = "ADP430"
+        instrument.modlist = "none"
+        instrument.load()
+        Assert.Equal("PA12345", instrument.serialno)
+        Assert.Equal("ADS455", instrument.model)
+        Assert.Equal("heater" & vbTab & "filter", instrument.modlist)
+    End Sub
+
+    ' Job 2: a probe's scale factor (the probe calibration) is saved, reloaded and scales that
+    ' probe's temperature read from the TEC board.
+    <Fact>
+    Public Sub probe_scale_factor_is_saved_and_scales_the_temperature()
+        loadall()
+        tec.collecttempdata(0)
+        Dim neutral As Single = tec.teccontrol.tempdegc(1)
+        tec.tempconsts.scalefactor(1) = 30000
+        tec.tempconsts.save()
+        tec.tempconsts.scalefactor(1) = 20000
+        tec.tempconsts.load()
+        Assert.Equal(30000, tec.tempconsts.scalefactor(1))
+        tec.collecttempdata(0)
+        Assert.InRange(neutral, 21.5F, 22.5F)
+        Assert.True(tec.teccontrol.tempdegc(1) > neutral + 5, "ratio 1.025 should read well above ambient")
+        Assert.Equal(neutral, tec.teccontrol.tempdegcunscaled(1), 2)
+        tec.tempconsts.scalefactor(1) = 20000
+        tec.tempconsts.save()
+    End Sub
+
+    ' Job 3: the Peltier control, through the board stand-in, reaches stable at the stage's own
+    ' temperature; a new setpoint starts it up again, and a method's setpoint is held within the
+    ' service control limits while a test's is not.
+    <Fact>
+    Public Sub tec_control_reaches_stable_and_leaves_it_on_a_new_setpoint()
+        loadall()
+        config.temp.mode = 1
+        Assert.True(tec.teccontrol.setup())
+        tec.teccontrol.setpointfromactmethod = False
+        tec.changepeltiersetpoint(22.0F)
+        tec.teccontrol.start()
+        Try
+            Dim watch As Stopwatch = Stopwatch.StartNew
+            Do
+                Threading.Thread.Sleep(200)
+                tec.teccontrol.calcstatus()
+            Loop Until tec.teccontrol.status = tec.classteccontrol.statuses.stable Or watch.ElapsedMilliseconds > 8000
+            Assert.Equal(tec.classteccontrol.statuses.stable, tec.teccontrol.status)
+            Assert.True(tec.intick())
+            tec.changepeltiersetpoint(80.0F)
+            Assert.Equal(80.0F, tec.teccontrol.setpoint)
+            Threading.Thread.Sleep(1500)
+            tec.teccontrol.calcstatus()
+            Assert.Equal(tec.classteccontrol.statuses.startingup, tec.teccontrol.status)
+            Assert.False(tec.intick())
+            tec.teccontrol.setpointfromactmethod = True
+            tec.changepeltiersetpoint(80.0F)
+            Assert.Equal(config.service.maxcontroltemp, tec.teccontrol.setpoint)
+            tec.changepeltiersetpoint(-5.0F)
+            Assert.Equal(config.service.mincontroltemp, tec.teccontrol.setpoint)
+        Finally
+            tec.teccontrol.setpointfromactmethod = True
+            tec.switchpeltier(False, True)
+        End Try
+    End Sub
+
+    ' Job 4: a recorded service is read back as the last service, and the service interval is
+    ' kept in the configuration.
+    <Fact>
+    Public Sub recorded_service_and_interval_are_read_back()
+        loadall()
+        Dim ev As New classMaintenance.classServiceInspection.classEvent(New Date(2026, 3, 5, 14, 30, 0), "J O'Neil", _
+            classMaintenance.classServiceInspection.classEvent.enumengineerauthorisation.authorised, "Acme", "0123", "R-77")
+        maintenance.serviceinspection.lastservice.Copy(ev)
+        maintenance.serviceinspection.lastservice.save()
+        maintenance.serviceinspection.recommendedfrequency = classMaintenance.classServiceInspection.enumrecommendedfreqency.halfyear
+        maintenance.serviceinspection.save_recommendedfrequency()
+        maintenance.serviceinspection.recommendedfrequency = classMaintenance.classServiceInspection.enumrecommendedfreqency.none
+        maintenance.load(0, False)
+        maintenance.serviceinspection.load_recommendedfrequency()
+        With maintenance.serviceinspection
+            Assert.Equal(New Date(2026, 3, 5, 14, 30, 0), .lastservice.timedate)
+            Assert.Equal("J O'Neil", .lastservice.engineer)
+            Assert.Equal(classMaintenance.classServiceInspection.classEvent.enumengineerauthorisation.authorised, .lastservice.engineerauthorisation)
+            Assert.Equal("Acme", .lastservice.engineercompany)
+            Assert.Equal("R-77", .lastservice.reportno)
+            Assert.Equal(classMaintenance.classServiceInspection.enumrecommendedfreqency.halfyear, .recommendedfrequency)
+        End With
+    End Sub
+
+    ' The due date follows the interval from the last service; none is never due.
+    <Fact>
+    Public Sub next_service_due_follows_the_interval()
+        loadall()
+        With maintenance.serviceinspection
+            .lastservice.timedate = Now.AddMonths(-13)
+            .recommendedfrequency = classMaintenance.classServiceInspection.enumrecommendedfreqency.annually
+            Assert.True(.overdue())
+            Assert.Equal("Overdue", .daysuntilnextdue(True))
+            .recommendedfrequency = classMaintenance.classServiceInspection.enumrecommendedfreqency.month18
+            Assert.False(.overdue())
+            Assert.True(.soon(TimeSpan.FromDays(200)))
+            Assert.False(.soon(TimeSpan.FromDays(100)))
+            .recommendedfrequency = classMaintenance.classServiceInspection.enumrecommendedfreqency.none
+            Assert.False(.overdue())
+            Assert.Equal("Not scheduled", .daysuntilnextdue(True))
+            Assert.False(String.IsNullOrEmpty(.daysuntilnextdue(False)))
+        End With
+    End Sub
+
+    ' Job 4: "All" at the standby level (3) restores the users but leaves the calibration; at
+    ' level 4 the calibration goes back to the factory span.
+    <Fact>
+    Public Sub restore_all_defaults_keeps_to_the_level()
+        loadall()
+        openpol()
+        optics.calib.factory.spanconst = 1.0R
+        optics.calib.current.spanconst = 1.25R
+        users.member(2).pin = "999"
+        Using f As New MenuServiceToolsDefault
+            f.deflevel = 3
+            f.setuptext(True)
+            menus.curpos = 6
+            menus.action = classmenu.menuaction.selected
+            answering(Keys.F3, Sub() f.menuactions())
+            Assert.Equal("000", users.member(2).pin)
+            Assert.Equal(1.25R, optics.calib.current.spanconst)
+            f.deflevel = 4
+            f.setuptext(True)
+            menus.curpos = 6
+            menus.action = classmenu.menuaction.selected
+            answering(Keys.F3, Sub() f.menuactions())
+        End Using
+        Assert.Equal(1.0R, optics.calib.current.spanconst)
+        menus.clear(True)
+    End Sub
+
+    ' Job 5: a span at a stable angle gives the constant that makes the reading the aim, and the
+    ' constant is saved in sensor.sdf (still there after loading again).
+    <Fact>
+    Public Sub span_computes_and_saves_the_constant()
+        loadall()
+        File.WriteAllText(Path.Combine(stubs, "sensor-angle"), "9.9" & vbLf)
+        openpol()
+        methods.selected = 1
+        numin.value = 10.0
+        optics.executespan(10.0)
+        Dim spanconst As Double = optics.calib.current.spanconst
+        Assert.NotEqual(1.0R, spanconst)
+        optics.calcpol(True, True)
+        Assert.Equal(10.0, optics.result.reading, 2)
+        optics.calib.save()
+        optics.calib.current.spanconst = 1.0R
+        optics.calib.load()
+        Assert.Equal(spanconst, optics.calib.current.spanconst, 6)
+        File.WriteAllText(Path.Combine(stubs, "sensor-angle"), "0" & vbLf)
+        methods.selected = 0
+    End Sub
+End Class
