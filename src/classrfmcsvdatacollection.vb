@@ -83,6 +83,8 @@ Public Class classRFMCSVDataCollection
             ElseIf [interface] = 1 Then
                 'read in and convert the data to the general rfmconsole structure, byte (data) at a time...
                 Dim rfmdata(1) As Byte, res As D2XX_mod.FT_STATUS
+                ' A datagram received before a change of interface left data at its own size.
+                ReDim Preserve data(512)
                 Do While ftdi.commsDataAvailable(ftdi_rfm_handle)
                     res = ftdi.commreadbyte(ftdi_rfm_handle, rfmdata)
                     If res = D2XX_mod.FT_STATUS.FT_OK Then

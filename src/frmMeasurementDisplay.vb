@@ -2007,7 +2007,7 @@ Public Class frmMeasurementDisplay
                         End If
                         saved = True
                     End If
-                    If status And config.record.mode = 2 Or config.record.mode = 3 And Not resultsfull Then
+                    If status And (config.record.mode = 2 Or config.record.mode = 3) And Not resultsfull Then
                         result.savetodatabase()
                         saved = True
                     End If

@@ -37,6 +37,8 @@ if [ ! -e "$sensor" ] || [ "$root/stubs/sensor/sensor.vb" -nt "$sensor" ]; then
     dotnet build -nologo -v q "$root/stubs/sensor/sensor.vbproj" >&2
 fi
 export LD_PRELOAD=$lib
+# and found there by the dllmap entries from any working directory (the test host's too)
+export LD_LIBRARY_PATH=$bin${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}
 
 cd "$INSTRUMENT_STUBS"
 [ -e ftdi-adapters ] || printf '%s\n' '# USB-serial adaptors plugged in, "serial description" a line: delete or # a line to unplug it' \

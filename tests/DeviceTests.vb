@@ -32,6 +32,8 @@ Public Class DeviceTests
         users.loadfromdatabase()
         methods.initselectedmethod()
         If bm7seglargeblueonwhite(0) Is Nothing Then init7segbitmaps()
+        If bm_peltiericons(0, 0) Is Nothing Then createpeltiericons()
+        Global.PRILATEC.My.MyProject.Forms.frmMeasurementDisplay.timerBackgroundTasksOneSecond.Enabled = False
         methods.selected = 0
         methods.items(0).scale = "angular (°a)"
         methods.items(0).tc = "none"

@@ -156,12 +156,15 @@ Public Class MeasurementTests
     Private Function record(ByVal mode As Integer, ByVal printer As Integer) As String
         Dim out As String = Path.Combine(stubs, "usb-printer.out")
         If File.Exists(out) Then File.Delete(out)
+        Dim previous() As Integer = {config.record.mode, config.record.printer}
         config.record.mode = mode
         config.record.printer = printer
         config.glp.batch = 0
         config.glp.loguser = 0
         result.saved = 2
         md("saveorprintresult")
+        config.record.mode = previous(0)
+        config.record.printer = previous(1)
         Return If(File.Exists(out), File.ReadAllText(out), "")
     End Function
 
@@ -195,6 +198,21 @@ Public Class MeasurementTests
         result.loadfromdatabase(0)
         Assert.Equal(-3.21, result.reading, 2)
         Assert.Equal("'a", result.selectedscale)
+    End Sub
+
+    <Fact>
+    Public Sub record_refuses_to_save_when_the_store_is_full()
+        takereading(2.5)
+        optics.MAXSAVEDRESULTS = 1
+        Try
+            record(2, 2)
+            answering(Of frmOBDAREX_Msgpopup)(WinKeys.F1, Sub() record(2, 2))
+            Assert.Equal(1L, result.noofsavedresults(False))
+            answering(Of frmOBDAREX_Msgpopup)(WinKeys.F1, Sub() record(3, 2))
+            Assert.Equal(1L, result.noofsavedresults(False))
+        Finally
+            optics.MAXSAVEDRESULTS = 9000
+        End Try
     End Sub
 
     <Fact>
@@ -274,6 +292,7 @@ Public Class MeasurementTests
             Assert.Equal("Scale: (2) 'z", lines(4))
             Assert.Equal("iss (°z)", methods.items(0).scale)
         End Using
+        ComPort1.Close()
         pol.pause = False
     End Sub
 

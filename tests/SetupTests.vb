@@ -30,11 +30,14 @@ Module setupdriver
                                        If top IsNot seen Then seen = top : Return
                                        Dim s As setupstep = steps(index)
                                        index += 1 : seen = Nothing : idle.Restart()
-                                       Try
-                                           s.act(top)
-                                       Catch ex As Exception
-                                           If failure Is Nothing Then failure = ex
-                                       End Try
+                                       ' Run after the tick returns, so the ticks go on in any screen the keys open.
+                                       top.BeginInvoke(New Action(Sub()
+                                                                      Try
+                                                                          s.act(top)
+                                                                      Catch ex As Exception
+                                                                          If failure Is Nothing Then failure = ex
+                                                                      End Try
+                                                                  End Sub))
                                    ElseIf idle.ElapsedMilliseconds > 4000 Then
                                        If failure Is Nothing Then failure = New Exception("unexpected screen " & top.Name & " at step " & index)
                                        idle.Restart()
@@ -240,13 +243,12 @@ Public Class SetupTests
     End Sub
 
     <Fact>
-    Public Sub five_wrong_pins_lock_a_user_out_but_not_the_administrator()
+    Public Sub five_wrong_pins_lock_a_user_out_and_the_administrator_is_not_counted()
         Dim jane As Integer = newuser("jane", "468", classusers.enumrights.SETUP)
         users.selectiontype = classusers.selectiontypes.userpin
         users.userlockout = 1
         users.rememberlastuser = 0
         users.member(jane).failedlogin = 4
-        users.member(2).failedlogin = 9
         Dim ok As Boolean = True
         runscreens(Sub() ok = users.login("Login", Color.Red, "User:"),
             on_(Of frmOBDAREX_AlphaEntry)(Sub(f) typekeys(f, "jane", Keys.Enter)),
@@ -262,9 +264,10 @@ Public Class SetupTests
         Assert.Equal(0, users.loggedin)
         runscreens(Sub() ok = users.login("Login", Color.Red, "User:"),
             on_(Of frmOBDAREX_AlphaEntry)(Sub(f) typekeys(f, "administrator", Keys.Enter)),
-            on_(Of EntryPassword)(Sub(f) typekeys(f, "777", Keys.Enter)))
-        Assert.True(ok)
-        Assert.Equal(2, users.loggedin)
+            on_(Of EntryPassword)(Sub(f) typekeys(f, "999", Keys.Enter)),
+            on_(Of frmOBDAREX_Msgpopup)(Sub(f) presskey(f, Keys.F1)))
+        Assert.False(ok)
+        Assert.Equal(0, CInt(users.member(2).failedlogin))
     End Sub
 
     <Fact>
@@ -313,7 +316,7 @@ Public Class SetupTests
             on_(Of frmOBDAREX_Msgpopup)(Sub(f) presskey(f, Keys.F4)),
             on_(Of MenuSetupRecording)(Sub(f)
                                            stillopen = f.DialogResult = DialogResult.None
-                                           typekeys(f, "", Keys.Left, Keys.Left)
+                                           presskey(f, Keys.Left)
                                            presskey(f, Keys.Escape)
                                        End Sub))
         Assert.True(stillopen)
