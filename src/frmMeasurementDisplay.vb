@@ -1713,7 +1713,7 @@ Public Class frmMeasurementDisplay
     End Sub
 
     Private Sub backgroundtasksenabled(value As Boolean)
-        TimerHalfSecond.Enabled = True
+        TimerHalfSecond.Enabled = value
     End Sub
 
     Private Sub UpdateSoftkeys()

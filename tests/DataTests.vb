@@ -130,6 +130,8 @@ Public Class DataTests
     <Fact>
     Public Sub pdfs_are_copied_then_moved_to_the_usb_disk_under_year_and_month()
         fresh()
+        ' Only this test's PDF: earlier tests leave theirs.
+        If Directory.Exists(user & "/PDFs") Then Directory.Delete(user & "/PDFs", True)
         Dim month = user & "/PDFs/2026/12"
         Directory.CreateDirectory(month)
         File.WriteAllText(month & "/PA1_report.pdf", "%PDF")

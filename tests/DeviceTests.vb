@@ -306,12 +306,19 @@ Public Class DeviceTests
         loadall()
         users.member(3).tagid = "55AA55AA55"
         For Each attempt As Integer In {1, 2}
-            presenttag("55AA55AA55")
             Dim pin As String = ""
             Dim answer As passwordentryresult
-            ' Quits the entry if the tag is not taken within 3 s.
+            ' The tag is held to the reader after the entry has polled once; 3 s later it quits.
             Dim sw As Stopwatch = Stopwatch.StartNew()
-            whileopen(Of EntryPassword)(Sub(f) If sw.ElapsedMilliseconds > 3000 Then f.DialogResult = DialogResult.Cancel,
+            Dim presented As Boolean = False
+            whileopen(Of EntryPassword)(Sub(f)
+                                            If Not presented AndAlso sw.ElapsedMilliseconds > 700 Then
+                                                presenttag("55AA55AA55")
+                                                presented = True
+                                            ElseIf sw.ElapsedMilliseconds > 3700 Then
+                                                f.DialogResult = DialogResult.Cancel
+                                            End If
+                                        End Sub,
                                         Sub() answer = passwordEntry(pin, "Record result", "Enter PIN:", 3, Drawing.Color.Empty))
             Assert.Equal(passwordentryresult.enter, answer)
             Assert.Equal(users.member(3).pin, pin)

@@ -86,6 +86,7 @@ Public Class MeasurementTests
         methods.items(0).multi = 1
         methods.items(0).tubelength = 200
         pol.absod = 0.1
+        pol.od = 0
         pol.cvled = calib.current.vledsp
         pol.temps(0) = 20
         optics.phaseavgzerooff = 0
@@ -98,6 +99,8 @@ Public Class MeasurementTests
     Public Sub start_power_up_loading_reads_everything_and_closes_itself()
         testsupport.freshdatabases()
         Directory.SetCurrentDirectory(bin)
+        ' The display's own timer, left running by an earlier test, must not draw an empty method list.
+        Global.PRILATEC.My.MyProject.Forms.frmMeasurementDisplay.TimerHalfSecond.Enabled = False
         methods.items.Clear()
         Dim shown As DialogResult
         answering(Of frmOBDAREX_Msgpopup)(WinKeys.F1, Sub() shown = Global.PRILATEC.My.MyProject.Forms.frmPowerUpLoading.ShowDialog())
