@@ -129,7 +129,9 @@ Public Class ServiceTests
         config.temp.mode = 1
         Assert.True(tec.teccontrol.setup())
         tec.teccontrol.setpointfromactmethod = False
-        tec.changepeltiersetpoint(22.0F)
+        ' The stage's own temperature (earlier tests may have left the board warm) is reached at once.
+        Dim here As Single = CSng(Math.Round(tec.teccontrol.tempdegc(4), 1))
+        tec.changepeltiersetpoint(here)
         tec.teccontrol.start()
         Try
             Dim watch As Stopwatch = Stopwatch.StartNew
@@ -139,8 +141,8 @@ Public Class ServiceTests
             Loop Until tec.teccontrol.status = tec.classteccontrol.statuses.stable Or watch.ElapsedMilliseconds > 8000
             Assert.Equal(tec.classteccontrol.statuses.stable, tec.teccontrol.status)
             Assert.True(tec.intick())
-            tec.changepeltiersetpoint(80.0F)
-            Assert.Equal(80.0F, tec.teccontrol.setpoint)
+            tec.changepeltiersetpoint(here + 20.0F)
+            Assert.Equal(here + 20.0F, tec.teccontrol.setpoint)
             Threading.Thread.Sleep(1500)
             tec.teccontrol.calcstatus()
             Assert.Equal(tec.classteccontrol.statuses.startingup, tec.teccontrol.status)
