@@ -17,23 +17,7 @@ Public Class DeviceTests
     Private Shared ReadOnly adaptersfile As String = Path.Combine(stubs, "ftdi-adapters")
 
     Private Shared Sub loadall()
-        testsupport.freshdatabases()
-        ' The ports COM2 and COM4 are made in the program folder, the test bin.
-        Directory.SetCurrentDirectory(bin)
-        config.service.load(False, True)
-        lang.loadavailable(False)
-        lang.loadlanguage("ENGLISH")
-        instrument.load()
-        optics.calib.load()
-        methods.loadfromdatabase()
-        scales.loadfromdatabase()
-        tcs.loadfromdatabase()
-        config.loadfromdatabase()
-        users.loadfromdatabase()
-        methods.initselectedmethod()
-        If bm7seglargeblueonwhite(0) Is Nothing Then init7segbitmaps()
-        If bm_peltiericons(0, 0) Is Nothing Then createpeltiericons()
-        Global.PRILATEC.My.MyProject.Forms.frmMeasurementDisplay.timerBackgroundTasksOneSecond.Enabled = False
+        testsupport.loadall()
         methods.selected = 0
         methods.items(0).scale = "angular (°a)"
         methods.items(0).tc = "none"

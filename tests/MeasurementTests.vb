@@ -13,34 +13,6 @@ Public Class MeasurementTests
     Private Shared ReadOnly stubs As String = Environment.GetEnvironmentVariable("INSTRUMENT_STUBS")
     Private Shared ReadOnly bin As String = AppDomain.CurrentDomain.BaseDirectory
 
-    ' What power-up loading reads, from fresh databases, without its screen.
-    Private Shared Sub loadall()
-        testsupport.freshdatabases()
-        Directory.SetCurrentDirectory(bin)
-        config.service.load(False, True)
-        lang.loadavailable(False)
-        lang.loadlanguage("ENGLISH")
-        instrument.load()
-        optics.calib.load()
-        methods.loadfromdatabase()
-        scales.loadfromdatabase()
-        tcs.loadfromdatabase()
-        config.loadfromdatabase()
-        users.loadfromdatabase()
-        methods.initselectedmethod()
-        colourandconnect.createpeltiericons()
-        If bm7seglargeblueonwhite(0) Is Nothing Then init7segbitmaps()
-    End Sub
-
-    Private Shared Sub openpol()
-        Directory.SetCurrentDirectory(bin)
-        If Not ComPol.IsOpen Then
-            ComPol.NewLine = vbCrLf
-            ComPol.ReadTimeout = 2000
-            ComPol.Open()
-        End If
-    End Sub
-
     Private Shared Sub angle(ByVal text As String)
         File.WriteAllText(Path.Combine(stubs, "sensor-angle"), text & vbLf)
     End Sub
@@ -52,31 +24,6 @@ Public Class MeasurementTests
         f.timerBackgroundTasksOneSecond.Enabled = False
         Return f.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(f, args)
     End Function
-
-    ' While body runs, answers every dialog of type T that shows with the soft key k.
-    Private Shared Sub answering(Of T As Form)(ByVal k As WinKeys, ByVal body As Action)
-        Dim timer As New Timer With {.Interval = 200}
-        AddHandler timer.Tick, Sub()
-                                   For Each f As T In Application.OpenForms.OfType(Of T)().ToList()
-                                       If f.Visible Then
-                                           sendkey(f, &H100, k)
-                                           sendkey(f, &H101, k)
-                                       End If
-                                   Next
-                               End Sub
-        timer.Start()
-        Try
-            body()
-        Finally
-            timer.Dispose()
-        End Try
-    End Sub
-
-    Private Shared Sub sendkey(ByVal f As Control, ByVal msg As Integer, ByVal wparam As Integer)
-        Dim target As Control = If(TypeOf f Is Form AndAlso CType(f, Form).ActiveControl IsNot Nothing, CType(f, Form).ActiveControl, f)
-        Dim args() As Object = {Message.Create(target.Handle, msg, New IntPtr(wparam), IntPtr.Zero)}
-        GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, args)
-    End Sub
 
     ' A reading of method 0 on scale name from the zeroed phase degrees (20 °C, no TC, 200 mm).
     Private Shared Function readingof(ByVal name As String, ByVal degrees As Double) As Double

@@ -11,59 +11,6 @@ Public Class ServiceTests
     Private Shared ReadOnly stubs As String = Environment.GetEnvironmentVariable("INSTRUMENT_STUBS")
     Private Shared ReadOnly bin As String = AppDomain.CurrentDomain.BaseDirectory
 
-    ' What power-up loading reads, from fresh databases, without its screen.
-    Private Shared Sub loadall()
-        testsupport.freshdatabases()
-        Directory.SetCurrentDirectory(bin)
-        config.service.load(False, True)
-        lang.loadavailable(False)
-        lang.loadlanguage("ENGLISH")
-        instrument.load()
-        tec.tempconsts.load()
-        maintenance.load(0, False)
-        maintenance.serviceinspection.load_recommendedfrequency()
-        optics.calib.load()
-        methods.loadfromdatabase()
-        scales.loadfromdatabase()
-        tcs.loadfromdatabase()
-        config.loadfromdatabase()
-        users.loadfromdatabase()
-        methods.initselectedmethod()
-    End Sub
-
-    Private Shared Sub openpol()
-        If Not ComPol.IsOpen Then
-            ComPol.NewLine = vbCrLf
-            ComPol.ReadTimeout = 2000
-            ComPol.Open()
-        End If
-    End Sub
-
-    ' While body runs, answers every message popup that shows with soft key k.
-    Private Shared Sub answering(ByVal k As Keys, ByVal body As Action)
-        Dim timer As New Timer With {.Interval = 200}
-        AddHandler timer.Tick, Sub()
-                                   For Each f As frmOBDAREX_Msgpopup In Application.OpenForms.OfType(Of frmOBDAREX_Msgpopup)().ToList()
-                                       If f.Visible Then
-                                           sendkey(f, &H100, k)
-                                           sendkey(f, &H101, k)
-                                       End If
-                                   Next
-                               End Sub
-        timer.Start()
-        Try
-            body()
-        Finally
-            timer.Dispose()
-        End Try
-    End Sub
-
-    Private Shared Sub sendkey(ByVal f As Form, ByVal msg As Integer, ByVal wparam As Integer)
-        Dim target As Control = If(f.ActiveControl, f)
-        Dim args() As Object = {Message.Create(target.Handle, msg, New IntPtr(wparam), IntPtr.Zero)}
-        GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, args)
-    End Sub
-
     ' Job 1: the pre-calibration preset sets and saves what checkpresetsetup looks for (and starts
     ' telnet through the OS command); a later change of the admin PIN makes the preset unknown.
     <Fact>
@@ -216,14 +163,14 @@ Public Class ServiceTests
             f.setuptext(True)
             menus.curpos = 6
             menus.action = classmenu.menuaction.selected
-            answering(Keys.F3, Sub() f.menuactions())
+            answering(Of frmOBDAREX_Msgpopup)(Keys.F3, Sub() f.menuactions())
             Assert.Equal("000", users.member(2).pin)
             Assert.Equal(1.25R, optics.calib.current.spanconst)
             f.deflevel = 4
             f.setuptext(True)
             menus.curpos = 6
             menus.action = classmenu.menuaction.selected
-            answering(Keys.F3, Sub() f.menuactions())
+            answering(Of frmOBDAREX_Msgpopup)(Keys.F3, Sub() f.menuactions())
         End Using
         Assert.Equal(1.0R, optics.calib.current.spanconst)
         menus.clear(True)
