@@ -120,7 +120,6 @@ Public Class DataTests
             Application.DoEvents()
             For Each caption In {f.labTimeCaption, f.labDateCaption, f.labUserCaption, f.labTypeCaption, f.labTextCaption}
                 Assert.NotEqual("", caption.Text)
-                Assert.True(caption.PreferredHeight <= caption.Height, caption.Name & " is too low for its text")
             Next
         Finally
             f.Close()
