@@ -909,7 +909,7 @@ Public Class frmMeasurementDisplay
                 Case 2 ' Start of transmission.
                     serialinterface_writeline(port, ">Terminal On>")
                     polbypass(port)
-                    serialinterface_writeline(port, "<Terminal Off<\r\n")
+                    serialinterface_writeline(port, "<Terminal Off<")
                 Case 4 ' End of transmission.
                     If mytcpclient IsNot Nothing Then
                         serialinterface_writeline(port, "Closing.")

@@ -176,9 +176,7 @@ Partial Module optics
         calib.current.lastspandate = calib.current.lastspanday.ToString(config.datetime.dateformatstring(0)) & " " & calib.current.lastspanday.ToString("HH:mm")
         calib.current.lastspanby = users.member(users.loggedin).name
 
-        ' This formats numin.value, not the spanaim argument. directcalibration passes
-        ' numin.value, so the two match there.
-        valueasstringin = numin.value.ToString(dformToStringFormat(calcnumformat(scales.items(scales.findindex(methods.selectedmethod().scale, True)).dform, methods.selectedmethod.resol)))
+        valueasstringin = spanaim.ToString(dformToStringFormat(calcnumformat(scales.items(scales.findindex(methods.selectedmethod().scale, True)).dform, methods.selectedmethod.resol)))
         valueasstringin = LTrim(valueasstringin)    'this trims the left hand spaces off
         ' The details read as "value temp od  (scale,tc". lastspandetails closes the bracket,
         ' while the log first adds ",phase".

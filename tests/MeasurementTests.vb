@@ -234,13 +234,23 @@ Public Class MeasurementTests
                            md("serialinterface", ComPort1)
                        End Sub
             send(vbCr & "R" & ChrW(18) & "1" & "S2")
-            Dim lines() As String = hostread(host).Replace(vbCr, "").Split(ChrW(10))
+            ' A span's details name the aim sent, not a value left from an earlier numeric entry.
+            angle("10")
+            numin.value = 11.5
+            send(ChrW(27) & "CS10.5" & vbCr)
+            send(ChrW(2) & ChrW(2))
+            Dim received As String = hostread(host)
+            Dim lines() As String = received.Replace(vbCr, "").Split(ChrW(10))
             Assert.Equal("- 19.84 Ok 'a nc 0.0od 20.0'C", lines(0))
             Assert.Matches("^\d\d:\d\d:\d\d,\d\d/\d\d/\d\d,-19\.84,Ok,'a,nc,0\.0,20\.0$", lines(1))
             Assert.Equal(" " & software.appcode & " " & instrument.model & " No." & instrument.serialno.Substring(2), lines(2))
             Assert.Equal("Scale(1..9)=?", lines(3))
             Assert.Equal("Scale: (2) 'z", lines(4))
             Assert.Equal("iss (°z)", methods.items(0).scale)
+            Assert.StartsWith("10.5", calib.current.lastspandetails)
+            ' The terminal bypass ends with its marker and one line end.
+            Dim eol As String = ComPort1.NewLine
+            Assert.EndsWith(eol & ">Terminal On>" & eol & "<Terminal Off<" & eol, received)
         End Using
         ComPort1.Close()
         pol.pause = False
