@@ -173,7 +173,7 @@ Public Class classconfig
         Public printeripaddress As IPAddress = IPAddress.Any
         Public limsformat As Byte = 0 '0 off, 1 CSV, 2 XML
         Public limsdest As Byte = 0 '0 USB serial, 1 network, 2 USB disk
-        Public syslogfilter As Integer = 255
+        Public syslogfilter As Integer = 207
         Public syslogorder As sortorder = sortorder.oldestfirst
         Public multiinterval As Integer = 60 'seconds
         Public multiduration As Integer = 0 'minutes, 0 unlimited

@@ -106,6 +106,30 @@ Public Class DataTests
     End Sub
 
     <Fact>
+    Public Sub system_log_options_on_a_new_instrument_keep_its_filter_and_the_selected_event()
+        fresh()
+        syslog.add(classsyslog.types.config, "Record settings changed.")
+        syslog.add(classsyslog.types.info, "Saved results cleared.")
+        Dim filter As Integer = config.record.syslogfilter
+        Dim f As New MenuDataSyslog
+        Try
+            f.Show()
+            Application.DoEvents()
+            testsupport.sendkey(f, &H100, Keys.F3)
+            testsupport.sendkey(f, &H101, Keys.F3)
+            testsupport.answering(Of MenuDataSyslogOptions)(Keys.F1, Sub()
+                                                                         testsupport.sendkey(f, &H100, Keys.F4)
+                                                                         testsupport.sendkey(f, &H101, Keys.F4)
+                                                                     End Sub)
+            Assert.True(f.listviewEvents.Items(1).Selected)
+            config.loadfromdatabase()
+            Assert.Equal(filter, config.record.syslogfilter)
+        Finally
+            f.Close()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub system_log_filter_packs_types_into_where_text_and_a_log_event_shows_all_captions()
         fresh()
         Assert.Equal("type=1 OR type=3", syslog.wheretext(5))

@@ -21,7 +21,7 @@ INSERT INTO config (lookup, value) VALUES ('record_printerwordlen', '1');
 INSERT INTO config (lookup, value) VALUES ('record_printeripaddress', '0.0.0.0');
 INSERT INTO config (lookup, value) VALUES ('record_limsformat', '0');
 INSERT INTO config (lookup, value) VALUES ('record_limsdest', '0');
-INSERT INTO config (lookup, value) VALUES ('record_syslogfilter', '255');
+INSERT INTO config (lookup, value) VALUES ('record_syslogfilter', '207');
 INSERT INTO config (lookup, value) VALUES ('record_syslogorder', '0');
 INSERT INTO config (lookup, value) VALUES ('record_multiinterval', '60');
 INSERT INTO config (lookup, value) VALUES ('record_multiduration', '0');
