@@ -70,8 +70,8 @@ Public Class frmOBDAREX_NumericalEntry
 #Region " Entry "
     ''' <summary>
     ''' Returns text with key c added when the states and dform allow it, else text unchanged.
-    ''' "-" goes first, or straight after E; "." once, before E, only with decimals in dform;
-    ''' decimals typed are limited to dform's. Text is capped at 24 characters.
+    ''' "-" goes first, or straight after E; "." once, before E; decimals typed are limited to
+    ''' dform's, if it has any. Text is capped at 24 characters.
     ''' </summary>
     Public Function addchar(ByVal text As String, ByVal c As Char, ByVal dform As Integer) As String
         Dim epos As Integer = text.IndexOf("E")
@@ -80,13 +80,13 @@ Public Class frmOBDAREX_NumericalEntry
         Select Case c
             Case "0"c To "9"c
                 Dim ppos As Integer = text.IndexOf(".")
-                If ppos >= 0 And epos < 0 And text.Length - ppos > decimals Then Return text
+                If ppos >= 0 And epos < 0 And decimals > 0 And text.Length - ppos > decimals Then Return text
                 Return text & c
             Case "-"c
                 If text = "" And allowed(classnumin.states.negative) Then Return "-"
                 If epos >= 0 And epos = text.Length - 1 And allowed(classnumin.states.negativeexp) Then Return text & "-"
             Case "."c, ","c
-                If allowed(classnumin.states.decimalpoint) And decimals > 0 And text.IndexOf(".") < 0 And epos < 0 Then Return text & "."
+                If allowed(classnumin.states.decimalpoint) And text.IndexOf(".") < 0 And epos < 0 Then Return text & "."
             Case "E"c, "e"c
                 If allowed(classnumin.states.exponent) And epos < 0 And text.IndexOfAny("0123456789".ToCharArray) >= 0 Then Return text & "E"
         End Select

@@ -126,6 +126,14 @@ Public Class DialogTests
                 press(f, Keys.Enter)
             End Sub)
         Assert.Equal(12.34, value)
+        ' dform threedigitsonly shows no decimals, but the states decide what is typed: the LED
+        ' aim's negative..negativeexp take the point, off..off refuse it.
+        drive(Of frmOBDAREX_NumericalEntry)(Sub() numin.showdialog("T", "C", value, classnumin.displaystyles.threedigitsonly, "", classnumin.states.negative, classnumin.states.negativeexp),
+            Sub(f) strokes(f, "0.6", Keys.Enter))
+        Assert.Equal(0.6, value)
+        drive(Of frmOBDAREX_NumericalEntry)(Sub() numin.showdialog("T", "C", value, classnumin.displaystyles.threedigitsonly, "", classnumin.states.off, classnumin.states.off),
+            Sub(f) strokes(f, "0.6", Keys.Enter))
+        Assert.Equal(6.0, value)
         ' Out of range: the form comes back holding the limit, with the range in its note.
         Dim note As String = ""
         value = 5
