@@ -11,6 +11,8 @@ Public Class BSProgressBar
 
     Public Sub New()
         Me.SetStyle(ControlStyles.UserPaint Or ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.ResizeRedraw, True)
+        ' It only displays: not selectable, so the arrow keys reach the form's KeyDown.
+        Me.SetStyle(ControlStyles.Selectable, False)
     End Sub
 
     Public Property value() As Single

@@ -46,8 +46,10 @@ Public Class MeasurementTests
     Public Sub start_power_up_loading_reads_everything_and_closes_itself()
         testsupport.freshdatabases()
         Directory.SetCurrentDirectory(bin)
-        ' The display's own timer, left running by an earlier test, must not draw an empty method list.
+        ' The display's own timers, left running by an earlier test or started with it here, must not
+        ' draw an empty method list or Peltier icons not made yet.
         Global.PRILATEC.My.MyProject.Forms.frmMeasurementDisplay.TimerHalfSecond.Enabled = False
+        Global.PRILATEC.My.MyProject.Forms.frmMeasurementDisplay.timerBackgroundTasksOneSecond.Enabled = False
         methods.items.Clear()
         Dim shown As DialogResult
         answering(Of frmOBDAREX_Msgpopup)(WinKeys.F1, Sub() shown = Global.PRILATEC.My.MyProject.Forms.frmPowerUpLoading.ShowDialog())
@@ -57,6 +59,24 @@ Public Class MeasurementTests
         Assert.True(scales.findindex("iss (°z)", True) >= 0)
         Assert.Equal("administrator", users.member(2).name)
         Assert.NotEqual("", lang.names(6))
+    End Sub
+
+    <Fact>
+    Public Sub left_held_at_power_up_opens_the_backup_restore_list()
+        testsupport.freshdatabases()
+        Directory.SetCurrentDirectory(bin)
+        Global.PRILATEC.My.MyProject.Forms.frmMeasurementDisplay.TimerHalfSecond.Enabled = False
+        Global.PRILATEC.My.MyProject.Forms.frmMeasurementDisplay.timerBackgroundTasksOneSecond.Enabled = False
+        alist.title = ""
+        Dim f As New frmPowerUpLoading
+        ' Left goes down as the message loop hands a key on: the focused control may spend it first.
+        AddHandler f.Shown, Sub()
+                                Dim target As Control = If(f.ActiveControl, CType(f, Control))
+                                Dim m As Message = Message.Create(target.Handle, &H100, New IntPtr(CInt(WinKeys.Left)), IntPtr.Zero)
+                                If Not target.PreProcessMessage(m) Then testsupport.sendkey(f, &H100, WinKeys.Left)
+                            End Sub
+        answering(Of frmOBDAREX_ListDialog)(WinKeys.F1, Sub() answering(Of frmOBDAREX_Msgpopup)(WinKeys.F1, Sub() f.ShowDialog()))
+        Assert.Equal("Backup / Restore Settings", alist.title)
     End Sub
 
     <Fact>
