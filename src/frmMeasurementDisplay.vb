@@ -2014,7 +2014,13 @@ Public Class frmMeasurementDisplay
                     If saved Then statsreadings.recordreading(pol.phaseavg)
                     If config.record.mode = 4 Then My.Forms.frmPrintStatistics.ShowDialog()
                     If status Then result.saved = 3
-                    If config.record.mode = 5 Then My.Forms.frmMultiResults.ShowDialog()
+                    If config.record.mode = 5 Then
+                        ' The run records the readings the sensor thread takes, so it runs while the
+                        ' form is shown and is paused again after, as formLeaving left it.
+                        pol.pause = False
+                        My.Forms.frmMultiResults.ShowDialog()
+                        pol.pause = True
+                    End If
                     If status And config.record.mode <> 5 And config.record.mode <> 4 Then
                         If config.record.limsformat > 0 Then
                             outputlimsresult("")

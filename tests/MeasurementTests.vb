@@ -181,13 +181,35 @@ Public Class MeasurementTests
         statresults.count = 0
         answering(Of frmPrintStatistics)(WinKeys.F1, Sub() record(4, 2))
         Assert.Equal(1, statresults.count)
-        Dim seen As Boolean
-        answering(Of frmMultiResults)(WinKeys.F1, Sub()
-                                                   seen = False
-                                                   AddHandler Global.PRILATEC.My.MyProject.Forms.frmMultiResults.Shown, Sub() seen = True
-                                                   record(5, 2)
-                                               End Sub)
+        ' A multiple record run takes each reading from the sensor thread, which soft key B's
+        ' formLeaving pauses; the angle moves to 2° after the first reading.
+        config.record.multiinterval = 1
+        autozero = AUTOZERODONE
+        angle("1")
+        pol.start()
+        pol.pause = True
+        Dim seen As Boolean, until As Date = Now.AddSeconds(20)
+        Dim timer As New Timer With {.Interval = 200}
+        AddHandler timer.Tick, Sub()
+                                   Dim f As Form = Global.PRILATEC.My.MyProject.Forms.frmMultiResults
+                                   If Not f.Visible Then Return
+                                   seen = True
+                                   angle("2")
+                                   Dim out As String = Path.Combine(stubs, "usb-printer.out")
+                                   If File.Exists(out) AndAlso File.ReadAllText(out).Contains(" 2.00" & vbCrLf) Or Now > until Then
+                                       sendkey(f, &H100, WinKeys.F1) : sendkey(f, &H101, WinKeys.F1)
+                                   End If
+                               End Sub
+        timer.Start()
+        Dim printed As String = record(5, 2)
+        timer.Dispose()
+        pol.finish = True : pol.pause = False
+        Do While pol.trdPolarimeter IsNot Nothing
+            Application.DoEvents()
+        Loop
+        pol.finish = False : autozero = AUTOZERODETECT : angle("0")
         Assert.True(seen)
+        Assert.Matches("Reading: \('a\) \w+ +2\.00\r", printed)
     End Sub
 
     <Fact>
