@@ -2,7 +2,8 @@
 ''' Edits the global methodtoedit (a copy made by the caller, which compares it with `different`
 ''' and saves it). titletype 0 edits the mode (methods off), 1 a method. allowadvanced adds the
 ''' stability, limits, secondary scale and equation items; allowdelete adds Delete, which sets
-''' deletemethod and closes. headercolour (when set) colours the header while the form is open.
+''' deletemethod and closes with methodtoedit back as it came in (the stored method, by whose name
+''' the caller deletes). headercolour (when set) colours the header while the form is open.
 ''' </summary>
 Public Class MenuSetupMethodItem
     Private headerbitmap As New Bitmap(480, headerheight)
@@ -14,6 +15,7 @@ Public Class MenuSetupMethodItem
     Public headercolour As Color = Color.Empty
     Public deletemethod As Boolean
     Private previousheadercolour As Color
+    Private stored As New classmethods.classmethod
     ' What each shown item edits, by position (the list depends on the method's scale).
     Private Enum itemkinds
         name
@@ -38,6 +40,7 @@ Public Class MenuSetupMethodItem
         g.Dispose()
         BackColor = backgroundcolour
         previousheadercolour = globalheadercolour
+        methodtoedit.copycontents(stored)
         If headercolour <> Color.Empty Then globalheadercolour = headercolour
         setuptext(True)
         timerUpdateHeader_Tick(sender, e)
@@ -297,6 +300,7 @@ Public Class MenuSetupMethodItem
                     Case itemkinds.delete
                         If msgpopup.showdialog(lang.dialogs(9), lang.dialogs(582) & lang.dialogs(3), lang.keyrefsmuli(1, 0, 18, 19), 4, False, False, False, False, False) = 4 Then
                             deletemethod = True
+                            stored.copycontents(methodtoedit)
                             menus.action = classmenu.menuaction.quit
                         End If
                 End Select

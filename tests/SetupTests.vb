@@ -167,6 +167,34 @@ Public Class SetupTests
     End Sub
 
     <Fact>
+    Public Sub a_method_renamed_then_deleted_in_the_editor_is_deleted_by_its_stored_name()
+        Dim m As New classmethods.classmethod
+        methods.copycontents(methods.items(0), m)
+        m.name = "dextrose"
+        methods.add(m)
+        methods.usemethods = 1
+        scales.loadfromdatabase()
+        tcs.loadfromdatabase()
+        Dim renamed As String = ""
+        runscreens(Sub() Global.PRILATEC.My.MyProject.Forms.MenuSetup.listMethods(),
+            on_(Of frmOBDAREX_ListDialog)(Sub(f) typekeys(f, "5")),
+            on_(Of MenuSetupMethodItem)(Sub(f) presskey(f, Keys.Enter)),
+            on_(Of frmOBDAREX_AlphaEntry)(Sub(f) typekeys(f, "dex", Keys.Enter)),
+            on_(Of MenuSetupMethodItem)(Sub(f)
+                                            renamed = methodtoedit.name
+                                            typekeys(f, "", Keys.Up, Keys.Enter) ' Delete
+                                        End Sub),
+            on_(Of frmOBDAREX_Msgpopup)(Sub(f) presskey(f, Keys.F3)),
+            on_(Of frmOBDAREX_ListDialog)(Sub(f) presskey(f, Keys.Escape)))
+        Assert.Equal("dex", renamed)
+        Assert.Equal(2, methods.items.Count)
+        methods.loadfromdatabase()
+        Assert.Equal(2, methods.items.Count)
+        Assert.True(syslog.load(syslog.count() - 1))
+        Assert.StartsWith("Method dextrose deleted.", syslog.text)
+    End Sub
+
+    <Fact>
     Public Sub method_settings_turn_methods_off_back_to_the_mode_of_method_zero()
         methods.usemethods = 1 : methods.selected = 1 : methods.hidenom = 0
         Dim greyed As Boolean
