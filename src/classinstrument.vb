@@ -34,6 +34,12 @@ Public Class classinstrument
                 application.outputrev = Chr(Asc("A") + .Version.Minor) & "." & .Version.Revision.ToString
             End With
             platform.outputcodever = Environment.OSVersion.Version.ToString
+            ' The hardware layer reports its own, the OS build's and the keypad's versions (0 = it
+            ' answered); the release is the revision. "-" stays where it does not answer.
+            Dim major, minor, release As Integer
+            If Version(major, minor, release) = 0 Then hardware.outputcodever = major & "." & minor : hardware.outputrev = release.ToString
+            If OSBuild(major, minor, release) = 0 Then platform.outputcodever = major & "." & minor : platform.outputrev = release.ToString
+            If KeyBuild(major, minor, release) = 0 Then keypad.outputcodever = major & "." & minor & "." & release
         End Sub
     End Class
 

@@ -321,6 +321,7 @@ Module tec
         tecdatablockrx.presserdown = (rx(37) And 1) <> 0
         TECtemperr = rx(38)
         PsuVer = rx(39).ToString() & "." & rx(40).ToString()
+        instrument.softwareinfo.tecboard.outputcodever = rx(39).ToString() : instrument.softwareinfo.tecboard.outputrev = rx(40).ToString()
         peltierfanrawspeed = BitConverter.ToUInt16(rx, 42)
         If peltierfanrawspeed > peltierfanmaxspeed Then peltierfanmaxspeed = peltierfanrawspeed
         Return True

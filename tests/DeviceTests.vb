@@ -9,7 +9,8 @@ Imports WinKeys = System.Windows.Forms.Keys
 
 ' The jobs that go through the device stand-ins: the serial (FTDI adaptor) printer and its roles,
 ' the remote commands on an adaptor, on the USB port COM4 and over TCP, RFID log-in and pairing,
-' the refractometer (RFM) link and the clock. The USB printer and COM2 are in MeasurementTests.
+' the refractometer (RFM) link, the clock and the versions the devices report. The USB printer
+' and COM2 are in MeasurementTests.
 
 Public Class DeviceTests
     Private Shared ReadOnly stubs As String = Environment.GetEnvironmentVariable("INSTRUMENT_STUBS")
@@ -402,5 +403,15 @@ Public Class DeviceTests
                                                             End Sub)
                                              End Sub, Sub() f.ShowDialog())
         Assert.Equal("2027-06-20 09:15:00 local" & vbLf, File.ReadAllText(clock))
+    End Sub
+
+    ' Help, Software: the versions the hardware layer, the OS build, the keypad and the TEC board report.
+    <Fact>
+    Public Sub software_information_holds_the_versions_the_devices_report()
+        loadall()
+        tec.collecttempdata(0)
+        Assert.Equal("1.4 Rev. 2, 6.0 Rev. 3", instrument.software(False, True, True))
+        Assert.Equal("2.1.0", instrument.softwareinfo.keypad.outputcodever)
+        Assert.Equal("1 Rev. 2", instrument.softwareinfo.tecboard.outputcodever & " Rev. " & instrument.softwareinfo.tecboard.outputrev)
     End Sub
 End Class

@@ -1,5 +1,5 @@
 /* Stand-in for the instrument's native DLLs: the board's hardware layer
-   \SDMemory\PRILATEC\RFM340-DLL.DLL (RFID reader, power LED, backlight, USB printer), CoreDll.dll,
+   \SDMemory\PRILATEC\RFM340-DLL.DLL (versions, RFID reader, power LED, backlight, USB printer), CoreDll.dll,
    Ntlmssp.dll and the FTDI D2XX driver (ftd2xx.dll). Loaded with LD_PRELOAD it also lets Mono's
    SerialPort open pseudo-terminals, which have no modem lines and no parity.
    Its files live in $INSTRUMENT_STUBS (default /SDMemory/PRILATEC/stubs):
@@ -45,6 +45,20 @@ static long filesize(const char *name)
 
 /* board's hardware layer */
 int Hardware_Open(void) { return 0; }
+
+/* versions of the hardware layer, the OS build and the keypad: major, minor, release; 0 = done */
+static int version(int *major, int *minor, int *release, int a, int b, int c)
+{
+    *major = a;
+    *minor = b;
+    *release = c;
+    return 0;
+}
+
+int Version(int *major, int *minor, int *release) { return version(major, minor, release, 1, 4, 2); }
+int OSBuild(int *major, int *minor, int *release) { return version(major, minor, release, 6, 0, 3); }
+int KeyBuild(int *major, int *minor, int *release) { return version(major, minor, release, 2, 1, 0); }
+
 int RFID_Open(void) { return 0; }
 
 static struct timespec tagread;
