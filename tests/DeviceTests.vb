@@ -212,6 +212,42 @@ Public Class DeviceTests
         End Try
     End Sub
 
+    ' ESC ^S on the host adaptor, with the host answering "1" to each record (32 lines after the
+    ' count line) as it arrives: every saved result is delivered.
+    <Fact>
+    Public Sub saved_results_download_on_the_host_adaptor_record_by_record()
+        loadall()
+        Try
+            instrument.ftdicomserialno = "FT000003"
+            plug("FT000003 USB-RS232 Cable")
+            setSerialPorts()
+            For Each reading As Single In {1.5F, 2.5F, 3.5F}
+                result.reading = reading
+                result.savetodatabase()
+            Next
+            File.WriteAllText(Path.Combine(stubs, "ftdi-FT000003.in"), ChrW(27) & ChrW(19))
+            Dim host As New Threading.Thread(Sub()
+                                                 Dim answered As Integer = 0
+                                                 Dim sw As Stopwatch = Stopwatch.StartNew()
+                                                 Do While answered < 3 AndAlso sw.ElapsedMilliseconds < 10000
+                                                     If (stubfile("ftdi-FT000003.out").Split({vbCrLf}, StringSplitOptions.None).Length - 2) \ 32 > answered Then
+                                                         File.AppendAllText(Path.Combine(stubs, "ftdi-FT000003.in"), "1")
+                                                         answered += 1
+                                                     End If
+                                                     Threading.Thread.Sleep(20)
+                                                 Loop
+                                             End Sub) With {.IsBackground = True}
+            host.Start()
+            remote("USB Serial")
+            Dim lines() As String = stubfile("ftdi-FT000003.out").Split({vbCrLf}, StringSplitOptions.None)
+            Assert.Equal("3", lines(0))
+            Assert.Equal(1 + 3 * 32 + 1, lines.Length)
+            Assert.Equal({1.5F.ToString("E6"), 2.5F.ToString("E6"), 3.5F.ToString("E6")}, {lines(1), lines(33), lines(65)})
+        Finally
+            unplugall()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub remote_commands_are_answered_on_the_usb_port_com4()
         loadall()

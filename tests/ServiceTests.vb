@@ -67,6 +67,34 @@ Public Class ServiceTests
         tec.tempconsts.save()
     End Sub
 
+    ' Job 2: the sensor's own probe (Pol Sample): Const and Calib (aim 21 °C at 20 °C) go to the
+    ' sensor, which then reads the aim, and the constant is kept in the sensor's memory.
+    <Fact>
+    Public Sub pol_sample_constant_and_calibration_are_kept_by_the_sensor()
+        loadall()
+        openpol()
+        pol.getinfo()
+        instrument.usepeltier = 0
+        Dim nv As String = Path.Combine(stubs, "sensor-nv")
+        Using f As New MenuServiceCalibrationProbes
+            Dim click = Sub(name As String) f.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {Nothing, EventArgs.Empty})
+            Try
+                f.Show()
+                answering(Of frmOBDAREX_Msgpopup)(Keys.F1, Sub() drive(Of frmOBDAREX_NumericalEntry)(Sub() click("picboxSoftB_Click"), Sub(n) strokes(n, "20100", Keys.Enter)))
+                Assert.Equal(20100, polgetprobeconst())
+                Assert.Contains("probeconst=20100", File.ReadAllLines(nv))
+                answering(Of frmOBDAREX_Msgpopup)(Keys.F1, Sub() drive(Of frmOBDAREX_NumericalEntry)(Sub() click("picboxSoftC_Click"), Sub(n) strokes(n, "21", Keys.Enter)))
+                pol.collect()
+                Assert.Equal(21.0, pol.temps(0), 2)
+                Assert.Contains("probeconst=" & polgetprobeconst(), File.ReadAllLines(nv))
+            Finally
+                polsetprobeconst(20000)
+                pol.savenv()
+                instrument.usepeltier = 1
+            End Try
+        End Using
+    End Sub
+
     ' Job 3: the Peltier control, through the board stand-in, reaches stable at the stage's own
     ' temperature; a new setpoint starts it up again, and a method's setpoint is held within the
     ' service control limits while a test's is not.

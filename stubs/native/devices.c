@@ -115,7 +115,8 @@ int NTLMDeleteUser(const char *user) { return 1; }
 /* FTDI D2XX */
 enum { FT_OK, FT_INVALID_HANDLE, FT_DEVICE_NOT_FOUND, FT_DEVICE_NOT_OPENED, FT_IO_ERROR };
 typedef struct { char serial[16], desc[64]; } adapter;
-static struct { char serial[16]; long pos; } handles[8];
+/* timeout: the read timeout in ms that FT_SetTimeouts set, 0 (as opened) waiting without end */
+static struct { char serial[16]; long pos; unsigned timeout; } handles[8];
 
 static int adapters(adapter *a)
 {
@@ -170,6 +171,7 @@ int FT_Open(int device, void **handle)
     if (i == 8) return FT_DEVICE_NOT_OPENED;
     strcpy(handles[i].serial, a[device].serial);
     handles[i].pos = filesize(io(name, i, "in"));
+    handles[i].timeout = 0;
     *handle = (void *)(long)(i + 1);
     return FT_OK;
 }
@@ -202,19 +204,35 @@ int FT_GetQueueStatus(void *h, unsigned *rx)
     return FT_OK;
 }
 
+int FT_SetTimeouts(void *h, unsigned read, unsigned write)
+{
+    int i = slot(h);
+    if (i < 0) return FT_IO_ERROR;
+    handles[i].timeout = read;
+    return FT_OK;
+}
+
+/* waits for the bytes asked for until the read timeout, then returns those that came */
 int FT_Read(void *h, void *buffer, unsigned length, unsigned *got)
 {
     char name[64], p[512];
     FILE *f;
+    unsigned waited, n;
     int i = slot(h);
     *got = 0;
     if (i < 0) return FT_IO_ERROR;
-    if ((f = fopen(path(p, io(name, i, "in")), "r"))) {
-        fseek(f, handles[i].pos, SEEK_SET);
-        handles[i].pos += *got = fread(buffer, 1, length, f);
-        fclose(f);
+    for (waited = 0;; waited += 10) {
+        if ((f = fopen(path(p, io(name, i, "in")), "r"))) {
+            fseek(f, handles[i].pos, SEEK_SET);
+            n = fread((char *)buffer + *got, 1, length - *got, f);
+            handles[i].pos += n;
+            *got += n;
+            fclose(f);
+        }
+        if (*got == length || (handles[i].timeout && waited >= handles[i].timeout)) return FT_OK;
+        usleep(10000);
+        if (slot(h) < 0) return FT_IO_ERROR;
     }
-    return FT_OK;
 }
 
 int FT_Purge(void *h, unsigned mask)
@@ -230,7 +248,6 @@ int FT_Purge(void *h, unsigned mask)
 int FT_SetBaudRate(void *h, unsigned baud) { return slot(h) < 0 ? FT_IO_ERROR : FT_OK; }
 int FT_SetDataCharacteristics(void *h, unsigned char bits, unsigned char stop, unsigned char parity) { return FT_SetBaudRate(h, 0); }
 int FT_SetFlowControl(void *h, unsigned short flow, unsigned char xon, unsigned char xoff) { return FT_SetBaudRate(h, 0); }
-int FT_SetTimeouts(void *h, unsigned read, unsigned write) { return FT_SetBaudRate(h, 0); }
 int FT_SetDtr(void *h) { return FT_SetBaudRate(h, 0); }
 int FT_SetRts(void *h) { return FT_SetBaudRate(h, 0); }
 

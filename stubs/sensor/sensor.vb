@@ -15,7 +15,7 @@ Module sensor
     Dim input As Stream = Console.OpenStandardInput()
     Dim output As Stream = Console.OpenStandardOutput()
     Dim inv As CultureInfo = CultureInfo.InvariantCulture
-    Dim nv As New Dictionary(Of String, String) From {{"serial", "PA00000"}, {"version", "1.00"}, {"pcb", "1"}, {"mainpcbvers", "1"},
+    Dim nv As New Dictionary(Of String, String) From {{"serial", "PA00000"}, {"pcb", "1"}, {"mainpcbvers", "1"},
         {"build", "1"}, {"detector", "1"}, {"probeconst", "20000"}, {"probetype", "1"}, {"probevariant", "0"}, {"spancu", "1"},
         {"spanfc", "1"}, {"vledsp", "2.3"}, {"vledspfc", "2.3"}, {"wavconst", "0"}, {"ledcurrent", "100"}, {"absod", "0.5"}}
     Dim poweredon As Boolean
@@ -36,6 +36,9 @@ Module sensor
                 If line.Contains("=") Then nv(line.Substring(0, line.IndexOf("="))) = line.Substring(line.IndexOf("=") + 1)
             Next
         End If
+        ' The firmware's version, not kept in the memory: characters 4 to 6 are its number, 622
+        ' that of the probe constant on a 0-40000 scale (20000 = 1.00).
+        nv("version") = "V1.622"
         Do
             Select Case input.ReadByte()
                 Case -1
@@ -95,8 +98,11 @@ Module sensor
             Case AscW("p"c)
                 reply("probeconst=" & nv("probeconst"))
                 If input.ReadByte() = AscW("s"c) Then
-                    nv("probeconst") = CInt(number(readline())).ToString
-                    reply("probeconst=" & nv("probeconst"))
+                    ' "s" sets it, answered by the error (0 when kept, 1 off the scale) then the constant.
+                    Dim value As Integer
+                    Dim kept As Boolean = Integer.TryParse(readline(), value) AndAlso value >= 0 AndAlso value <= 40000
+                    If kept Then nv("probeconst") = value.ToString
+                    reply("error=" & If(kept, 0, 1))
                 End If
                 reply("probeconst=" & nv("probeconst"))
             Case AscW("I"c)
@@ -133,8 +139,16 @@ Module sensor
         Dim values() As String = sample.Split(CType(Nothing, Char()), StringSplitOptions.RemoveEmptyEntries)
         If values.Length > 0 Then lastangle = values(0)
         Dim angle As Double = If(values.Length > 0, number(values(0)), 0) - zero
-        Dim temperature As Double = If(values.Length > 1, number(values(1)), 20)
+        Dim temperature As Double = probe(If(values.Length > 1, number(values(1)), 20))
         Return String.Format(inv, "{0},{0},20,20,{1},{2},0,{3},0.1,0.1,0,0,{4},20", angle, nv("vledsp"), polbuf, nv("absod"), temperature)
+    End Function
+
+    ' The sample probe, a Pt100 (R/R0 = 1 + A t + B t^2): the probe constant scales its resistance
+    ' by 0.95 + constant * 0.0000025 before it is read back as a temperature (to 0.001 °C).
+    Function probe(ByVal t As Double) As Double
+        Const a As Double = 0.003908, b As Double = -0.0000005775
+        Dim r As Double = (1 + a * t + b * t * t) * (0.95 + CInt(nv("probeconst")) * 0.0000025)
+        Return Math.Round((-a + Math.Sqrt(a * a - 4 * b * (1 - r))) / (2 * b), 3)
     End Function
 
     Function number(ByVal text As String) As Double
