@@ -2287,7 +2287,6 @@ Module globals
         picprogress.Image = bm
         picprogress.Refresh()
         g.Dispose()
-        bm.Dispose()
 
     End Sub
     Public Sub selectsettemp()

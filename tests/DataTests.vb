@@ -86,10 +86,15 @@ Public Class DataTests
             config.record.syslogorder = order
         End Try
 
+        ' With no disk the export only says so; its box keeps a whole progress picture to repaint.
+        Dim wait As New PictureBox With {.Image = New Drawing.Bitmap(8, 8)}
+        Dim box As New PictureBox With {.Width = 300, .Height = 80}
+        answering(Of frmOBDAREX_Msgpopup)(Keys.F1, Sub() syslog.exporttousb(box, wait, 255, 0))
+        Assert.Equal(300, box.Image.Width)
+
         plugusb()
         Try
-            Dim wait As New PictureBox With {.Image = New Drawing.Bitmap(8, 8)}
-            Assert.True(syslog.exporttousb(New PictureBox With {.Width = 300, .Height = 80}, wait, 255, 0))
+            Assert.True(syslog.exporttousb(box, wait, 255, 0))
             Dim csv = Directory.GetFiles(usb & "/" & instrument.serialno & "/Exported System Logs", "systemlog.csv", SearchOption.AllDirectories)
             Dim lines = File.ReadAllLines(csv.Single())
             Assert.Equal("Index,Date,Time,Type,User,Text", lines(0))
@@ -115,12 +120,12 @@ Public Class DataTests
         Try
             f.Show()
             Application.DoEvents()
-            testsupport.sendkey(f, &H100, Keys.F3)
-            testsupport.sendkey(f, &H101, Keys.F3)
-            testsupport.answering(Of MenuDataSyslogOptions)(Keys.F1, Sub()
-                                                                         testsupport.sendkey(f, &H100, Keys.F4)
-                                                                         testsupport.sendkey(f, &H101, Keys.F4)
-                                                                     End Sub)
+            sendkey(f, &H100, Keys.F3)
+            sendkey(f, &H101, Keys.F3)
+            answering(Of MenuDataSyslogOptions)(Keys.F1, Sub()
+                                                             sendkey(f, &H100, Keys.F4)
+                                                             sendkey(f, &H101, Keys.F4)
+                                                         End Sub)
             Assert.True(f.listviewEvents.Items(1).Selected)
             config.loadfromdatabase()
             Assert.Equal(filter, config.record.syslogfilter)
