@@ -2071,7 +2071,7 @@ Module colourandconnect
                 DrawPopupMessage(g, lang.dialogs(242), stdfont, "")
                 usbdisk.updatesoftwaredcopyfolder(New DirectoryInfo(usbstick & "\Update"))
                 Process.Start("\SDMemory\Tools\Software Update.exe", "")
-                Application.Exit()
+                End
             Else
                 result = False
             End If
