@@ -276,10 +276,6 @@ Public Class MeasurementTests
                            md("serialinterface", ComPort1)
                        End Sub
             send(vbCr & "R" & ChrW(18) & "1" & "S2")
-            ' A span's details name the aim sent, not a value left from an earlier numeric entry.
-            angle("10")
-            numin.value = 11.5
-            send(ChrW(27) & "CS10.5" & vbCr)
             send(ChrW(2) & ChrW(2))
             Dim received As String = hostread(host)
             Dim lines() As String = received.Replace(vbCr, "").Split(ChrW(10))
@@ -289,7 +285,6 @@ Public Class MeasurementTests
             Assert.Equal("Scale(1..9)=?", lines(3))
             Assert.Equal("Scale: (2) 'z", lines(4))
             Assert.Equal("iss (°z)", methods.items(0).scale)
-            Assert.StartsWith("10.5", calib.current.lastspandetails)
             ' The terminal bypass ends with its marker and one line end.
             Dim eol As String = ComPort1.NewLine
             Assert.EndsWith(eol & ">Terminal On>" & eol & "<Terminal Off<" & eol, received)

@@ -205,15 +205,17 @@ Public Class ServiceTests
     End Sub
 
     ' Job 5: a span at a stable angle gives the constant that makes the reading the aim, and the
-    ' constant is saved in sensor.sdf (still there after loading again).
+    ' constant is saved in sensor.sdf (still there after loading again); its details name the aim
+    ' given, not a value left from an earlier numeric entry.
     <Fact>
     Public Sub span_computes_and_saves_the_constant()
         loadall()
         File.WriteAllText(Path.Combine(stubs, "sensor-angle"), "9.9" & vbLf)
         openpol()
         methods.selected = 1
-        numin.value = 10.0
+        numin.value = 11.5
         optics.executespan(10.0)
+        Assert.StartsWith("10.0", optics.calib.current.lastspandetails)
         Dim spanconst As Double = optics.calib.current.spanconst
         Assert.NotEqual(1.0R, spanconst)
         optics.calcpol(True, True)
