@@ -73,7 +73,7 @@ Public Class MeasurementTests
         AddHandler f.Shown, Sub()
                                 Dim target As Control = If(f.ActiveControl, CType(f, Control))
                                 Dim m As Message = Message.Create(target.Handle, &H100, New IntPtr(CInt(WinKeys.Left)), IntPtr.Zero)
-                                If Not target.PreProcessMessage(m) Then testsupport.sendkey(f, &H100, WinKeys.Left)
+                                If Not target.PreProcessMessage(m) Then sendkey(f, &H100, WinKeys.Left)
                             End Sub
         answering(Of frmOBDAREX_ListDialog)(WinKeys.F1, Sub() answering(Of frmOBDAREX_Msgpopup)(WinKeys.F1, Sub() f.ShowDialog()))
         Assert.Equal("Backup / Restore Settings", alist.title)
