@@ -86,7 +86,7 @@ Module Declare_RFM340_DLL
     <Runtime.InteropServices.DllImport("Coredll", _
      CharSet:=Runtime.InteropServices.CharSet.Ansi, ExactSpelling:=True, SetLastError:=True)> _
       Public Function CeRunAppAtEvent(<MarshalAs(UnmanagedType.VBByRefStr)> ByRef pwszAppName As String, _
-        ByVal lWhichEvent As Long) As Boolean
+        ByVal lWhichEvent As Integer) As Boolean
     End Function
 #End Region
 
@@ -107,11 +107,12 @@ Module Declare_RFM340_DLL
         Const screenY As Double = 240.9375
         Const left_down As Long = &H2
         Const left_up As Long = &H4
+        Const absolute_move As Long = &H8001
 
         absX = x * screenX
         absY = y * screenY
-        Call mouse_event(left_down, 0, 0, 0, 0)
-        Call mouse_event(left_up, 0, 0, 0, 0)
+        Call mouse_event(left_down Or absolute_move, absX, absY, 0, 0)
+        Call mouse_event(left_up Or absolute_move, absX, absY, 0, 0)
     End Sub
 
     <DllImport("coredll.dll", CharSet:= CharSet.Ansi, ExactSpelling:=True, SetLastError:=True)> _
@@ -120,9 +121,9 @@ Module Declare_RFM340_DLL
                                 ByVal dwExtraInfo As Integer) As Boolean
     End Function
     <DllImport("coredll.dll", CharSet:= CharSet.Ansi, ExactSpelling:=True, SetLastError:=True)> _
-    Public Sub mouse_event(ByVal dwFlags As Long, ByVal dx As Long, _
-                           ByVal dy As Long, ByVal cButtons As Long, _
-                           ByVal dwExtraInfo As Long)
+    Public Sub mouse_event(ByVal dwFlags As Integer, ByVal dx As Integer, _
+                           ByVal dy As Integer, ByVal cButtons As Integer, _
+                           ByVal dwExtraInfo As Integer)
     End Sub
 #End Region
 
