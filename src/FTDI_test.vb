@@ -131,9 +131,8 @@ Public Class classnumin
         Dim prevnote As String
         Dim limitnotealreadyset As Boolean
 
-        ' Read before value is overwritten from _value, so a refused zero restores the field's
-        ' earlier content.
-        savedvalue = value
+        ' Taken from _value, so a refused zero restores the value the caller passed in.
+        savedvalue = _value
         limitnotealreadyset = False
         prevnote = _note
         title = _title

@@ -152,6 +152,16 @@ Public Class DialogTests
             End Sub)
         Assert.Equal(10.0, value)
         Assert.Equal(classnumin.actionresults.quit, numin.action)
+        ' A refused zero brings the form back with the value passed in, not one left from before.
+        value = 5
+        Dim shown As Integer = 0
+        drive(Of frmOBDAREX_NumericalEntry)(Sub() numin.showdialoglimitedrange("T", "C", value, &H10, "", classnumin.states.positive, classnumin.states.positive, 0, 10, True),
+            Sub(f)
+                shown += 1
+                If shown = 1 Then typein(f, "0")
+                press(f, Keys.Enter)
+            End Sub, 2)
+        Assert.Equal(5.0, value)
     End Sub
     <Fact>
     Public Sub ipaddressin_takes_three_digit_fields_and_quit_keeps_the_address()
