@@ -23,6 +23,7 @@ Public Class MenuCalibrationReport
         Else
             softkeycaption(3) = lang.keyrefs(33)
         End If
+        g.Dispose()
 
     End Sub
 
@@ -130,6 +131,7 @@ Public Class MenuCalibrationReport
             If softkeycaption(3) <> "" Then
                 g = Me.CreateGraphics
                 DrawPopupMessage(g, lang.dialogsnext(243, 1), stdfont, "")
+                g.Dispose()
                 '========================================================================================
                 If config.record.printer = enumprinterdevice.pdf417 Then
                     ' The file name is the serial number plus a timestamp to the second. This time
@@ -299,7 +301,9 @@ Public Class MenuCalibrationReport
 
         ' The rule starts 8 px after the bold heading and ends 21 px from the right edge. For
         ' example, a 100 px heading gives a line from x = 129 to screenwidth - 21 at y = 57.
-        g.DrawLine(New Pen(Color.Black), 21 + stringwidth(lang.names(6), stdfontbold, g) + 8, 57, screenwidth - 21, 57)
+        Using rulepen As New Pen(Color.Black)
+            g.DrawLine(rulepen, 21 + stringwidth(lang.names(6), stdfontbold, g) + 8, 57, screenwidth - 21, 57)
+        End Using
 
         g.DrawString(config.datetime.datestrformat(optics.calib.current.lastzerodate), stdfont, stdbrushblack, 83, 70)
         g.DrawString(optics.calib.current.lastzerodetails, stdfont, stdbrushblack, 83, 101)
@@ -307,7 +311,9 @@ Public Class MenuCalibrationReport
         g.DrawString(lang.names(7), stdfontbold, stdbrushblack, 21, 136)
 
         ' Same layout as the zero heading, 92 px lower.
-        g.DrawLine(New Pen(Color.Black), 21 + stringwidth(lang.names(7), stdfontbold, g) + 8, 149, screenwidth - 21, 149)
+        Using rulepen As New Pen(Color.Black)
+            g.DrawLine(rulepen, 21 + stringwidth(lang.names(7), stdfontbold, g) + 8, 149, screenwidth - 21, 149)
+        End Using
 
         g.DrawString(config.datetime.datestrformat(optics.calib.current.lastspandate), stdfont, stdbrushblack, 83, 163)
         g.DrawString(optics.calib.current.lastspandetails, stdfont, stdbrushblack, 83, 194)
