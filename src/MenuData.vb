@@ -51,6 +51,7 @@ Public Class MenuData
     End Sub
     Public Sub menuactions()
         Dim response As Integer, backup As New classmenu, yesno As String = lang.dialogsnext(227, 1), G As Graphics = Me.CreateGraphics, exportsingle As Boolean = False
+        Dim usbdone As Boolean = False
         ' The header timer stays off while an action runs. It is turned back on only on the
         ' non-quit path below.
         timerUpdateHeader.Enabled = False
@@ -70,7 +71,7 @@ Public Class MenuData
                     Case lang.names(283)
                         DrawPopupMessage(G, lang.dialogs(232), stdfont, "")
                         If usbdisk.copypdf Then
-                            menus.action = classmenu.menuaction.quit
+                            usbdone = True
                             syslog.add(classsyslog.types.utilities, "PDFs copied to USB.")
                         Else
                             msgpopup.showdialog(lang.dialogs(9), yesno, lang.keyrefsmuli(1, 0, 0, 0), 3, False, False, False, False, False)
@@ -78,7 +79,7 @@ Public Class MenuData
                     Case lang.names(284)
                         DrawPopupMessage(G, lang.dialogs(233), stdfont, "")
                         If usbdisk.movepdf Then
-                            menus.action = classmenu.menuaction.quit
+                            usbdone = True
                             syslog.add(classsyslog.types.utilities, "PDFs moved to USB.")
                         Else
                             msgpopup.showdialog(lang.dialogs(9), yesno, lang.keyrefsmuli(1, 0, 0, 0), 3, False, False, False, False, False)
@@ -105,7 +106,7 @@ Public Class MenuData
                             End If
                         End If
                 End Select
-                menus.action = classmenu.menuaction.none
+                If usbdone Then menus.action = classmenu.menuaction.quit Else menus.action = classmenu.menuaction.none
             Else
                 If menus.action And (classmenu.menuaction.up Or classmenu.menuaction.down Or classmenu.menuaction.left Or classmenu.menuaction.right) Then
                     Dim tempitem As Integer = menus.curpos
@@ -129,6 +130,7 @@ Public Class MenuData
             menus.drawmenu(G)
             timerUpdateHeader.Enabled = True
         End If
+        G.Dispose()
     End Sub
 
     Private Sub menu_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles Me.KeyPress
@@ -195,11 +197,13 @@ Public Class MenuData
         menus.Menu_Up()
         Dim G As Graphics = Me.CreateGraphics
         menus.drawmenu(G)
+        G.Dispose()
     End Sub
     Private Sub picboxSoftC_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         menus.Menu_Down()
         Dim G As Graphics = Me.CreateGraphics
         menus.drawmenu(G)
+        G.Dispose()
     End Sub
     ''' <summary>
     ''' Soft key D selects the current item.

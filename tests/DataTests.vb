@@ -176,6 +176,15 @@ Public Class DataTests
             ' Emptied year and month folders go too.
             Assert.False(Directory.Exists(user & "/PDFs/2026"))
             Assert.False(pdfoutput.localfilesavailable)
+
+            ' Copy PDFs on the data menu closes the menu once they are copied.
+            Directory.CreateDirectory(month)
+            File.WriteAllText(month & "/PA2_report.pdf", "%PDF")
+            Dim closedby As DialogResult
+            Using menu As New MenuData
+                answering(Of frmOBDAREX_Msgpopup)(Keys.F1, Sub() drive(Of MenuData)(Sub() closedby = menu.ShowDialog(), Sub(f) strokes(f, "", Keys.F3, Keys.F3, Keys.F4)))
+            End Using
+            Assert.Equal(DialogResult.Cancel, closedby)
         Finally
             unplugusb()
         End Try
