@@ -298,6 +298,7 @@ Public Class MenuDataSaved
                     'we need to scroll one up
                     If icursor < _noofsavedresults - 1 Then
                         icursor += 1
+                        listviewResults.Items.Item(0).Selected = False
                         listviewResults.Items.RemoveAt(maxnoofitemsshown - 1)
                         loadedresult.loadfromdatabase(icursor, True)
                         loadedresult.tostringarray(cursavedresult)
@@ -337,6 +338,7 @@ Public Class MenuDataSaved
                     'we need to scroll one down
                     If icursor > 0 Then
                         icursor -= 1
+                        listviewResults.Items.Item(i).Selected = False
                         listviewResults.Items.RemoveAt(0)
                         loadedresult.loadfromdatabase(icursor, True)
                         loadedresult.tostringarray(cursavedresult)

@@ -59,6 +59,27 @@ Public Class DataTests
             SQL.DB_Open(False, "", "")
         End Try
 
+        ' Down to the next page, then Up past its top row, scrolls the page back, and only the new
+        ' row stays selected.
+        For n As Integer = 1 To 10
+            optics.result.savetodatabase()
+        Next
+        f = New MenuDataSaved
+        Try
+            f.Show()
+            Application.DoEvents()
+            For n As Integer = 1 To f.listviewResults.Items.Count
+                press(f, Keys.F3)
+            Next
+            For n As Integer = 1 To f.listviewResults.Items.Count
+                press(f, Keys.F2)
+            Next
+            Assert.Equal(1, f.listviewResults.SelectedItems.Count)
+        Finally
+            f.Close()
+            SQL.DB_Open(False, "", "")
+        End Try
+
         optics.result.clearall()
         Assert.Equal(0L, optics.result.noofsavedresults())
     End Sub
