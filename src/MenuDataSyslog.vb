@@ -301,7 +301,7 @@ Public Class MenuDataSyslog
             exporttousb(picExporting)
         End If
 
-        If MenuDataSyslogOptions.viewevent Then
+        If MenuDataSyslogOptions.viewevent AndAlso listviewEvents.Items.Count > 0 Then
 
             Dim selectedindex As Integer
 
@@ -366,7 +366,7 @@ Public Class MenuDataSyslog
     End Sub
 
     Private Sub picboxSoftD_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles picboxSoftD.Paint
-        drawbutton(lang.keyrefs(34), e.Graphics, picboxSoftC, stdfont, stdpen, stdbrush, enumButtonTypes.middleleft)
+        drawbutton(lang.keyrefs(34), e.Graphics, picboxSoftD, stdfont, stdpen, stdbrush, enumButtonTypes.middleleft)
     End Sub
 
     Private Sub timerUpdateHeader_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles timerUpdateHeader.Tick
@@ -665,7 +665,7 @@ Public Class MenuDataSyslog
                     ' The first field is the position in this export (1, 2, ...), not the stored
                     ' i. The date is written as stored, without datestrformat. Type, user and text
                     ' are wrapped in double quotes.
-                    writeline = (iindex + 1).ToString + "," + splitresult(0) + "," + splitresult(1) + ",""" + splitresult(2) + """,""" + splitresult(3) + """,""" + splitresult(4) + """"
+                    writeline = (iindex + 1).ToString + "," + splitresult(0) + "," + splitresult(1) + ",""" + splitresult(2) + """,""" + splitresult(3).Replace(DBLQUOTE, DBLQUOTE + DBLQUOTE) + """,""" + splitresult(4).Replace(DBLQUOTE, DBLQUOTE + DBLQUOTE) + """"
 
                     Try
                         swFile.WriteLine(writeline)
