@@ -186,6 +186,7 @@ Public Class MenuDataSyslogOptions
                     menuupdate()
                     Dim g As Graphics = Me.CreateGraphics
                     menus.drawmenu(g)
+                    g.Dispose()
                     timerUpdateHeader.Enabled = True
                 End If
             Else
@@ -199,6 +200,7 @@ Public Class MenuDataSyslogOptions
             menuupdate()
             Dim g As Graphics = Me.CreateGraphics
             menus.drawmenu(g)
+            g.Dispose()
             timerUpdateHeader.Enabled = True
         End If
 
@@ -332,6 +334,7 @@ Public Class MenuDataSyslogOptions
         menus.Menu_Up()
         Dim g As Graphics = Me.CreateGraphics
         menus.drawmenu(g)
+        g.Dispose()
 
     End Sub
 
@@ -341,6 +344,7 @@ Public Class MenuDataSyslogOptions
         menus.Menu_Down()
         Dim g As Graphics = Me.CreateGraphics
         menus.drawmenu(g)
+        g.Dispose()
 
     End Sub
 
@@ -415,7 +419,7 @@ Public Class MenuDataSyslogOptions
     Private Sub picboxSoftD_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) _
     Handles picboxSoftD.Paint
         Dim t As String = lang.keyrefs(8)
-        drawbutton(t, e.Graphics, picboxSoftB, stdfont, stdpen, stdbrush, enumButtonTypes.middleleft)
+        drawbutton(t, e.Graphics, picboxSoftD, stdfont, stdpen, stdbrush, enumButtonTypes.middleleft)
     End Sub
 
 #End Region
