@@ -208,7 +208,6 @@ Public Class MenuHelpInfoData
 
         gbm.Dispose()
         bm.Dispose()
-        g.Dispose()
     End Sub
 
     Private Sub drawVersionData(ByVal g As Graphics, ByVal y As Integer, ByVal caption As String, ByVal codeno As String, Optional ByVal version As String = "")
@@ -270,6 +269,7 @@ Public Class MenuHelpInfoData
             ' The registry EnableDHCP value offsets into the language strings: 0 selects
             ' lang.values(2) and 1 selects lang.values(3).
             dhcpstate = globals.lang.values(2 + CInt(softKey.GetValue("EnableDHCP", "")))
+            softKey.Close()
 
             drawVersionData(g, obdarex_y, "DHCP:", dhcpstate)
             obdarex_y += step_y
