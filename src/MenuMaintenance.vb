@@ -123,8 +123,9 @@ Public Class MenuMaintenance
                             End If
 
                     End Select
-                    ' Clears the selection so the same action is not run twice.
-                    menus.action = classmenu.menuaction.none
+                    ' Clears the selection so the same action is not run twice, unless a quit was
+                    ' requested.
+                    If menus.action <> classmenu.menuaction.quit Then menus.action = classmenu.menuaction.none
                 ElseIf .action And classmenu.menuaction.keys Then
                     noofkey = .curpos
 
@@ -156,6 +157,7 @@ Public Class MenuMaintenance
             menus.drawmenu(GFX)
             timerUpdateHeader.Enabled = True
         End If
+        GFX.Dispose()
 
     End Sub
 
@@ -240,12 +242,14 @@ Public Class MenuMaintenance
         menus.Menu_Up()
         Dim GFX As Graphics = CreateGraphics()
         menus.drawmenu(GFX)
+        GFX.Dispose()
     End Sub
 
     Private Sub picboxSoftC_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         menus.Menu_Down()
         Dim GFX As Graphics = CreateGraphics()
         menus.drawmenu(GFX)
+        GFX.Dispose()
     End Sub
 
     Private Sub picboxSoftD_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
