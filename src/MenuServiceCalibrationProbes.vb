@@ -150,14 +150,14 @@ Public Class MenuServiceCalibrationProbes
                 pol.collect()
             End If
             timerTempData.Enabled = True
-        ElseIf selected < SELECTED_COMBIN Then
+        ElseIf selected < SELECTED_COMBIN And Not disablesettings Then
             numin.showdialog(probenames(selected), "Constant:", tec.tempconsts.scalefactor(selected - 1), 128, "", classnumin.states.dd, classnumin.states.dd)
             If numin.action = classnumin.actionresults.entered Then
                 tempconsts.scalefactor(selected - 1) = numin.value
                 'update value
                 tempconsts.save()
             End If
-        ElseIf selected = SELECTED_PELTIER Then  ' edit PID
+        ElseIf selected = SELECTED_PELTIER And Not disablesettings Then  ' edit PID
             ' Each dialog opens only if the one before it was entered. Cancelling one stops the
             ' rest, while values already entered are kept. instrument.save runs whether or not
             ' anything changed.
@@ -257,6 +257,7 @@ Public Class MenuServiceCalibrationProbes
             If numin.action = classnumin.actionresults.entered Then
                 Dim tg As Graphics = Me.CreateGraphics
                 DrawPopupMessage(tg, "Please wait calibrating...", stdfont, "")
+                tg.Dispose()
                 aimtemp = numin.value
                 ' Characters four to six of the version string must be digits. CInt throws on a
                 ' shorter string or on non-digits there.
@@ -311,7 +312,7 @@ Public Class MenuServiceCalibrationProbes
             ' probe.
             Exit Sub
         End If
-        If selected < SELECTED_COMBIN Then
+        If selected > SELECTED_SAMPLE And selected < SELECTED_COMBIN And Not disablesettings Then
             numin.title = probenames(selected)
             numin.caption = "Aim Temp:"
             numin.value = teccontrol.tempdegc(selected - 1) 'read current Aimtemp
@@ -398,7 +399,7 @@ Public Class MenuServiceCalibrationProbes
         If selected < SELECTED_COMBIN And Not disablesettings Then
             drawbutton("Calib", e.Graphics, Me.picboxSoftC, stdfont, stdpen, stdbrush, enumButtonTypes.middleleft)
         ElseIf selected = SELECTED_PELTIER And Not disablesettings Then
-            drawbutton("Graph", e.Graphics, Me.picboxSoftB, stdfont, stdpen, stdbrush, enumButtonTypes.middleleft)
+            drawbutton("Graph", e.Graphics, Me.picboxSoftC, stdfont, stdpen, stdbrush, enumButtonTypes.middleleft)
         End If
     End Sub
     Private Sub picboxSoftD_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picboxSoftD.MouseDown
@@ -412,7 +413,7 @@ Public Class MenuServiceCalibrationProbes
     End Sub
     Private Sub picboxSoftD_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles picboxSoftD.Paint
         If instrument.usepeltier Then
-            drawbutton("Switch", e.Graphics, Me.picboxSoftB, stdfont, stdpen, stdbrush, enumButtonTypes.middleleft)
+            drawbutton("Switch", e.Graphics, Me.picboxSoftD, stdfont, stdpen, stdbrush, enumButtonTypes.middleleft)
         End If
     End Sub
     Private Sub timerUpdateHeader_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles timerUpdateHeader.Tick
