@@ -101,7 +101,9 @@ Public Class MenuServiceCalibrationProbesGraph
         ' gives 0.5 of 190 px, which is 95 px.
         height = (instrument.peltieraccuracylimit * 2) / (ymax - ymin) * picChartProbe.Height
         ' The band is filled first so that gridlines, labels and traces draw over it.
-        bmg.FillRectangle(New SolidBrush(Color.LightGreen), 0, CInt(tempy), bmChart.Width, CInt(height))
+        Using sbband As New SolidBrush(Color.LightGreen)
+            bmg.FillRectangle(sbband, 0, CInt(tempy), bmChart.Width, CInt(height))
+        End Using
 
         'draw label on left hand margin
         For indexYpoint = 0 To noofmajorgridlines
@@ -185,6 +187,7 @@ Public Class MenuServiceCalibrationProbesGraph
 
         ' The status text starts at x=240, which is the right half of the 480 px chart.
         bmg.DrawString("Direction=" + peltier.direction.ToString + ",Heatcool=" + peltier.heatcool.ToString, fttiny, sbtextonform, 240, 0)
+        bmg.Dispose()
         picChartProbe.Image = bmChart
     End Sub
 

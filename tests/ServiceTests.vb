@@ -87,6 +87,14 @@ Public Class ServiceTests
                 pol.collect()
                 Assert.Equal(21.0, pol.temps(0), 2)
                 Assert.Contains("probeconst=" & polgetprobeconst(), File.ReadAllLines(nv))
+                ' Opened from diagnostics, with the settings off, the keys change nothing.
+                Dim kept As Integer = polgetprobeconst()
+                f.disablesettings = True
+                answering(Of frmOBDAREX_NumericalEntry)(Keys.F1, Sub()
+                                                                    click("picboxSoftB_Click")
+                                                                    click("picboxSoftC_Click")
+                                                                End Sub)
+                Assert.Equal(kept, polgetprobeconst())
             Finally
                 polsetprobeconst(20000)
                 pol.savenv()
