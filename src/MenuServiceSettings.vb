@@ -112,6 +112,8 @@ Public Class MenuServiceSettings
 
             menus.drawmenu(creatinggraphics)
 
+            creatinggraphics.Dispose()
+
             timerUpdateHeader.Enabled = True
         End If
     End Sub
@@ -209,6 +211,8 @@ Public Class MenuServiceSettings
         creatinggraphics = Me.CreateGraphics
 
         menus.drawmenu(creatinggraphics)
+
+        creatinggraphics.Dispose()
     End Sub
 
     Private Sub picboxSoftC_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
@@ -219,6 +223,8 @@ Public Class MenuServiceSettings
         creatinggraphics = Me.CreateGraphics
 
         menus.drawmenu(creatinggraphics)
+
+        creatinggraphics.Dispose()
     End Sub
 
     Private Sub picboxSoftD_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
