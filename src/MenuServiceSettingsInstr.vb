@@ -165,6 +165,7 @@ Partial Public Class MenuServiceSettingsInstr
             menuupdate()
             Dim g As Graphics = Me.CreateGraphics()
             menus.drawmenu(g)
+            g.Dispose()
             timerUpdateHeader.Enabled = True
         End If
     End Sub
@@ -268,6 +269,7 @@ Partial Public Class MenuServiceSettingsInstr
 
         Dim g As Graphics = Me.CreateGraphics()
         menus.drawmenu(g)
+        g.Dispose()
     End Sub
 
     Private Sub picboxSoftC_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
@@ -275,6 +277,7 @@ Partial Public Class MenuServiceSettingsInstr
 
         Dim g As Graphics = Me.CreateGraphics()
         menus.drawmenu(g)
+        g.Dispose()
     End Sub
 
     Private Sub picboxSoftD_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
@@ -334,7 +337,7 @@ Partial Public Class MenuServiceSettingsInstr
     End Sub
 
     Private Sub picboxSoftD_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles picboxSoftD.Paint
-        drawbutton(lang.keyrefs(enumKeyReferencesindex.kenter), e.Graphics, picboxSoftB, stdfont, stdpen, stdbrush, enumButtonTypes.middleleft)
+        drawbutton(lang.keyrefs(enumKeyReferencesindex.kenter), e.Graphics, picboxSoftD, stdfont, stdpen, stdbrush, enumButtonTypes.middleleft)
     End Sub
 
     Private Sub timerUpdateHeader_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles timerUpdateHeader.Tick
