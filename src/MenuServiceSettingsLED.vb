@@ -59,11 +59,13 @@ Public Class MenuServiceSettingsLED
                         numin.showdialog()
                         If numin.action = classnumin.actionresults.entered Then
                             ' CInt rounds halves to even, so 12.5 becomes 12 and 13.5 becomes 14.
-                            polsensor.pol.ledcurrent = CInt(numin.value)
                             ' CByte raises an overflow error outside 0 to 255, so the sensor is
                             ' set and saved only for values in that range.
-                            polsensor.polsetledcurrent(CByte(polsensor.pol.ledcurrent))
-                            polsensor.savepolnv()
+                            If Round(numin.value) >= 0 AndAlso Round(numin.value) <= 255 Then
+                                polsensor.pol.ledcurrent = CInt(numin.value)
+                                polsensor.polsetledcurrent(CByte(polsensor.pol.ledcurrent))
+                                polsensor.savepolnv()
+                            End If
                         End If
 
                     Case 1 'auto set led current
@@ -109,6 +111,7 @@ Public Class MenuServiceSettingsLED
         Dim graph As Graphics = Me.CreateGraphics()
 
         menus.drawmenu(graph)
+        graph.Dispose()
         timerUpdateHeader.Enabled = True
     End Sub
 
@@ -209,11 +212,13 @@ Public Class MenuServiceSettingsLED
         menus.Menu_Up()
         Dim graph As Graphics = Me.CreateGraphics()
         menus.drawmenu(graph)
+        graph.Dispose()
     End Sub
     Private Sub picboxSoftC_Click(ByVal sender As Object, ByVal e As System.EventArgs)
         menus.Menu_Down()
         Dim graph As Graphics = Me.CreateGraphics()
         menus.drawmenu(graph)
+        graph.Dispose()
     End Sub
     Private Sub picboxSoftD_Click(ByVal sender As Object, ByVal e As System.EventArgs)
         menus.action = classmenu.menuaction.selected
@@ -279,7 +284,7 @@ Public Class MenuServiceSettingsLED
     End Sub
 
     Private Sub picboxSoftD_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles picboxSoftD.Paint
-        drawbutton(lang.keyrefs(8), e.Graphics, picboxSoftB, stdfont, stdpen, stdbrush, enumButtonTypes.middleleft)
+        drawbutton(lang.keyrefs(8), e.Graphics, picboxSoftD, stdfont, stdpen, stdbrush, enumButtonTypes.middleleft)
     End Sub
 
 #End Region
