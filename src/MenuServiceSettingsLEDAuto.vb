@@ -183,24 +183,27 @@ Public Class MenuServiceSettingsLEDAuto
             e.Graphics.DrawImage(wbitGlyph, destRect2, 0, 0, _
                                  wbitGlyph.Width, wbitGlyph.Height, _
                                  GraphicsUnit.Pixel, imAttr)
+            imAttr.Dispose()
+            wbitGlyph.Dispose()
 
             e.Graphics.DrawString(lang.names(120), stdfontbold, _
-                                            New SolidBrush(Color.Black), 110, 70)
+                                            Brushes.Black, 110, 70)
             Dim stringrect As New RectangleF(110, 101, 360, 50)
             e.Graphics.DrawString("Setting LED Current", stdnarrowfont, _
-                                            New SolidBrush(Color.Black), stringrect)
+                                            Brushes.Black, stringrect)
 
         End If
     End Sub
 
     Private Sub timerCollectProgressData_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles timerCollectProgressData.Tick
-        ' Static keeps the count between ticks. It belongs to this form instance, so a new form
-        ' starts at zero.
+        ' Static keeps the count between ticks. The form is shown again as the same instance,
+        ' so each run sets it back to zero.
         Static progressbytessent As Integer
         Dim result As Boolean
         Dim response As String = ""
         Select Case progress
             Case PROGRESS_GETSET
+                progressbytessent = 0
                 ' Send ESC then "A", wait 50 ms, read one reply line, then send the target
                 ' absorbance as a text line. This tick blocks the UI for about 450 ms.
                 DozeMS(400)
@@ -217,18 +220,16 @@ Public Class MenuServiceSettingsLEDAuto
 
                 ' At most one character is read per tick, and each one counts as one progress
                 ' step.
-                If ComPol.BytesToRead > 0 Then
+                If ComPol.BytesToRead > 0 AndAlso progressbytessent < 32 Then
                     Dim z As String = ComPol.ReadChar
                     progressbytessent += 1
                     BsProgressBar1.value = progressbytessent
 
                 End If
-                ' 32 matches the progress bar maximum. After it, the UI thread polls every 50 ms
-                ' until the result arrives.
+                ' 32 matches the progress bar maximum. After it, each tick checks for the result
+                ' until it arrives.
                 If progressbytessent = 32 Then ' SetNewLEDCurrent first
-                    While ComPol.BytesToRead = 0
-                        Thread.Sleep(50)
-                    End While
+                    If ComPol.BytesToRead = 0 Then Exit Sub
                     Dim data As String
                     ' Two bytes are discarded before the two "name=value" reply lines.
                     data = ComPol.ReadByte
