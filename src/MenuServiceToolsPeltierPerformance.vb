@@ -288,6 +288,9 @@ Public Class MenuServiceToolsPeltierPerformance
         Dim B As New Rectangle(34, 38, wh.Width, wh.Height)
         Dim g As Graphics = Me.panelProgress.CreateGraphics
         g.DrawImage(wh, B, 0, 0, wh.Width, wh.Height, GraphicsUnit.Pixel, tempImageAttr)
+        g.Dispose()
+        tempImageAttr.Dispose()
+        wh.Dispose()
     End Sub
 
     Function intick() As Boolean
