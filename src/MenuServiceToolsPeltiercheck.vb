@@ -85,11 +85,12 @@ Public Class MenuServiceToolsPeltiercheck
     End Sub
 
     Private Sub MenuServiceToolsPeltiercheck_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.GotFocus
+        ' progress is reset only when the test is not already running.
+        If Not timerCheckProgress.Enabled Then progress = 0
         timerCheckProgress.Enabled = True
         timerUpdateHeader.Enabled = True
         ' Only progress is reset here. fail, sumcount and the sums keep the values they had from
         ' Load or an earlier run.
-        progress = 0
     End Sub
 
 
@@ -278,6 +279,8 @@ Public Class MenuServiceToolsPeltiercheck
 
         rectBitt = New Rectangle(17, 35, bitm.Width, bitm.Height)
         e.Graphics.DrawImage(bitm, rectBitt, 0, 0, bitm.Width, bitm.Height, GraphicsUnit.Pixel, imageAttr)
+        imageAttr.Dispose()
+        bitm.Dispose()
 
     End Sub
     Private Sub timerCheckProgress_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles timerCheckProgress.Tick
@@ -312,6 +315,7 @@ Public Class MenuServiceToolsPeltiercheck
                 progress = PROGRESS_STAYINTICK20
             ElseIf sw.ElapsedMilliseconds > (PELTIERTEST_MINSAT20 * 60000) Then
                 fail = PELTIERTEST_FAIL_TICK20FAIL
+                progress = PROGRESS_DONE
             End If
         ElseIf progress = PROGRESS_STAYINTICK20 Then
             bsprogressbar.value = (sw.ElapsedMilliseconds / (5.0F * 60000)) * 100
