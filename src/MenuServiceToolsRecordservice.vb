@@ -199,6 +199,8 @@ Public Class MenuServiceToolsRecordservice
             If doaction Then
                 globals.maintenance.serviceinspection.save_recommendedfrequency()
                 Me.DialogResult = Windows.Forms.DialogResult.Cancel
+            Else
+                globals.menus.action = classmenu.menuaction.none
             End If
 
         End If
@@ -210,6 +212,7 @@ Public Class MenuServiceToolsRecordservice
             timerUpdateHeader_Tick(New Object, New EventArgs)
             Dim sender As Graphics = Me.CreateGraphics
             globals.menus.drawmenu(sender)
+            sender.Dispose()
             timerUpdateHeader.Enabled = True
 
         End If
@@ -307,6 +310,7 @@ Public Class MenuServiceToolsRecordservice
         globals.menus.Menu_Up()
         Dim thissender = Me.CreateGraphics
         globals.menus.drawmenu(thissender)
+        thissender.Dispose()
     End Sub
 
     Private Sub picboxSoftC_Click(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -314,6 +318,7 @@ Public Class MenuServiceToolsRecordservice
         globals.menus.Menu_Down()
         Dim thissender = Me.CreateGraphics
         globals.menus.drawmenu(thissender)
+        thissender.Dispose()
     End Sub
 
     Private Sub picboxSoftD_Click(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -476,9 +481,10 @@ Public Class MenuServiceToolsRecordservice
             Dim loadedchecksum As String = ""
             Dim loadedtext As String = ""
 
+            Dim TheFile As IO.FileStream = Nothing
             Try
                 'Using checksum Hash
-                Dim TheFile As New IO.FileStream(loadfile, IO.FileMode.Open, IO.FileAccess.Read)
+                TheFile = New IO.FileStream(loadfile, IO.FileMode.Open, IO.FileAccess.Read)
                 Dim des As New System.Security.Cryptography.DESCryptoServiceProvider
                 'Key is used to encrypt and decrypt. Save it in case you want to (simple) encrypt files without using checksum
                 des.Key = System.Text.ASCIIEncoding.ASCII.GetBytes("PLACEKEY")
@@ -499,6 +505,8 @@ Public Class MenuServiceToolsRecordservice
                     counter += 1
                 Loop Until SecondThoughts = True
 
+                cs.Close()
+
                 ReDim Preserve encarray(counter - 2)
 
                 'With added checksum encode and decode are same. Checksum used to detect errors
@@ -507,6 +515,8 @@ Public Class MenuServiceToolsRecordservice
                 'process loaded
             Catch ex As Exception
                 success = False
+            Finally
+                If TheFile IsNot Nothing Then TheFile.Close()
             End Try
 
             If success Then
