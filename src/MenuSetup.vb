@@ -107,6 +107,8 @@ Public Class MenuSetup
 
             menus.drawmenu(g)
 
+            g.Dispose()
+
             timerUpdateHeader.Enabled = True
 
         End If
@@ -471,6 +473,8 @@ Public Class MenuSetup
 
         menus.drawmenu(g)
 
+        g.Dispose()
+
     End Sub
 
     Private Sub picboxSoftC_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
@@ -482,6 +486,8 @@ Public Class MenuSetup
         g = Me.CreateGraphics
 
         menus.drawmenu(g)
+
+        g.Dispose()
 
     End Sub
 
@@ -851,6 +857,8 @@ Public Class MenuSetup
                 alist.action = classalist.actionresult.none
             End If
         Loop Until (alist.action = classalist.actionresult.quit) Or (users.loggedin = 0)
+
+        g.Dispose()
 
     End Sub
 
