@@ -208,6 +208,7 @@ Public Class MenuSetupRecordingPorts
             menuupdate()
             Dim gfx As Graphics = Me.CreateGraphics()
             menus.drawmenu(gfx)
+            gfx.Dispose()
             timerUpdateHeader.Enabled = True
         End If
 
@@ -344,6 +345,7 @@ Public Class MenuSetupRecordingPorts
         menus.Menu_Up()
         gfx = Me.CreateGraphics()
         menus.drawmenu(gfx)
+        gfx.Dispose()
     End Sub
 
     Private Sub picboxSoftC_Click(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -352,6 +354,7 @@ Public Class MenuSetupRecordingPorts
         menus.Menu_Down()
         gfx = Me.CreateGraphics()
         menus.drawmenu(gfx)
+        gfx.Dispose()
     End Sub
 
     Private Sub picboxSoftD_Click(ByVal sender As Object, ByVal e As System.EventArgs)
