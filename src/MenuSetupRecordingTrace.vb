@@ -157,6 +157,7 @@ Public Class MenuSetupRecordingTrace
 
             g = Me.CreateGraphics
             menus.drawmenu(g)
+            g.Dispose()
 
             timerUpdateHeader.Enabled = True
         End If
@@ -259,6 +260,7 @@ Public Class MenuSetupRecordingTrace
 
         g = Me.CreateGraphics
         menus.drawmenu(g)
+        g.Dispose()
     End Sub
 
     Private Sub picboxSoftC_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
@@ -268,6 +270,7 @@ Public Class MenuSetupRecordingTrace
 
         g = Me.CreateGraphics
         menus.drawmenu(g)
+        g.Dispose()
     End Sub
 
     Private Sub picboxSoftD_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
