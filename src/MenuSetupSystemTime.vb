@@ -159,6 +159,7 @@ Public Class MenuSetupSystemTime
                 menuupdate()
                 graphics = Me.CreateGraphics
                 menus.drawmenu(graphics)
+                graphics.Dispose()
 
                 timerUpdateHeader.Enabled = True
             End If
@@ -235,6 +236,7 @@ Public Class MenuSetupSystemTime
         menus.Menu_Up()
         graphics = Me.CreateGraphics
         menus.drawmenu(graphics)
+        graphics.Dispose()
     End Sub
     Private Sub picboxSoftC_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Dim graphics As Drawing.Graphics
@@ -242,6 +244,7 @@ Public Class MenuSetupSystemTime
         menus.Menu_Down()
         graphics = Me.CreateGraphics
         menus.drawmenu(graphics)
+        graphics.Dispose()
     End Sub
     Private Sub picboxSoftD_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         menus.action = classmenu.menuaction.selected
