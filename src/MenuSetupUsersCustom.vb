@@ -198,6 +198,7 @@ Public Class MenuSetupUsersCustom
 
             graph = Me.CreateGraphics
             menus.drawmenu(graph)
+            graph.Dispose()
 
             'Start the timer 
             timerUpdateHeader.Enabled = True
@@ -299,6 +300,7 @@ Public Class MenuSetupUsersCustom
         menus.Menu_Up()
         graph = Me.CreateGraphics
         menus.drawmenu(graph)
+        graph.Dispose()
     End Sub
 
     Private Sub picboxSoftC_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
@@ -306,6 +308,7 @@ Public Class MenuSetupUsersCustom
         menus.Menu_Down()
         graph = Me.CreateGraphics
         menus.drawmenu(graph)
+        graph.Dispose()
 
     End Sub
 
