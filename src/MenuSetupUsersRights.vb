@@ -84,6 +84,7 @@ Public Class MenuSetupUsersRights
             Me.menuupdate()
             Dim graphicsobject As Graphics = Me.CreateGraphics
             menus.drawmenu(graphicsobject)
+            graphicsobject.Dispose()
             timerUpdateHeader.Enabled = True
         End If
     End Sub
@@ -177,11 +178,13 @@ Public Class MenuSetupUsersRights
         menus.Menu_Up()
         Dim graphicsobject As Graphics = Me.CreateGraphics
         menus.drawmenu(graphicsobject)
+        graphicsobject.Dispose()
     End Sub
     Private Sub picboxSoftC_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         menus.Menu_Down()
         Dim graphicsobject As Graphics = Me.CreateGraphics
         menus.drawmenu(graphicsobject)
+        graphicsobject.Dispose()
     End Sub
     Private Sub picboxSoftD_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
 
@@ -244,7 +247,7 @@ Public Class MenuSetupUsersRights
         Dim buttontext As String
         buttontext = lang.keyrefs(8)
         Dim graphicsobject As System.Drawing.Graphics = e.Graphics
-        drawbutton(buttontext, graphicsobject, picboxSoftB, stdfont, stdpen, stdbrush, globals.enumButtonTypes.middleleft)
+        drawbutton(buttontext, graphicsobject, picboxSoftD, stdfont, stdpen, stdbrush, globals.enumButtonTypes.middleleft)
     End Sub
 #End Region
 
