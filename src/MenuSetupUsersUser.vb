@@ -266,6 +266,7 @@ Public Class MenuSetupUsersUser
             menuupdate()
             g = Me.CreateGraphics
             globals.menus.drawmenu(g)
+            g.Dispose()
             timerUpdateHeader.Enabled = True
         End If
 
@@ -369,6 +370,7 @@ Public Class MenuSetupUsersUser
         Dim g As Graphics
         g = Me.CreateGraphics
         globals.menus.drawmenu(g)
+        g.Dispose()
     End Sub
 
     Private Sub picboxSoftC_Click(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -376,6 +378,7 @@ Public Class MenuSetupUsersUser
         Dim g As Graphics
         g = Me.CreateGraphics
         globals.menus.drawmenu(g)
+        g.Dispose()
     End Sub
 
     Private Sub picboxSoftD_Click(ByVal sender As Object, ByVal e As System.EventArgs)
