@@ -270,7 +270,9 @@ Public Class MenuSetupUsersUserPairRFID
         selrect = New Rectangle((1 + rfidflashingframe) * 36, 78, 36, 26)
         drawrect = New Rectangle(31, 7, 36, 26)
         g.DrawImage(My.Resources.bm_RFIDsymbols, drawrect, selrect, GraphicsUnit.Pixel)
+        Dim oldframe As Image = picRFIDSymbol.Image
         picRFIDSymbol.Image = frame
+        If oldframe IsNot Nothing Then oldframe.Dispose()
         g.Dispose()
     End Sub
 
