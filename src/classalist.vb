@@ -174,6 +174,8 @@ Public Class classalist
         g.DrawImage(workimage, 0, headerheight + 4)
         workimage.Dispose()
         workg.Dispose()
+        currentbrush.Dispose()
+        boldfont.Dispose()
     End Sub
 
 
