@@ -95,7 +95,7 @@ Public Class classmenu
                     num = "0."
                 End If
                 ItemFCL = g.MeasureString(num, stdsmallfont)
-                f2.DrawString(num, stdsmallfont, New SolidBrush(Color.Black), 60, ypos + 7)
+                f2.DrawString(num, stdsmallfont, Brushes.Black, 60, ypos + 7)
             End If
             ItemFCL = f2.MeasureString(s, stdfontbold)      'calculate how many pixels wide this string is?
             Dim FontColor As Color
@@ -137,6 +137,7 @@ Public Class classmenu
                 ' The dashed leader runs from 10 px after the name to 10 px before the value, on
                 ' the text baseline.
                 f2.DrawLine(bit, 85 + CInt(ItemFCL.Width) + 10, ypos + CInt(ItemFCL.Height) - 4, xpos2 - 10, ypos + CInt(ItemFCL.Height) - 4)
+                bit.Dispose()
                 HighLight_Menu_Value(f2, n = menus.curpos, V, xpos2, ypos, FontColor, backgroundcolour, stdfont, menus.item(n).flags)
             End If
 
@@ -178,6 +179,7 @@ Public Class classmenu
         ' disposed here.
         MaskImage.Dispose()
         f2.Dispose()
+        BGC.Dispose()
 
     End Sub
 
@@ -216,6 +218,9 @@ Public Class classmenu
         ' text is drawn in white.
         If HighLight Then
             'The screen is highlighed black so we must return the highlight to white
+            BC.Dispose()
+            BR.Dispose()
+            NC.Dispose()
             BC = New Pen(Forecolor)
             BR = New SolidBrush(Forecolor)
             NC = New SolidBrush(Color.White)
@@ -270,6 +275,9 @@ Public Class classmenu
             .DrawString(Text, FontDetails, NC, XStart, YStart)
 
         End With
+        BC.Dispose()
+        BR.Dispose()
+        NC.Dispose()
         gr = Nothing
         BC = Nothing
         BR = Nothing
@@ -335,10 +343,10 @@ Public Class classmenu
                     y = YStart + Height \ 4 + 1
                     x = xpos + 2 + 3
                     Dim ArrowRight() As Point = {New Point(x, y - 4), New Point(x + 6, y), New Point(x, y + 4)}
-                    .FillPolygon(New SolidBrush(Forecolor), ArrowRight)
+                    .FillPolygon(NC, ArrowRight)
                     y = YStart + Height - Height \ 4 - 1
                     Dim ArrowLeft() As Point = {New Point(x + 6, y - 4), New Point(x, y), New Point(x + 6, y + 4)}
-                    .FillPolygon(New SolidBrush(Forecolor), ArrowLeft)
+                    .FillPolygon(NC, ArrowLeft)
 
                 End If
             End If
@@ -347,6 +355,9 @@ Public Class classmenu
         End With
 
 
+        BC.Dispose()
+        BR.Dispose()
+        NC.Dispose()
         gr = Nothing
         BC = Nothing
         BR = Nothing
