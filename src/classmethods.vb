@@ -104,7 +104,7 @@ Public Class classmethods
                     s = lang.values(157)
                 End If
             Else
-                s = methods.selectedmethod.tubelength.ToString("0")
+                s = Me.tubelength.ToString("0")
                 If showunits Then
                     s = s & "mm"
                 End If
@@ -238,8 +238,8 @@ Public Class classmethods
                         templimit.lower = 0
                     End If
                     s = s & CByte(templimit.parameter).ToString & ","
-                    s = s & templimit.upper.ToString & ","
                     s = s & templimit.lower.ToString & ","
+                    s = s & templimit.upper.ToString & ","
                 Next
                 For x = 0 To 5
                     s = s & eqconsts(x).ToString & ","
@@ -316,7 +316,7 @@ Public Class classmethods
             End If
             s = s & stabs(stability.mode) & ","
             If limits.items.Count = 0 Then s = s & "none," Else s = s & "set,"
-            Dim eq As Integer = CInt(scales.items(scales.findindex(methodtoedit.scale, True)).equation)
+            Dim eq As Integer = CInt(scales.items(scales.findindex(Me.scale, True)).equation)
             ' Equations 100 and 1 add the multiplier. Only equation 100 also adds the range text.
             If eq = 100 Or eq = 1 Then
                 s = s & Me.multi.ToString & ","
@@ -380,6 +380,7 @@ Public Class classmethods
         'clear method array so they can be read from the database
         methods.items.Clear()
         If Get_Table("methods", tablevalues, numfields, numrecords, "i", "*", "") Then
+            worked = True
             For i = 0 To numrecords - 1
                 newmethod = New classmethod
                 newmethod.name = tablevalues(0, i)
@@ -517,7 +518,7 @@ Public Class classmethods
         methods.items.Add(newmethod) 'add new method to the array...
         ' With hidenom set, selection is moved off the two built-in methods and the new setpoint
         ' is sent to the peltier.
-        If methods.hidenom And (methods.selected < 2) Then
+        If methods.hidenom And (methods.selected < 2) And (methods.items.Count > 2) Then
             methods.selected = 2
             tec.changepeltiersetpoint(methods.items.Item(methods.selected).settemp)
         End If

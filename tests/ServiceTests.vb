@@ -202,6 +202,8 @@ Public Class ServiceTests
             answering(Of frmOBDAREX_Msgpopup)(Keys.F3, Sub() f.menuactions())
             Assert.Equal("000", users.member(2).pin)
             Assert.Equal(1.25R, optics.calib.current.spanconst)
+            ' With the built-in methods hidden, the default methods still come back.
+            methods.hidenom = 1
             f.deflevel = 4
             f.setuptext(True)
             menus.curpos = 6
@@ -209,6 +211,7 @@ Public Class ServiceTests
             answering(Of frmOBDAREX_Msgpopup)(Keys.F3, Sub() f.menuactions())
         End Using
         Assert.Equal(1.0R, optics.calib.current.spanconst)
+        Assert.Equal("span", methods.items(1).name)
         menus.clear(True)
     End Sub
 

@@ -164,6 +164,13 @@ Public Class SetupTests
         Assert.Equal(2, methods.items.Count)
         Assert.Equal(-1, methods.findindex("sucrose"))
         Assert.Equal(0, CInt(methods.selected))
+
+        ' A method added with limits keeps its lower and upper limit.
+        edited.name = "glucose"
+        methods.add(edited)
+        methods.loadfromdatabase()
+        Assert.Equal(-5.0F, methods.items(methods.findindex("glucose")).limits.items(0).lower)
+        methods.remove("glucose")
     End Sub
 
     <Fact>
