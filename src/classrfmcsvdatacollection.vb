@@ -96,7 +96,10 @@ Public Class classRFMCSVDataCollection
                             If dataindex < data.Length - 2 Then dataindex = dataindex + 1
                         End If
                     End If
-                    If rfmdata(0) = &HA Then dataready = True
+                    If rfmdata(0) = &HA Then
+                        dataready = True
+                        Exit Do
+                    End If
                 Loop
             End If
             If dataready = True Then
