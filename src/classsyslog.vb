@@ -96,8 +96,11 @@ Public Class classsyslog
             queue.Add(syslogitem)
         Else
             busy = True
-            add(syslogitem)
-            busy = False
+            Try
+                add(syslogitem)
+            Finally
+                busy = False
+            End Try
         End If
 
         Return True
@@ -237,7 +240,7 @@ Public Class classsyslog
             "'" & lastbackup & "'")
         End If
 
-        save_lastbackup = SQL.DB_Open(False, "", "")
+        save_lastbackup = SQL.DB_Open(False, "", "") And save_lastbackup
 
     End Function
 
