@@ -426,6 +426,9 @@ Public Class classusers
         Dim deleteduser As Integer
         Dim userindex As Integer
         userindex = users.findname(username, False)
+        If userindex = 0 Then
+            Return False
+        End If
         deleteduser = users.member(userindex).i
         If userindex < users.loggedin Then
             users.loggedin = users.loggedin - 1
@@ -503,56 +506,78 @@ Public Class classusers
                 End If
                 users.member.Add(member)
             Next
+        Else
+            errorthere = True
         End If
 
         readret = SQL.Get_Text_Generic("value", "config", "lookup='users_protectionlevel'", tempstr)
         If readret Then
             users.protectionlevel = Convert.ToByte(tempstr)
+        Else
+            errorthere = True
         End If
 
         readret = SQL.Get_Text_Generic("value", "config", "lookup='users_selectiontype'", tempstr)
         If readret Then
             users.selectiontype = Convert.ToByte(tempstr)
+        Else
+            errorthere = True
         End If
 
         readret = SQL.Get_Text_Generic("value", "config", "lookup='users_pinlength'", tempstr)
         If readret Then
             users.pinlength = Convert.ToByte(tempstr)
+        Else
+            errorthere = True
         End If
 
         readret = SQL.Get_Text_Generic("value", "config", "lookup='users_maxage'", tempstr)
         If readret Then
             users.maxage = Convert.ToInt16(tempstr)
+        Else
+            errorthere = True
         End If
 
         readret = SQL.Get_Text_Generic("value", "config", "lookup='users_rememberlastuser'", tempstr)
         If readret Then
             users.rememberlastuser = Convert.ToInt16(tempstr)
+        Else
+            errorthere = True
         End If
 
         readret = SQL.Get_Text_Generic("value", "config", "lookup='users_prohibitrecycling'", tempstr)
         If readret Then
             users.prohibitrecycling = Convert.ToByte(tempstr)
+        Else
+            errorthere = True
         End If
 
         readret = SQL.Get_Text_Generic("value", "config", "lookup='users_userlockout'", tempstr)
         If readret Then
             users.userlockout = Convert.ToByte(tempstr)
+        Else
+            errorthere = True
         End If
 
         readret = SQL.Get_Text_Generic("value", "config", "lookup='users_fastchange'", tempstr)
         If readret Then
             users.fastchange = Convert.ToByte(tempstr)
+        Else
+            errorthere = True
         End If
 
         readret = SQL.Get_Text_Generic("value", "config", "lookup='users_pinresetonly'", tempstr)
         If readret Then
             users.pinresetonly = Convert.ToByte(tempstr)
+        Else
+            errorthere = True
         End If
 
         readret = SQL.Get_Text_Generic("value", "config", "lookup='users_keeploggedin'", tempstr)
         If readret Then
             users.keeploggedin = Convert.ToInt16(tempstr)
+        Else
+            errorthere = True
         End If
 
         SQL.DB_Open(False, "", "")
