@@ -387,10 +387,10 @@ Public Class frmMultiResults
     Private Sub frmOBDAREX_MainMenu_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
         drawmenuframe(e.Graphics, True)
 
-        ' Text drawn with CreateGraphics is not kept by the form; a repaint clears it. Later
-        ' redraws come from the header tick and each new reading.
-        If lastResults.Count = 1 Then
-            'first time paint event fired, update any text etc.
+        ' Text drawn with CreateGraphics is not kept by the form; a repaint clears it, so it is
+        ' redrawn here as well as from the header tick and each new reading.
+        If lastResults.Count > 0 Then
+            'paint event fired, update any text etc.
             'in documentation redraw event fired when form becomes visible
             updateProgress()
             updateLastResults()
@@ -405,7 +405,9 @@ Public Class frmMultiResults
         Dim g As Graphics = Me.CreateGraphics
         ' Two text rows just below the header are cleared and redrawn each time.
         midlevel = headerheight + 8
-        g.FillRectangle(New SolidBrush(backgroundcolour), 0, midlevel, screenwidth, yinc * 2)
+        Using bgbrush As New SolidBrush(backgroundcolour)
+            g.FillRectangle(bgbrush, 0, midlevel, screenwidth, yinc * 2)
+        End Using
 
         g.DrawString(lang.names(333), stdfont, stdbrushblack, CType(colA, Single), CType(midlevel, Single))
 
@@ -449,7 +451,9 @@ Public Class frmMultiResults
         Dim YT As Integer = 110
 
         g = Me.CreateGraphics
-        g.FillRectangle(New SolidBrush(backgroundcolour), 0, YT, screenwidth, screenheight - YT - footerheight - 8)
+        Using bgbrush As New SolidBrush(backgroundcolour)
+            g.FillRectangle(bgbrush, 0, YT, screenwidth, screenheight - YT - footerheight - 8)
+        End Using
 
         g.DrawLine(stdpen, xoffset, YT + yinc + ypadding - 6, screenwidth - xoffset, YT + yinc + ypadding - 6)
 
