@@ -224,9 +224,11 @@ Partial Public Class frmOBDAREX_AlphaEntry
         drawmenuframe(bms, True)
 
         'draw box round display
-        bms.DrawRectangle(New Pen(Color.Black), _
+        Dim boxpen As New Pen(Color.Black)
+        bms.DrawRectangle(boxpen, _
         paneltxtValueBack.Left - 3, paneltxtValueBack.Top - 3, _
         paneltxtValueBack.Width + 5, paneltxtValueBack.Height + 5)
+        boxpen.Dispose()
 
         ' The choices strip is shown only while a keypad character is still pending, that is,
         ' within 1 s of the last press.
@@ -245,6 +247,7 @@ Partial Public Class frmOBDAREX_AlphaEntry
             tf = bms.MeasureString(lang.names(126), f)
             bms.DrawLine(stdpen, 32 + tf.Width, 188, 460, 188)
             bms.DrawString(alphain.note, f, stdbrushblack, New Rectangle(46, 199, 396, 22))
+            f.Dispose()
         End If
 
         If alphain.allowcase Then
@@ -593,6 +596,7 @@ Partial Public Class frmOBDAREX_AlphaEntry
         If g.MeasureString(labTitle.Text, labTitle.Font).Width > labTitle.Width Then
             trimstring(g, labTitle.Font, labTitle.Text, "...", labTitle.Width - 2)
         End If
+        g.Dispose()
     End Sub
 
 
