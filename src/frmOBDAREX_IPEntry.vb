@@ -192,9 +192,10 @@ Public Class frmOBDAREX_IPEntry
         Else
             ' An empty last field blocks finishing.
             If txt.Text <> "" Then
-                updateipaddress()
-                ipaddressin.action = classipaddressin.ipaddressinaction.enter
-                Me.DialogResult = Windows.Forms.DialogResult.OK
+                If updateipaddress() Then
+                    ipaddressin.action = classipaddressin.ipaddressinaction.enter
+                    Me.DialogResult = Windows.Forms.DialogResult.OK
+                End If
             End If
         End If
     End Sub
@@ -207,9 +208,10 @@ Public Class frmOBDAREX_IPEntry
     ''' Finishes from whichever field is active, not only the last.
     ''' </summary>
     Private Sub picboxSoftD_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        updateipaddress()
-        ipaddressin.action = classipaddressin.ipaddressinaction.enter
-        Me.DialogResult = Windows.Forms.DialogResult.OK
+        If updateipaddress() Then
+            ipaddressin.action = classipaddressin.ipaddressinaction.enter
+            Me.DialogResult = Windows.Forms.DialogResult.OK
+        End If
     End Sub
     Private Sub picboxSoftD_LongClick(ByVal sender As System.Object, ByVal e As System.EventArgs)
 
@@ -448,6 +450,7 @@ Public Class frmOBDAREX_IPEntry
         If g.MeasureString(labTitle.Text, labTitle.Font).Width > labTitle.Width Then
             trimstring(g, labTitle.Font, labTitle.Text, "...", labTitle.Width - 2)
         End If
+        g.Dispose()
     End Sub
     Private Sub txtValue_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtAddress0.TextChanged
         If txtAddress0.Text <> "" Then
