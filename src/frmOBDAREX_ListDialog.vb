@@ -32,9 +32,9 @@ Public Class frmOBDAREX_ListDialog
                 ' Digit keys 1-9 pick items 0-8 and key 0 picks item 9. The cursor moves here and
                 ' the timer starts; KeyUp confirms, or the tick does if the key is held.
                 Case 48 To 57
-                    lastkeydown = Chr(e.KeyData)
+                    lastkeydown = Chr(e.KeyCode)
                     Dim index As Byte
-                    index = e.KeyData - Keys.D0
+                    index = e.KeyCode - Keys.D0
                     ' Key 0 stands for the tenth item, so 0 maps to index 10, which becomes curpos
                     ' 9.
                     If index = 0 Then index = 10
@@ -47,7 +47,7 @@ Public Class frmOBDAREX_ListDialog
                     End If
                 Case 96 To 105
                     'For the numeric keypad
-                    lastkeydown = Chr(e.KeyData - Keys.D0)
+                    lastkeydown = Chr(e.KeyCode - Keys.D0)
                     'GLOB060 DO IT COHESIVELY
                     Dim index As Byte
                     ' NumPad0 to NumPad9 use the same item mapping as the top-row digits.
@@ -94,7 +94,7 @@ Public Class frmOBDAREX_ListDialog
                     alist.drawlist(g)
                 Case 48 To 57
                     Dim index As Byte
-                    index = e.KeyData - Keys.D0
+                    index = e.KeyCode - Keys.D0
                     If index = 0 Then index = 10
                     If index <= alist.items.Count Then
                         alist.curpos = index - 1
@@ -117,6 +117,7 @@ Public Class frmOBDAREX_ListDialog
                         'GLOB061 replicate actions for numberic keypad
                     End If
             End Select
+            g.Dispose()
 
         End If
 
@@ -151,6 +152,7 @@ Public Class frmOBDAREX_ListDialog
         If alist.curpos < alist.topitem Then alist.topitem = alist.topitem - 5
         Dim g As Graphics = Me.CreateGraphics
         alist.drawlist(g)
+        g.Dispose()
     End Sub
     Private Sub picboxSoftB_LongClick(ByVal sender As Object, ByVal e As System.EventArgs)
 
@@ -170,6 +172,7 @@ Public Class frmOBDAREX_ListDialog
         If alist.curpos > alist.topitem + 9 Then alist.topitem = alist.topitem + 5
         Dim g As Graphics = Me.CreateGraphics
         alist.drawlist(g)
+        g.Dispose()
     End Sub
     Private Sub picboxSoftC_LongClick(ByVal sender As Object, ByVal e As System.EventArgs)
 
@@ -354,7 +357,7 @@ Public Class frmOBDAREX_ListDialog
         timerUpdateHeader.Enabled = False
         ' A select on a disabled item sets no DialogResult, so the dialog stays open. A hold
         ' returns OK whether or not the item is enabled.
-        If alist.action = classalist.actionresult.selected And itemenabled(alist.curpos) Then
+        If alist.action = classalist.actionresult.selected AndAlso itemenabled(alist.curpos) Then
             Me.DialogResult = Windows.Forms.DialogResult.OK
         ElseIf alist.action = classalist.actionresult.held Then
             Me.DialogResult = Windows.Forms.DialogResult.OK
@@ -365,6 +368,7 @@ Public Class frmOBDAREX_ListDialog
         If alist.action <> classalist.actionresult.quit And alist.action <> classalist.actionresult.selected Then
             Dim g As Graphics = Me.CreateGraphics
             alist.drawlist(g)
+            g.Dispose()
         End If
         timerUpdateHeader.Enabled = True
     End Sub
@@ -375,5 +379,6 @@ Public Class frmOBDAREX_ListDialog
         If g.MeasureString(labTitle.Text, labTitle.Font).Width > labTitle.Width Then
             trimstring(g, labTitle.Font, labTitle.Text, "...", labTitle.Width - 2)
         End If
+        g.Dispose()
     End Sub
 End Class

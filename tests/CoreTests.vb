@@ -221,6 +221,9 @@ Public Class CoreTests
         ' Digit 5 picks the fifth item.
         drive(Of frmOBDAREX_ListDialog)(Sub() alist.autolistfromarray(choice, "List", items), Sub(f) press(f, Keys.D5))
         Assert.Equal(4, choice)
+        ' Quit also leaves an empty list.
+        drive(Of frmOBDAREX_ListDialog)(Sub() alist.autolistfromarray(choice, "List", New String() {}), Sub(f) press(f, Keys.Escape))
+        Assert.Equal(classalist.actionresult.quit, alist.action)
         ' autolist offers the language's values from a position.
         Dim resolution As Byte = 1
         drive(Of frmOBDAREX_ListDialog)(Sub() alist.autolist(resolution, "List", 29, 4), Sub(f) strokes(f, "", Keys.Down, Keys.Enter))
