@@ -341,6 +341,8 @@ Public Class frmOBDAREX_Msgpopup
             ' of the message area, which starts at x 115.
             Dim destRect As New Rectangle(17, 64, bmp_image.Width, bmp_image.Height)
             e.Graphics.DrawImage(bmp_image, destRect, 0, 0, bmp_image.Width, bmp_image.Height, Drawing.GraphicsUnit.Pixel, imgAttr)
+            imgAttr.Dispose()
+            bmp_image.Dispose()
         End If
         ' The message wraps within a 335x144 box starting at (115, 72), ending just above the soft
         ' keys at y 219.
@@ -355,6 +357,7 @@ Public Class frmOBDAREX_Msgpopup
         If g.MeasureString(labTitle.Text, labTitle.Font).Width > labTitle.Width Then
             globals.trimstring(g, labTitle.Font, labTitle.Text, "...", labTitle.Width - 2)
         End If
+        g.Dispose()
     End Sub
 
 
