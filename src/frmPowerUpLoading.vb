@@ -185,7 +185,10 @@ Public Class frmPowerUpLoading
         trect = New Rectangle(56, 147, 16, 16)
         ' This draws straight to the screen, just left of labStatus. The form does not keep it,
         ' and the next tick redraws it.
-        gfx.DrawImage(My.Resources.bm_tinywhiteonblack, trect, drect, GraphicsUnit.Pixel)
+        Dim bmpspinner As Bitmap = My.Resources.bm_tinywhiteonblack
+        gfx.DrawImage(bmpspinner, trect, drect, GraphicsUnit.Pixel)
+        bmpspinner.Dispose()
+        gfx.Dispose()
         index += 1
         If index > 7 Then index = 0
 
@@ -199,17 +202,17 @@ Public Class frmPowerUpLoading
 
         objTASoft = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Comm\FTPD", True)
         strResult = CType(objTASoft.GetValue("UseAuthentication", ""), String)
-        If CInt(strResult) <> 1 Then
+        If strResult = "" OrElse CInt(strResult) <> 1 Then
             objTASoft.SetValue("UseAuthentication", "1")
             changedhappened = True
         End If
         strResult = CType(objTASoft.GetValue("AllowAnonymous", ""), String)
-        If CInt(strResult) <> 0 Then
+        If strResult = "" OrElse CInt(strResult) <> 0 Then
             objTASoft.SetValue("AllowAnonymous", "0")
             changedhappened = True
         End If
         strResult = CType(objTASoft.GetValue("AllowAnonymousUpload", ""), String)
-        If CInt(strResult) <> 0 Then
+        If strResult = "" OrElse CInt(strResult) <> 0 Then
             objTASoft.SetValue("AllowAnonymousUpload", "0")
             changedhappened = True
         End If
@@ -276,6 +279,7 @@ Public Class frmPowerUpLoading
 
         Do
             failedtorestore = False
+            nobackup = False
             instruments = colourandconnect.usbdisk.restoreoptionsinstr
 
             If instruments.Length > 0 Then

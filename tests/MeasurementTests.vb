@@ -51,9 +51,14 @@ Public Class MeasurementTests
         Global.PRILATEC.My.MyProject.Forms.frmMeasurementDisplay.TimerHalfSecond.Enabled = False
         Global.PRILATEC.My.MyProject.Forms.frmMeasurementDisplay.timerBackgroundTasksOneSecond.Enabled = False
         methods.items.Clear()
+        ' An FTP value the device does not hold yet is set.
+        Using ftp = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Comm\FTPD", True)
+            ftp.DeleteValue("AllowAnonymous", False)
+        End Using
         Dim shown As DialogResult
         answering(Of frmOBDAREX_Msgpopup)(WinKeys.F1, Sub() shown = Global.PRILATEC.My.MyProject.Forms.frmPowerUpLoading.ShowDialog())
         Assert.Equal(DialogResult.OK, shown)
+        Assert.Equal("0", Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Comm\FTPD").GetValue("AllowAnonymous"))
         Assert.True(ComPol.IsOpen)
         Assert.Equal("normal", methods.items(0).name)
         Assert.True(scales.findindex("iss (°z)", True) >= 0)
