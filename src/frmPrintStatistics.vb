@@ -169,6 +169,7 @@ Public Class frmPrintStatistics
             ' print
             Dim g As Graphics = Me.CreateGraphics
             DrawPopupMessage(g, lang.dialogs(382), stdfont, "")
+            g.Dispose()
             ' The live result is saved here and restored after printing, because result is
             ' overwritten below to carry the means.
             tempresult.copycontents(result, tempresult)
@@ -310,7 +311,7 @@ Public Class frmPrintStatistics
 
     Private Sub picboxSoftD_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles picboxSoftD.Paint
         If statresults.count < 10 Then
-            drawbutton(lang.keyrefs(22), e.Graphics, picboxSoftB, stdfont, stdpen, stdbrush, enumButtonTypes.middleleft)
+            drawbutton(lang.keyrefs(22), e.Graphics, picboxSoftD, stdfont, stdpen, stdbrush, enumButtonTypes.middleleft)
         End If
 
     End Sub
