@@ -402,7 +402,7 @@ Public Class frmSetupWizard
 
         screengraphics = picProgress.CreateGraphics
         screengraphics.Clear(backgroundcolour)
-        screengraphics.DrawRectangle(New Pen(Color.Black), 0, 0, picProgress.Width - 1, picProgress.Height - 1)
+        screengraphics.DrawRectangle(Pens.Black, 0, 0, picProgress.Width - 1, picProgress.Height - 1)
         Dim whatstringbuilder As New System.Text.StringBuilder
         whatstringbuilder.AppendFormat(lang.dialogs(477), fileno.ToString, nooffiles.ToString)
         screengraphics.DrawString(whatstringbuilder.ToString, stdfontbold, stdbrushblack, 16, 10)
@@ -410,6 +410,7 @@ Public Class frmSetupWizard
         ' margin. A 398 px panel leaves 358 px.
         trimstring(screengraphics, stdfont, filename, "...", (picProgress.Width - 32 - 8))
         screengraphics.DrawString(filename, stdfont, stdbrushblack, 32, 42)
+        screengraphics.Dispose()
     End Sub
 
     Private Sub updateProgressBackingup()
