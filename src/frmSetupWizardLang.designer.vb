@@ -25,7 +25,9 @@ Partial Class frmSetupWizardLang
         Me.picboxSoftA = New System.Windows.Forms.PictureBox()
         Me.picboxSoftC = New System.Windows.Forms.PictureBox()
         Me.picboxSoftB = New System.Windows.Forms.PictureBox()
+        Me.components = New System.ComponentModel.Container()
         Me.timerUpdateHeader = New System.Windows.Forms.Timer()
+        Me.components.Add(Me.timerUpdateHeader)
         Me.SuspendLayout()
         '
         'labTitle

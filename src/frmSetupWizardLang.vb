@@ -70,7 +70,9 @@ Public Class frmSetupWizardLang
             ' rather than the English list entry.
             config.disp.language = lang.loaded
             config.disp.save(True)
-            ' Setting DialogResult closes the form when it was shown with ShowDialog.
+            ' Setting DialogResult closes the form when it was shown with ShowDialog; Load starts
+            ' the header timer again when it is shown again.
+            timerUpdateHeader.Enabled = False
             Me.DialogResult = Windows.Forms.DialogResult.OK
         End If
 
