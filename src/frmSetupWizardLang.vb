@@ -253,6 +253,10 @@ Public Class frmSetupWizardLang
 
         Next
 
+        westfont.Dispose()
+        chinesefont.Dispose()
+        koreanfont.Dispose()
+
     End Sub
 
 
