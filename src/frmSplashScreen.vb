@@ -42,7 +42,9 @@ Public Class frmSplashScreen
         e.Graphics.Clear(Color.Black)
 
         'Form Area.
-        e.Graphics.FillRectangle(New SolidBrush(backgroundcolour), 0, headerheight + 4, 480, screenheight - footerheight - headerheight - 8)
+        Dim bgbrush As New SolidBrush(backgroundcolour)
+        e.Graphics.FillRectangle(bgbrush, 0, headerheight + 4, 480, screenheight - footerheight - headerheight - 8)
+        bgbrush.Dispose()
 
         Dim picture As Bitmap
         If instrument.isADP() Then
@@ -60,6 +62,9 @@ Public Class frmSplashScreen
         e.Graphics.DrawImage(picture, rec, 0, 0, picture.Width, picture.Height, GraphicsUnit.Pixel, ia)
         ' Drops the first three characters, so "ADP430" is drawn as "430".
         e.Graphics.DrawString(instrument.model.Substring(3), instrtypefont, stdbrushblack, 186, 91)
+        instrtypefont.Dispose()
+        ia.Dispose()
+        picture.Dispose()
     End Sub
 
     Private Sub TimerOneTimeOnly_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TimerOneTimeOnly.Tick
@@ -210,7 +215,9 @@ Public Class frmSplashScreen
                 End If
 
                 ' Substring(2, 5) needs at least 7 characters in pol.serial.
-                instrument.serialno = "PA" + pol.serial.Substring(2, 5)
+                If pol.serial.Length >= 7 Then
+                    instrument.serialno = "PA" + pol.serial.Substring(2, 5)
+                End If
                 calib.current.spanconst = pol.spancu
                 calib.current.vledsp = pol.vledsp
                 calib.factory.spanconst = pol.spanfc
