@@ -295,11 +295,13 @@ Public Class MenuSetupRecording
             If Not (config.record.mode = 0) And Not (config.record.mode = 2) And (config.record.printer = 0) And (config.record.limsformat = 0) Then
 
                 msgpopup.showdialog(lang.titles(57), lang.dialogs(171 + 210), lang.keyrefsmuli(0, 0, 0, 16), 2, False, False, False, False, False)
+                menus.action = classmenu.menuaction.none
 
             ElseIf (config.record.mode = 4) And (config.record.printer = 0) Then
 
                 ' Mode 4 also needs a printer, whatever the limsformat.
                 msgpopup.showdialog(lang.titles(57), lang.dialogs(171 + 210), lang.keyrefsmuli(0, 0, 0, 16), 2, False, False, False, False, False)
+                menus.action = classmenu.menuaction.none
 
             Else
 
@@ -329,6 +331,8 @@ Public Class MenuSetupRecording
             g = CreateGraphics()
 
             menus.drawmenu(g)
+
+            g.Dispose()
 
             timerUpdateHeader.Enabled() = True
 
@@ -460,6 +464,7 @@ Public Class MenuSetupRecording
         g = Me.CreateGraphics()
 
         menus.drawmenu(g)
+        g.Dispose()
     End Sub
 
     Private Sub picboxSoftC_Click( _
@@ -473,6 +478,7 @@ Public Class MenuSetupRecording
         g = Me.CreateGraphics()
 
         menus.drawmenu(g)
+        g.Dispose()
 
     End Sub
 

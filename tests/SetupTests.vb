@@ -345,16 +345,18 @@ Public Class SetupTests
     Public Sub recording_refuses_to_quit_a_print_mode_without_a_printer_then_saves_the_change()
         config.loadfromdatabase()
         config.record.mode = 1 : config.record.printer = 0 : config.record.limsformat = 0
-        Dim stillopen As Boolean
+        Dim stillopen, headerticks As Boolean
         runscreens(Sub() Global.PRILATEC.My.MyProject.Forms.MenuSetupRecording.ShowDialog(),
             on_(Of MenuSetupRecording)(Sub(f) presskey(f, Keys.Escape)),
             on_(Of frmOBDAREX_Msgpopup)(Sub(f) presskey(f, Keys.F4)),
             on_(Of MenuSetupRecording)(Sub(f)
                                            stillopen = f.DialogResult = DialogResult.None
+                                           headerticks = f.timerUpdateHeader.Enabled
                                            presskey(f, Keys.Left)
                                            presskey(f, Keys.Escape)
                                        End Sub))
         Assert.True(stillopen)
+        Assert.True(headerticks, "the refused quit must start the header clock again")
         Assert.Equal(0, CInt(config.record.mode))
         config.record.mode = 5
         config.loadfromdatabase()
