@@ -3659,19 +3659,18 @@ Partial Module optics
         ' From here on the table is read only through factors. Both names refer to the same 3609
         ' values.
         factors = purityfactor
-        ' The Single reading is widened to Double by adding 0.005, and CInt then rounds to the
-        ' nearest integer. Between them, any reading that is not an exact hundredth moves up to
-        ' the next hundredth. For example, 12.341 gives (12.341 + 0.005) * 100 = 1234.6, which
-        ' rounds to 1235. Likewise 12.349 gives 1235.4, which also rounds to 1235. An exact
-        ' hundredth such as 12.34 sits on the .5 tie. CInt breaks ties to the even integer, so
-        ' whether it becomes 1234 or 1235 depends on how the Single stores it. A reading of 0
-        ' gives 0.5, which rounds to 0. CInt throws OverflowException when the result is outside
+        ' The Single reading is converted to Decimal, which keeps the digits it shows, and
+        ' Math.Ceiling then moves it up to a whole hundredth. Between them, any reading that is
+        ' not an exact hundredth moves up to the next hundredth. For example, 12.341 gives
+        ' 12.341 * 100 = 1234.1, which becomes 1235. Likewise 12.349 gives 1234.9, which also
+        ' becomes 1235. An exact hundredth such as 12.34 gives 1234 and stays on its own row. A
+        ' reading of 0 gives 0. CInt throws OverflowException when the result is outside
         ' the Integer range, so a reading above about 21 million Brix never reaches the range
         ' check.
-        xx = CInt((brix + 0.005) * 100)
+        xx = CInt(Math.Ceiling(CDec(brix) * 100))
 
         ' Readings must round to 10 through 3617 hundredths, which is 0.10 to 36.17 Brix. For
-        ' example, 0.089 gives 9.4, rounds to 9, and is rejected. A reading of 0.095 gives exactly
+        ' example, 0.089 gives 8.9, moves up to 9, and is rejected. A reading of 0.095 gives exactly
         ' 10 and is accepted as row 1. A reading of 36.165 gives 3617 and is accepted as row 3608.
         ' A reading of 36.175 gives 3618 and is rejected. Zero and negative readings always fail
         ' the first test.

@@ -61,6 +61,8 @@ Public Class PurityTests
             ' A faulty equation gives the invalid marker; the sensor thread goes on.
             config.read.purityudequation = "degreea / (brix - 20)"
             Assert.Equal(9999999, purityof(10))
+            ' The sucrose factor of a Brix given at a hundredth is that hundredth's row.
+            Assert.Equal(0.24836F, sapurityfactorlookup(12.35F))
         Finally
             purity.consts(3) = 0
             config.read.purityudequation = equation
