@@ -28,8 +28,8 @@ Partial Module optics
         phaseavgzerooff = -(polsensor.pol.phaseavg) + odphasecorrection(polsensor.pol.absod)
         polsensor.pol.od = 0.0F 'reset OD to 0
 
-        ' The zero is attributed to users.member(0), whereas executespan uses users.loggedin.
-        calib.current.lastzeroby = users.member(0).name
+        ' The zero is attributed to users.member(users.loggedin), as in executespan.
+        calib.current.lastzeroby = users.member(users.loggedin).name
         Dim td As DateTime = Now
         calib.current.lastzerodate = td.ToString(config.datetime.dateformatstring(0)) & " " & td.ToString("HH:mm")
     End Sub
@@ -327,15 +327,15 @@ Partial Module optics
                 Next i2
                 output &= "quality=" & od.ToString & ","
                 For i2 = 0 To 4
-                    output &= "misc_" & Chr(48 + i2) & "=" & eqconsts(i2).ToString & ","
+                    output &= "misc_" & Chr(48 + i2) & "=" & misc(i2).ToString & ","
                 Next i2
                 output &= "[user]='" & SQL.FormatString(user) & "',"
                 output &= "time='" & time & "',"
                 output &= "date='" & vdate & "',"
                 output &= "selectedmethod=" & selectedmethod.ToString & ","
                 output &= "selectedmethodname='" & SQL.FormatString(selectedmethodname) & "',"
-                output &= "selectedscale='" & SQL.FormatString(selectedsecscale) & "',"
-                output &= "selectedtc='" & SQL.FormatString(selectedsectc) & "',"
+                output &= "selectedscale='" & SQL.FormatString(selectedscale) & "',"
+                output &= "selectedtc='" & SQL.FormatString(selectedtc) & "',"
                 output &= "equation=" & equation.ToString & ","
                 output &= "limitcount=" & limitcount.ToString & ","
                 output &= "limlo=" & limlo.ToString & ","

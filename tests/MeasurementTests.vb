@@ -95,7 +95,11 @@ Public Class MeasurementTests
         Dim first As Integer = pol.polbuf
         Assert.True(pol.collect())
         Assert.True(pol.polbuf > first Or pol.polbuf = 6)
+        ' The zero is put down to the user logged in.
+        users.loggedin = 2
         zeropol()
+        users.loggedin = 0
+        Assert.Equal(users.member(2).name, calib.current.lastzeroby)
         calcpol(True, True)
         Assert.Equal(0, result.reading, 2)
         angle("13.5")
