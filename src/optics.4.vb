@@ -487,6 +487,7 @@ Partial Module optics
             success = SQL.Get_Table("items", table, 0, _
                         count, "", "type," & current.output(classcalib.classcalibitem.outputmodes.columnsonly), "")
             If success Then
+                load = True
                 i = 0
                 tempcal = New classcalibitem
                 Me.count = 0
