@@ -615,7 +615,7 @@ Partial Module optics
         nowdt = Now
         ' Built from one captured instant as HH:mm:ss in 24-hour form.
         result.time = nowdt.Hour.ToString("00") & ":" & nowdt.Minute.ToString("00") & ":" & nowdt.Second.ToString("00")
-        result.vdate = Now.ToString(globals.config.datetime.currentdateformat)
+        result.vdate = nowdt.ToString(globals.config.datetime.currentdateformat)
         result.datenum = nowdt
         If globals.maintenance.serviceinspection.overdue Then
             ' When overdue, both daysuntilnextdue values are joined by a comma; otherwise "-,-".
