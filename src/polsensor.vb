@@ -109,7 +109,7 @@ Module polsensor
       If collect And config.service.emulatedpol = 0 Then
         ' Leading control characters (code < 32) are removed so the first field parses as a
         ' number.
-        Do While Asc(indata.Substring(0, 1)) < 32
+        Do While indata.Length > 0 AndAlso Asc(indata.Substring(0, 1)) < 32
           indata = indata.Substring(1, indata.Length - 1)
         Loop
         Dim Buffer() As String = indata.Split(",")
@@ -202,6 +202,7 @@ Module polsensor
         returncode = inputstringcompol(indata)
         DozeMS(50)
         flushcompol()
+        highlevelzero = returncode
       End If
     End Function
     Public Function getinfo() As Boolean
@@ -259,6 +260,7 @@ Module polsensor
         returncode = inputstringcompol(indata)
         buffer = indata.Split(",")
         wavconst = buffer(1)
+        getinfo = returncode
       End If
 
     End Function
@@ -302,10 +304,11 @@ Module polsensor
       Dim restart As Boolean = False
       ' The loop is paused and this waits until it reports paused, so collect cannot change the
       ' timers during the reset. The loop resumes only if it was running before.
-      If polsensor.pol.status = statuses.running Then
+      Dim trd As System.Threading.Thread = polsensor.pol.trdPolarimeter
+      If polsensor.pol.status = statuses.running AndAlso trd IsNot Nothing AndAlso trd.IsAlive AndAlso trd IsNot System.Threading.Thread.CurrentThread Then
         restart = True
         polsensor.pol.pause = True
-        While polsensor.pol.status <> statuses.paused
+        While polsensor.pol.status <> statuses.paused AndAlso trd.IsAlive
           System.Threading.Thread.Sleep(50)
         End While
       End If
@@ -446,6 +449,7 @@ Module polsensor
         If indata = "waking up..." Then IsOn = True
       ElseIf indata = "status=on" Then
         IsOn = True
+        pol.running = True
       End If
     Loop Until IsOn
     'send null => returns sensor status
@@ -471,8 +475,7 @@ Module polsensor
         End If
       Loop Until IsOn Or (timer.Elapsed.TotalSeconds >= 10)                  'failed to finish in 10 seconds
     End If
-    ' pol.running is set True only on ACK. When the sensor was already on, the earlier value is
-    ' returned.
+    ' pol.running is set True on ACK, or when the sensor already reports that it is on.
     Return pol.running
   End Function
   'Sub switchpoloff
@@ -562,6 +565,7 @@ Module polsensor
     ' expects "12345" at offset 11 of the echo, so the serial needs at least 7 characters.
     ComPol.Write(new_serial.Substring(2))
     retstr = inputstringcompol(indata)
+    If indata.Length < 16 Then Return False
     For i = 0 To 4
       If indata.Substring(i + 11, 1) <> new_serial.Substring(2 + i, 1) Then retstr = False
     Next
