@@ -379,8 +379,8 @@ Public Class classsyslog
                     Try
                         ' The Index column is the export row number x, not the stored i.
                         sw.WriteLine(x.ToString & "," & linedata(0) & "," & linedata(1) & "," & _
-                                     linedata(2) & ",""" & linedata(3) & """,""" & _
-                                         linedata(4).Replace("°", "'") & """") 'csv - add quotes around the numeric values and commas - prevents them being formatted - enclosing units affected (partially masses to charge values)
+                                     linedata(2) & ",""" & linedata(3).Replace(DBLQUOTE, DBLQUOTE & DBLQUOTE) & """,""" & _
+                                         linedata(4).Replace("°", "'").Replace(DBLQUOTE, DBLQUOTE & DBLQUOTE) & """") 'csv - add quotes around the numeric values and commas - prevents them being formatted - enclosing units affected (partially masses to charge values)
                     Catch errw As Exception
                         usberror = True
                     End Try
