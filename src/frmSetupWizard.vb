@@ -105,6 +105,7 @@ Public Class frmSetupWizard
     End Sub
 
     Private Sub picboxSoftA_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+        timerUpdateHeader.Enabled = False
         Me.DialogResult = Windows.Forms.DialogResult.OK
     End Sub
 
@@ -157,6 +158,7 @@ Public Class frmSetupWizard
             Me.displayupdate()
             Me.picboxSoftC.Refresh()
         Else
+            timerUpdateHeader.Enabled = False
             Me.DialogResult = Windows.Forms.DialogResult.OK
         End If
     End Sub
