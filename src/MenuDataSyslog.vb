@@ -410,6 +410,7 @@ Public Class MenuDataSyslog
                         ' Drops the bottom row so the list stays at maxnoofeventsshown rows. This
                         ' assumes the page is full, which holds whenever icursor > 0 at the top
                         ' row.
+                        listviewEvents.Items(0).Selected = False
                         listviewEvents.Items.RemoveAt(maxnoofeventsshown - 1)
 
                         ' The Tag is the current top row itself and has not been stepped, so the
@@ -483,6 +484,7 @@ Public Class MenuDataSyslog
                     ' Example: with 15 events, icursor 14 is the end.
                     If icursor < _noofevents - 1 Then
                         icursor = icursor + 1
+                        listviewEvents.Items(CInt(iindex)).Selected = False
                         listviewEvents.Items.RemoveAt(0)
                         'add one at the end
                         iretrieved = CLng(listviewEvents.Items(listviewEvents.Items.Count - 1).Tag)
