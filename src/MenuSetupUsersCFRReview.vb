@@ -171,7 +171,7 @@ Public Class MenuSetupUsersCFRReview
         Call picboxSoftD_Click(sender, e)
     End Sub
     Private Sub picboxSoftD_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles picboxSoftD.Paint
-        Call drawbutton(lang.keyrefs(19 + 0), e.Graphics, picboxSoftB, stdfont, stdpen, stdbrush, enumButtonTypes.middleleft)
+        Call drawbutton(lang.keyrefs(19 + 0), e.Graphics, picboxSoftD, stdfont, stdpen, stdbrush, enumButtonTypes.middleleft)
     End Sub
 
     Private Sub timerUpdateHeader_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles timerUpdateHeader.Tick

@@ -482,7 +482,7 @@ Public Class frmMeasurementDisplay
         ElseIf config.disp.reading = 3 Then
             e.Graphics.FillRectangle(New SolidBrush(COLOUR_BUTTON_RED), 0, 0, picboxSoftD.Width, 6)
         End If
-        drawbutton(softKeys(3), e.Graphics, picboxSoftB, stdfont, stdpen, stdbrush, enumButtonTypes.middleleft)
+        drawbutton(softKeys(3), e.Graphics, picboxSoftD, stdfont, stdpen, stdbrush, enumButtonTypes.middleleft)
     End Sub
 
     Private Sub timerKeydown_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles timerKeydown.Tick
