@@ -196,6 +196,7 @@ Public Class MenuSetupRecordingPortsNetwork
             menuupdate()
             Dim graphics As Graphics = Me.CreateGraphics()
             menus.drawmenu(graphics)
+            graphics.Dispose()
             Me.timerUpdateHeader.Enabled = True
             If dhcpenabled = True Then
                 timerUpdateIPSettings.Enabled = True
@@ -272,12 +273,14 @@ Public Class MenuSetupRecordingPortsNetwork
         menus.Menu_Up()
         Dim graphics As Graphics = Me.CreateGraphics()
         menus.drawmenu(graphics)
+        graphics.Dispose()
     End Sub
 
     Private Sub picboxSoftC_Click(ByVal sender As Object, ByVal e As System.EventArgs)
         menus.Menu_Down()
         Dim graphics As Graphics = Me.CreateGraphics()
         menus.drawmenu(graphics)
+        graphics.Dispose()
     End Sub
 
     Private Sub picboxSoftD_Click(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -480,6 +483,7 @@ Public Class MenuSetupRecordingPortsNetwork
                 gateway = colourandconnect.stringiptoipaddress(gatewayarray(0))
             End If
         End If
+        key.Close()
     End Sub
 
     ''' <summary>
@@ -489,7 +493,9 @@ Public Class MenuSetupRecordingPortsNetwork
     Private Sub timerUpdateIPSettings_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles timerUpdateIPSettings.Tick
         LoadIPSettingsFromRegistry()
         menuupdate()
-        menus.drawmenu(Me.CreateGraphics())
+        Dim g As Graphics = CreateGraphics()
+        menus.drawmenu(g)
+        g.Dispose()
     End Sub
 
 End Class
