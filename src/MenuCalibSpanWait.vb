@@ -28,7 +28,9 @@ Public Class MenuCalibSpanWait
         If polsensor.pol.polbufstatus = polsensor.classPol.polbufstatuses.stable Then
             DialogResult = Windows.Forms.DialogResult.OK
         Else
-            drawprogress(CreateGraphics())
+            Dim g As Graphics = CreateGraphics()
+            drawprogress(g)
+            g.Dispose()
             timerCheckStable.Enabled = True
         End If
     End Sub

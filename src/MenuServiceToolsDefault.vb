@@ -72,7 +72,9 @@ Public Class MenuServiceToolsDefault
         If (menus.item(menus.curpos).flags And 4) = 0 Then
             If (menus.action And classmenu.menuaction.selected) <> 0 Then
                 If msgpopup.showdialog(menus.item(menus.curpos).name, lang.dialogs(581), lang.keyrefsmuli(1, 0, 18, 19), 4, False, False, False, False, False) = 4 Then
-                    DrawPopupMessage(CreateGraphics(), lang.names(120), stdfont, "")
+                    Dim g As Graphics = CreateGraphics()
+                    DrawPopupMessage(g, lang.names(120), stdfont, "")
+                    g.Dispose()
                     If menus.curpos = 6 Then
                         For i = 0 To 5
                             If levels(i) <= deflevel Then restore(i)
@@ -153,12 +155,16 @@ Public Class MenuServiceToolsDefault
 
     Private Sub picboxSoftB_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         menus.Menu_Up()
-        menus.drawmenu(CreateGraphics())
+        Dim g As Graphics = CreateGraphics()
+        menus.drawmenu(g)
+        g.Dispose()
     End Sub
 
     Private Sub picboxSoftC_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         menus.Menu_Down()
-        menus.drawmenu(CreateGraphics())
+        Dim g As Graphics = CreateGraphics()
+        menus.drawmenu(g)
+        g.Dispose()
     End Sub
 
     Private Sub picboxSoftD_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)

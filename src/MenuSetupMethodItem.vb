@@ -328,7 +328,9 @@ Public Class MenuSetupMethodItem
             menus.restorefrom(backupmenus)
             setuptext()
             timerUpdateHeader_Tick(New Object, New System.EventArgs)
-            menus.drawmenu(CreateGraphics())
+            Dim g As Graphics = CreateGraphics()
+            menus.drawmenu(g)
+            g.Dispose()
             timerUpdateHeader.Enabled = True
         End If
     End Sub
@@ -395,12 +397,16 @@ Public Class MenuSetupMethodItem
 
     Private Sub picboxSoftB_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         menus.Menu_Up()
-        menus.drawmenu(CreateGraphics())
+        Dim g As Graphics = CreateGraphics()
+        menus.drawmenu(g)
+        g.Dispose()
     End Sub
 
     Private Sub picboxSoftC_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         menus.Menu_Down()
-        menus.drawmenu(CreateGraphics())
+        Dim g As Graphics = CreateGraphics()
+        menus.drawmenu(g)
+        g.Dispose()
     End Sub
 
     Private Sub picboxSoftD_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)

@@ -83,7 +83,9 @@ Public Class MenuSetupMethodSettings
         Else
             menus.restorefrom(backupmenus)
             menuupdate()
-            menus.drawmenu(CreateGraphics())
+            Dim g As Graphics = CreateGraphics()
+            menus.drawmenu(g)
+            g.Dispose()
             timerUpdateHeader.Enabled = True
         End If
     End Sub
@@ -145,12 +147,16 @@ Public Class MenuSetupMethodSettings
 
     Private Sub picboxSoftB_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         menus.Menu_Up()
-        menus.drawmenu(CreateGraphics())
+        Dim g As Graphics = CreateGraphics()
+        menus.drawmenu(g)
+        g.Dispose()
     End Sub
 
     Private Sub picboxSoftC_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         menus.Menu_Down()
-        menus.drawmenu(CreateGraphics())
+        Dim g As Graphics = CreateGraphics()
+        menus.drawmenu(g)
+        g.Dispose()
     End Sub
 
     Private Sub picboxSoftD_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)

@@ -101,7 +101,9 @@ Public Class MenuSetupReading
         Else
             menus.restorefrom(backupmenus)
             menuupdate()
-            menus.drawmenu(CreateGraphics())
+            Dim g As Graphics = CreateGraphics()
+            menus.drawmenu(g)
+            g.Dispose()
             timerUpdateHeader.Enabled = True
         End If
     End Sub
@@ -163,12 +165,16 @@ Public Class MenuSetupReading
 
     Private Sub picboxSoftB_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         menus.Menu_Up()
-        menus.drawmenu(CreateGraphics())
+        Dim g As Graphics = CreateGraphics()
+        menus.drawmenu(g)
+        g.Dispose()
     End Sub
 
     Private Sub picboxSoftC_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         menus.Menu_Down()
-        menus.drawmenu(CreateGraphics())
+        Dim g As Graphics = CreateGraphics()
+        menus.drawmenu(g)
+        g.Dispose()
     End Sub
 
     Private Sub picboxSoftD_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)

@@ -117,7 +117,9 @@ Public Class Menu_
                 setuptext()
             End If
             timerUpdateHeader_Tick(New Object, New System.EventArgs)
-            menus.drawmenu(CreateGraphics())
+            Dim g As Graphics = CreateGraphics()
+            menus.drawmenu(g)
+            g.Dispose()
             timerUpdateHeader.Enabled = True
         End If
     End Sub
@@ -179,12 +181,16 @@ Public Class Menu_
 
     Private Sub picboxSoftB_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         menus.Menu_Up()
-        menus.drawmenu(CreateGraphics())
+        Dim g As Graphics = CreateGraphics()
+        menus.drawmenu(g)
+        g.Dispose()
     End Sub
 
     Private Sub picboxSoftC_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         menus.Menu_Down()
-        menus.drawmenu(CreateGraphics())
+        Dim g As Graphics = CreateGraphics()
+        menus.drawmenu(g)
+        g.Dispose()
     End Sub
 
     Private Sub picboxSoftD_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
