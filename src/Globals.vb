@@ -7,7 +7,7 @@ Imports System.Security.Cryptography
 
 Module globals
     Public Declare Function keybd_event Lib "CoreDll.dll" (ByVal bVk As Byte, ByVal bScan As Byte, ByVal dwFlags As Integer, ByVal dwExtraInfo As Integer) As Boolean
-    Public Declare Sub mouse_event Lib "CoreDll.dll" (ByVal dwFlags As Long, ByVal dx As Long, ByVal dy As Long, ByVal cButtons As Long, ByVal dwExtraInfo As Long)
+    Public Declare Sub mouse_event Lib "CoreDll.dll" (ByVal dwFlags As Integer, ByVal dx As Integer, ByVal dy As Integer, ByVal cButtons As Integer, ByVal dwExtraInfo As Integer)
     Public Const appPath As String = "\SDMemory\PRILATEC\"
     Public Const instrSerNoPrefix As String = "PA"
     Public Const instrSerNoPrefixOld As String = "PX"
