@@ -419,8 +419,10 @@ Module globals
     Friend Sub drawmenuframe(ByVal g As Drawing.Graphics, Optional ByVal drawheader As Boolean = True) '20121116a
         ' The header band covers y 0 to headerheight + 4, which includes the double rule that
         ' drawmenuheader draws at headerheight and headerheight + 2.
-        g.FillRectangle(New SolidBrush(colourandconnect.COLOUR_HEADER_BACKGROUND), 0, 0, 480, headerheight + 4) 'Header background 
-        g.FillRectangle(New SolidBrush(colourandconnect.COLOUR_HEADER_BACKGROUND), 0, screenheight - footerheight - 4, 480, footerheight + 4) 'Footer background
+        Using headerbrush As New SolidBrush(colourandconnect.COLOUR_HEADER_BACKGROUND)
+            g.FillRectangle(headerbrush, 0, 0, 480, headerheight + 4) 'Header background 
+            g.FillRectangle(headerbrush, 0, screenheight - footerheight - 4, 480, footerheight + 4) 'Footer background
+        End Using
     End Sub
 
     '-------------------------------------------------------------
@@ -825,8 +827,10 @@ Module globals
             iconspace = My.Resources.Resources.bm_smallpling.Width + 5
             stringsize.Width = stringsize.Width + iconspace
         End If
-        g.FillRectangle(New SolidBrush(backgroundcolour), CInt(screenwidth / 2 - stringsize.Width / 2 - borderwidth), CInt(screenheight / 2 - stringsize.Height / 2 - borderwidth), CInt(stringsize.Width + (borderwidth * 2)), CInt(stringsize.Height + (borderwidth * 2)))
-        g.DrawRectangle(New Pen(Color.Black), CInt(screenwidth / 2 - stringsize.Width / 2 - borderwidth), CInt(screenheight / 2 - stringsize.Height / 2 - borderwidth), CInt(stringsize.Width + (borderwidth * 2)), CInt(stringsize.Height + (borderwidth * 2)))
+        Using popupbrush As New SolidBrush(backgroundcolour)
+            g.FillRectangle(popupbrush, CInt(screenwidth / 2 - stringsize.Width / 2 - borderwidth), CInt(screenheight / 2 - stringsize.Height / 2 - borderwidth), CInt(stringsize.Width + (borderwidth * 2)), CInt(stringsize.Height + (borderwidth * 2)))
+        End Using
+        g.DrawRectangle(Pens.Black, CInt(screenwidth / 2 - stringsize.Width / 2 - borderwidth), CInt(screenheight / 2 - stringsize.Height / 2 - borderwidth), CInt(stringsize.Width + (borderwidth * 2)), CInt(stringsize.Height + (borderwidth * 2)))
         If icon <> "" Then
             g.DrawImage(My.Resources.Resources.bm_smallpling, CInt(screenwidth / 2 - stringsize.Width / 2), CInt(screenheight / 2 - stringsize.Height / 2 + 4))
         End If
