@@ -268,7 +268,7 @@ Public Class MenuHelpInfoData
             softKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Comm\FEC1\Parms\Tcpip", True)
             ' The registry EnableDHCP value offsets into the language strings: 0 selects
             ' lang.values(2) and 1 selects lang.values(3).
-            dhcpstate = globals.lang.values(2 + CInt(softKey.GetValue("EnableDHCP", "")))
+            dhcpstate = globals.lang.values(2 + CInt(softKey.GetValue("EnableDHCP", "1")))
             softKey.Close()
 
             drawVersionData(g, obdarex_y, "DHCP:", dhcpstate)
