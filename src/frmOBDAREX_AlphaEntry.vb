@@ -321,7 +321,7 @@ Partial Public Class frmOBDAREX_AlphaEntry
             updatescreen()
             nokeypress = True
 
-            lastkeydata = e.KeyData - 96
+            lastkeydata = e.KeyValue - 96
 
         Else
             nokeypress = False
