@@ -269,7 +269,9 @@ Public Class MenuSetupUsersUserPairRFID
         g.Clear(backgroundcolour)
         selrect = New Rectangle((1 + rfidflashingframe) * 36, 78, 36, 26)
         drawrect = New Rectangle(31, 7, 36, 26)
-        g.DrawImage(My.Resources.bm_RFIDsymbols, drawrect, selrect, GraphicsUnit.Pixel)
+        Using symbols As Bitmap = My.Resources.bm_RFIDsymbols
+            g.DrawImage(symbols, drawrect, selrect, GraphicsUnit.Pixel)
+        End Using
         Dim oldframe As Image = picRFIDSymbol.Image
         picRFIDSymbol.Image = frame
         If oldframe IsNot Nothing Then oldframe.Dispose()

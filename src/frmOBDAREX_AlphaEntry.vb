@@ -657,7 +657,9 @@ Partial Public Class frmOBDAREX_AlphaEntry
         sstr = New Rectangle((1 + rfidflashingframe) * 25, 51, 25, 17)
         dstr = New Rectangle(28, 57, 25, 17)
 
-        g.DrawImage(My.Resources.bm_RFIDsymbolsSmall, dstr, sstr, GraphicsUnit.Pixel)
+        Using symbols As Bitmap = My.Resources.bm_RFIDsymbolsSmall
+            g.DrawImage(symbols, dstr, sstr, GraphicsUnit.Pixel)
+        End Using
     End Sub
 #End Region
 
