@@ -17,12 +17,9 @@ Partial Module optics
         ' row is the index into the table. Row 0 is the out-of-range entry, and rows 1 to 3608
         ' hold real factors.
         Dim row As Integer
-        ' xx is the reading in whole hundredths of a Brix after rounding, so 12.35 Brix becomes
-        ' 1235.
-        Dim xx As Integer
-        ' factors is only a second name for the table: assigning one array variable to another
-        ' shares the array and does not copy it.
-        Dim factors() As Single
+        ' hundredths is the reading in whole hundredths of a Brix after rounding, so 12.35 Brix
+        ' becomes 1235.
+        Dim hundredths As Integer
         ' There are 3609 slots: slot 0 for out-of-range readings plus 3608 slots for 0.10 to 36.17
         ' Brix. This upper bound, the 3617 in the range check and the offset of 9 must change
         ' together. Otherwise in-range readings index past the end, or the last rows can never be
@@ -3656,9 +3653,6 @@ Partial Module optics
         ' amount.
         purityfactor(3608) = 0.22467
 
-        ' From here on the table is read only through factors. Both names refer to the same 3609
-        ' values.
-        factors = purityfactor
         ' The Single reading is converted to Decimal, which keeps the digits it shows, and
         ' Math.Ceiling then moves it up to a whole hundredth. Between them, any reading that is
         ' not an exact hundredth moves up to the next hundredth. For example, 12.341 gives
@@ -3667,18 +3661,18 @@ Partial Module optics
         ' reading of 0 gives 0. CInt throws OverflowException when the result is outside
         ' the Integer range, so a reading above about 21 million Brix never reaches the range
         ' check.
-        xx = CInt(Math.Ceiling(CDec(brix) * 100))
+        hundredths = CInt(Math.Ceiling(CDec(brix) * 100))
 
         ' Readings must round to 10 through 3617 hundredths, which is 0.10 to 36.17 Brix. For
         ' example, 0.089 gives 8.9, moves up to 9, and is rejected. A reading of 0.095 gives exactly
         ' 10 and is accepted as row 1. A reading of 36.165 gives 3617 and is accepted as row 3608.
         ' A reading of 36.175 gives 3618 and is rejected. Zero and negative readings always fail
         ' the first test.
-        If xx > 9 And xx <= 3617 Then
+        If hundredths > 9 And hundredths <= 3617 Then
             ' The offset of 9 makes hundredth 10 (0.10 Brix) row 1 and hundredth 3617 row 3608.
             ' Row 0 stays free for the out-of-range entry. For example, 1235 becomes row 1226,
             ' which is 0.24836.
-            row = xx - 9
+            row = hundredths - 9
 
         Else
             ' Readings outside the table read slot 0, so the function returns 0 instead of
@@ -3688,7 +3682,7 @@ Partial Module optics
         End If
         ' Assigning to the function name sets the return value. After the range check, row is
         ' always between 0 and 3608, so this index is within the array bounds.
-        sapurityfactorlookup = factors(row)
+        sapurityfactorlookup = purityfactor(row)
 
     End Function
 
