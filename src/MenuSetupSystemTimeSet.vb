@@ -10,10 +10,10 @@ Public Class MenuSetupSystemTimeSet
     Private Sub frmOBDAREX_MainMenuDisplay_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
 
         'OS 1.49
-        Dim granewxxxxx As Graphics = Me.CreateGraphics
+        Dim g As Graphics = Me.CreateGraphics
         layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, _
-        picboxSoftD, labTitle, picboxHeaderInfo, granewxxxxx)
-        granewxxxxx.Dispose()
+        picboxSoftD, labTitle, picboxHeaderInfo, g)
+        g.Dispose()
 
         'NEW 1.49
         Me.BackColor = backgroundcolour
