@@ -161,21 +161,21 @@ Public Class MenuSetupRecording
                                         Dim loc As Integer() = ftdi.finddevices("US232R", "FT232R", "USB-RS232 Cable", "Chipi-X")
                                         ' Byte(64) gives 65 bytes, zero-filled, for the serial
                                         ' number string.
-                                        Dim apertus As Byte() = New Byte(64) {}
+                                        Dim serialbytes As Byte() = New Byte(64) {}
                                         Dim tmpi As Integer = 0
 
                                         ' Pairing goes ahead only when one or two matching
                                         ' locations are found; otherwise no serial is stored.
                                         If loc.Length = 1 Or loc.Length = 2 Then
 
-                                            Dim st As D2XX_mod.FT_STATUS = D2XX_mod.FT_ListDevices(0, apertus, &H40000001)
+                                            Dim st As D2XX_mod.FT_STATUS = D2XX_mod.FT_ListDevices(0, serialbytes, &H40000001)
                                             If st = D2XX_mod.FT_STATUS.FT_OK Then
                                                 ' The serial number ends at the first zero byte.
-                                                Dim serialnon20 As String = System.Text.Encoding.ASCII.GetString(apertus, 0, System.Array.IndexOf(apertus, CType(0, Byte)))
+                                                Dim serialnon20 As String = System.Text.Encoding.ASCII.GetString(serialbytes, 0, System.Array.IndexOf(serialbytes, CType(0, Byte)))
 
 
                                                 ' Set serial No
-                                                Dim stayindo As Boolean = False
+                                                Dim done As Boolean = False
                                                 ' If another port already owns this serial, its
                                                 ' owner is shown; a result of 8 clears that
                                                 ' assignment and retries, any other result gives up
@@ -187,7 +187,7 @@ Public Class MenuSetupRecording
                                                         instrument.save()
                                                         ftdi_openserialports()
                                                         updatesuccess = True
-                                                        stayindo = True ' exit now
+                                                        done = True ' exit now
                                                     Else
 
                                                         If msgpopup.showdialog(menus.title, lang.dialogsnext(60 * 9 + 50, 1) & vbNewLine & vbNewLine & "   • " & ftdi.alreadyassignedto(serialnon20), lang.keyrefsmuli(1, 0, 0, 9), 2, False, False, False, False, False) = 8 Then
@@ -195,11 +195,11 @@ Public Class MenuSetupRecording
                                                             ftdi.clearassignment(serialnon20)
 
                                                         Else
-                                                            stayindo = True
+                                                            done = True
                                                         End If
                                                     End If
 
-                                                Loop Until stayindo
+                                                Loop Until done
 
                                             End If
 
