@@ -107,14 +107,14 @@ Public Class frmOBDAREX_IPEntry
     ''' </summary>
     Public Function updateipaddress() As Boolean
         Dim addressbyte(3) As Byte
-        Dim infault As Boolean
-        ' infault stays True only while every part parses, so parsing stops at the first bad
+        Dim allparsed As Boolean
+        ' allparsed stays True only while every part parses, so parsing stops at the first bad
         ' field.
-        infault = strtobyte(txtAddress0.Text, addressbyte(0))
-        If infault Then infault = strtobyte(txtAddress1.Text, addressbyte(1))
-        If infault Then infault = strtobyte(txtAddress2.Text, addressbyte(2))
-        If infault Then infault = strtobyte(txtAddress3.Text, addressbyte(3))
-        If infault Then
+        allparsed = strtobyte(txtAddress0.Text, addressbyte(0))
+        If allparsed Then allparsed = strtobyte(txtAddress1.Text, addressbyte(1))
+        If allparsed Then allparsed = strtobyte(txtAddress2.Text, addressbyte(2))
+        If allparsed Then allparsed = strtobyte(txtAddress3.Text, addressbyte(3))
+        If allparsed Then
             Try
                 Dim newaddress As New System.Net.IPAddress(addressbyte)
                 ipaddressin.address = newaddress
