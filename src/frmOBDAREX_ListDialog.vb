@@ -332,7 +332,7 @@ Public Class frmOBDAREX_ListDialog
         ReDim itemenabled(alist.items.Count - 1)
         Dim itemcount As Integer
         Dim item As String
-        Const enableditem As String = "d"
+        Const disabledmark As String = "d"
         Dim parts() As String
         'as we cycle through the list, we add the item to the
         'itemenabled list as well.
@@ -344,7 +344,7 @@ Public Class frmOBDAREX_ListDialog
                     If item.Contains(Chr(2)) Then
 
                         parts = item.Split(Chr(2))
-                        If parts(0).Contains(enableditem) Then
+                        If parts(0).Contains(disabledmark) Then
                             itemenabled(itemcount) = False
                         End If
                     End If
