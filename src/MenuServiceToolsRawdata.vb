@@ -40,16 +40,16 @@ Public Class MenuServiceToolsRawdata
     ''' ignore the mouse arguments, so a placeholder is passed.
     ''' </summary>
     Private Sub menu_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
-        Dim PaintE As New MouseEventArgs(MouseButtons.Middle, 0, 0, 0, 0)
+        Dim mouseargs As New MouseEventArgs(MouseButtons.Middle, 0, 0, 0, 0)
         Select Case e.KeyCode
             Case Keys.F1, Keys.Escape
-                Call picboxSoftA_MouseDown(sender, PaintE)
+                Call picboxSoftA_MouseDown(sender, mouseargs)
             Case Keys.F2, Keys.Up
-                Call picboxSoftB_MouseDown(sender, PaintE)
+                Call picboxSoftB_MouseDown(sender, mouseargs)
             Case Keys.F3, Keys.Down
-                Call picboxSoftC_MouseDown(sender, PaintE)
+                Call picboxSoftC_MouseDown(sender, mouseargs)
             Case Keys.F4, Keys.Enter
-                Call picboxSoftD_MouseDown(sender, PaintE)
+                Call picboxSoftD_MouseDown(sender, mouseargs)
         End Select
     End Sub
 
@@ -57,16 +57,16 @@ Public Class MenuServiceToolsRawdata
     ''' The action runs on key up, through MouseUp and then Click, the same path as touch.
     ''' </summary>
     Private Sub menu_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyUp
-        Dim PaintE As New MouseEventArgs(MouseButtons.Middle, 0, 0, 0, 0)
+        Dim mouseargs As New MouseEventArgs(MouseButtons.Middle, 0, 0, 0, 0)
         Select Case e.KeyCode
             Case Keys.F1, Keys.Escape
-                Call picboxSoftA_MouseUp(sender, PaintE)
+                Call picboxSoftA_MouseUp(sender, mouseargs)
             Case Keys.F2, Keys.Up
-                Call picboxSoftB_MouseUp(sender, PaintE)
+                Call picboxSoftB_MouseUp(sender, mouseargs)
             Case Keys.F3, Keys.Down
-                Call picboxSoftC_MouseUp(sender, PaintE)
+                Call picboxSoftC_MouseUp(sender, mouseargs)
             Case Keys.F4, Keys.Enter
-                Call picboxSoftD_MouseUp(sender, PaintE)
+                Call picboxSoftD_MouseUp(sender, mouseargs)
         End Select
     End Sub
 
