@@ -245,7 +245,7 @@ Public Class MenuServiceCalibrationProbes
             timerTempData.Enabled = False
             Dim aimtemp As Single
             Dim polver As Integer
-            Dim settooos As Boolean = False
+            Dim outofrange As Boolean = False
             timerTempData.Enabled = False
             numin.title = probenames(SELECTED_SAMPLE)
             numin.caption = "Aim Temp:"
@@ -282,7 +282,7 @@ Public Class MenuServiceCalibrationProbes
                         tempconstant = ratio
                     Else
                         tempconstant = 20000
-                        settooos = True
+                        outofrange = True
                     End If
                 Else
                     ' Divides the current scaling out of the reading and scales the aim against
@@ -294,12 +294,12 @@ Public Class MenuServiceCalibrationProbes
                         tempconstant = ratio
                     Else
                         tempconstant = 10000
-                        settooos = True
+                        outofrange = True
                     End If
                 End If
                 ' The warning comes before the save, so the fallback constant is written to the
                 ' probe anyway.
-                If settooos Then msgpopup.showdialog("System Message", "Constant out of range.", "Quit,,,", 3, False, False, False, False, False)
+                If outofrange Then msgpopup.showdialog("System Message", "Constant out of range.", "Quit,,,", 3, False, False, False, False, False)
                 If polsetprobeconst(tempconstant) Then
                     msgpopup.showdialog("System Message", "Error saving to probe.", "Quit,,,", 3, False, False, False, False, False)
                 Else
