@@ -503,7 +503,7 @@ Module globals
         Return localstring
     End Function
     '-------------------------------------------------------------
-    Public Sub layoutstdobjection(ByRef objpicboxSoftA As PictureBox, ByRef objpicboxSoftB As PictureBox, ByRef objpicboxSoftC As PictureBox, ByRef objpicboxSoftD As PictureBox, ByRef objlabTitle As Label, ByRef objpicboxHeaderInfo As PictureBox, ByRef g As Graphics) '20121116a
+    Public Sub layoutstdobjects(ByRef objpicboxSoftA As PictureBox, ByRef objpicboxSoftB As PictureBox, ByRef objpicboxSoftC As PictureBox, ByRef objpicboxSoftD As PictureBox, ByRef objlabTitle As Label, ByRef objpicboxHeaderInfo As PictureBox, ByRef g As Graphics) '20121116a
         Dim locsize As Size
 
         objpicboxSoftA.BackColor = colourandconnect.COLOUR_PALETTE_FLINTGREY

@@ -31,7 +31,7 @@ Public Class MenuCalibrationReport
 
         Dim g As Graphics = Me.CreateGraphics
 
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
         g.Clear(Color.MidnightBlue)
         g.Dispose()
 

@@ -9,7 +9,7 @@ Public Class MenuData
     Private Sub frmOBDAREX_MainMenuDisplay_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim G As Graphics = Me.CreateGraphics
         ' The graphics object is needed only for layout and is released straight away.
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, G)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, G)
         G.Dispose()
 
         Me.BackColor = backgroundcolour

@@ -37,7 +37,7 @@ Public Class MenuDataSaved
         Dim tempsize As SizeF
         Dim g As Graphics = Me.CreateGraphics
 
-        Call layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
+        Call layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
 
         ' The row count follows the measured font height: exactly 24 gives 10 rows, taller gives
         ' 9, shorter gives 11. This must run before g is disposed below.

@@ -141,7 +141,7 @@ Public Class MenuDataSyslog
 
         Dim g As Graphics = Me.CreateGraphics
         Dim fontsize As System.Drawing.SizeF
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
         fontsize = g.MeasureString("1234567890", stdfont)
 
         ' Rows per page follow the measured font height: exactly 24 gives 10, taller gives 9,

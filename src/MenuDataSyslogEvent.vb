@@ -15,7 +15,7 @@ Public Class MenuDataSyslogEvent
 #Region "Initial load"
     Private Sub frmOBDAREX_MainMenuDisplay_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim graphpointer As Graphics = Me.CreateGraphics
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, graphpointer)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, graphpointer)
         Me.BackColor = backgroundcolour
         labTitle.Font = stdfont
         labTitle.Text = lang.names(196)

@@ -47,7 +47,7 @@ Public Class MenuDataSyslogOptions
 
         ' Set object graphics
         Dim g As Graphics = Me.CreateGraphics
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
         g.Dispose()
 
         Me.BackColor = backgroundcolour

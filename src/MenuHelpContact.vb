@@ -19,7 +19,7 @@ Public Class MenuHelpContact
     Private Sub frmOBDAREX_MainMenuDisplay_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' this handy function sets control layouts for standard menu forms.
         Dim g As Graphics = CreateGraphics()
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
         g.Dispose()
         BackColor = globals.backgroundcolour
         labTitle.Text = globals.lang.names(5)

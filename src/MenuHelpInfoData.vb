@@ -23,7 +23,7 @@ Public Class MenuHelpInfoData
 
         'Call sub procedure of a standard invocation of the position of all graphical objects on 
         'the display at startup
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
 
         g.Clear(Color.MidnightBlue)
         g.Dispose()

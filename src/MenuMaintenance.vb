@@ -11,7 +11,7 @@ Public Class MenuMaintenance
     Private Sub frmOBDAREX_MenuSetupReading_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         ' resize picture buttons
         Dim GFX As Graphics = CreateGraphics()
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, GFX)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, GFX)
         GFX.Dispose()
 
         Me.BackColor = backgroundcolour

@@ -32,7 +32,7 @@ Public Class MenuServiceCalibrationProbes
 
         g = Me.CreateGraphics
 
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
         g.Dispose()
         Me.BackColor = backgroundcolour
         ' All three panels share one position, and displaypanel decides which one is visible.

@@ -24,7 +24,7 @@ Public Class MenuServiceCalibrationProbesGraph
     Public buttonheld As Boolean
     Private Sub MenuServiceCalibrationProbesGraph_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim g As Graphics = Me.CreateGraphics
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
         g.Clear(Color.MidnightBlue)
         g.Dispose()
         Me.BackColor = backgroundcolour

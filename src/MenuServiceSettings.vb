@@ -18,7 +18,7 @@ Public Class MenuServiceSettings
 
         screengraphics = Me.CreateGraphics
 
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, screengraphics)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, screengraphics)
 
         screengraphics.Dispose()
 

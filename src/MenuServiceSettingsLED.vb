@@ -14,7 +14,7 @@ Public Class MenuServiceSettingsLED
     Private Sub frmOBDAREX_MainMenuDisplay_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim graph As Graphics = Me.CreateGraphics()
 
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, graph)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, graph)
         graph.Dispose()
 
         Me.BackColor = backgroundcolour

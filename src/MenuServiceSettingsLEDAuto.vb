@@ -30,7 +30,7 @@ Public Class MenuServiceSettingsLEDAuto
 
     Private Sub frmOBDAREX_MainMenuDisplay_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim g As Graphics = Me.CreateGraphics
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
         g.Dispose()
         Me.BackColor = backgroundcolour
         panelResults.BackColor = backgroundcolour

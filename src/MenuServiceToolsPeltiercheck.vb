@@ -99,7 +99,7 @@ Public Class MenuServiceToolsPeltiercheck
         Dim g As Graphics
        
         g = CreateGraphics()
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
         g.Dispose()
         BackColor = globals.backgroundcolour
 

@@ -18,7 +18,7 @@ Public Class MenuServiceToolsRawdata
 
         ' CreateGraphics hands ownership to the caller, so it is disposed once layout is done.
         Dim mygraphics As Graphics = Me.CreateGraphics()
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, mygraphics)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, mygraphics)
         mygraphics.Dispose()
 
         Me.BackColor = backgroundcolour

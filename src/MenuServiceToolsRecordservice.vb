@@ -8,7 +8,7 @@ Public Class MenuServiceToolsRecordservice
 
         Dim thissender = Me.CreateGraphics
 
-        globals.layoutstdobjection(Me.picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, thissender)
+        globals.layoutstdobjects(Me.picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, thissender)
 
         thissender.Dispose()
 

@@ -13,7 +13,7 @@ Public Class MenuSetup
     Private Sub frmOBDAREX_MainMenuDisplay_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim tg As Graphics
         tg = Me.CreateGraphics
-        LayoutSTDObjection(Me.picboxSoftA, Me.picboxSoftB, Me.picboxSoftC, Me.picboxSoftD, Me.labTitle, Me.picboxHeaderInfo, tg)
+        layoutstdobjects(Me.picboxSoftA, Me.picboxSoftB, Me.picboxSoftC, Me.picboxSoftD, Me.labTitle, Me.picboxHeaderInfo, tg)
         tg.Dispose()
 
         Me.BackColor = backgroundcolour

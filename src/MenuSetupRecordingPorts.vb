@@ -20,7 +20,7 @@ Public Class MenuSetupRecordingPorts
     Private Sub frmOBDAREX_MainMenuDisplay_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim gfx As Graphics = Me.CreateGraphics
 
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, gfx)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, gfx)
         gfx.Dispose()
 
         Me.BackColor = backgroundcolour

@@ -32,7 +32,7 @@ Public Class MenuSetupRecordingPortsNetwork
     Private Sub frmOBDAREX_MainMenuDisplay_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' Layout
         Dim graphics As Graphics = Me.CreateGraphics
-        layoutstdobjection(Me.picboxSoftA, Me.picboxSoftB, Me.picboxSoftC, Me.picboxSoftD, Me.labTitle, Me.picboxHeaderInfo, graphics)
+        layoutstdobjects(Me.picboxSoftA, Me.picboxSoftB, Me.picboxSoftC, Me.picboxSoftD, Me.labTitle, Me.picboxHeaderInfo, graphics)
         graphics.Dispose()
 
         ' Back colour

@@ -15,7 +15,7 @@ Public Class MenuSetupRecordingTrace
         Dim g As Graphics
 
         g = Me.CreateGraphics
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
         g.Dispose()
 
         Me.BackColor = backgroundcolour

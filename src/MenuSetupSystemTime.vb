@@ -15,7 +15,7 @@ Public Class MenuSetupSystemTime
 
     Private Sub frmOBDAREX_MainMenuDisplay_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim graphics As Drawing.Graphics = Me.CreateGraphics
-        Call layoutstdobjection(Me.picboxSoftA, Me.picboxSoftB, Me.picboxSoftC, Me.picboxSoftD, Me.labTitle, Me.picboxHeaderInfo, graphics)
+        Call layoutstdobjects(Me.picboxSoftA, Me.picboxSoftB, Me.picboxSoftC, Me.picboxSoftD, Me.labTitle, Me.picboxHeaderInfo, graphics)
         graphics.Dispose()
         Me.BackColor = backgroundcolour
 

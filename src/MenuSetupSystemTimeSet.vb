@@ -11,7 +11,7 @@ Public Class MenuSetupSystemTimeSet
 
         'OS 1.49
         Dim g As Graphics = Me.CreateGraphics
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, _
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, _
         picboxSoftD, labTitle, picboxHeaderInfo, g)
         g.Dispose()
 

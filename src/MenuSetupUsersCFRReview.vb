@@ -17,7 +17,7 @@ Public Class MenuSetupUsersCFRReview
         ' This Graphics is needed only for layout and is disposed straight after.
         Dim g As Graphics = Me.CreateGraphics
 
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
 
         g.Dispose()
 

@@ -12,7 +12,7 @@ Public Class MenuSetupUsersCustom
         Dim graph As Graphics = Me.CreateGraphics
 
         ' The graphics object is used only for layout and is released straight away.
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, graph)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, graph)
         graph.Dispose()
 
         Me.BackColor = backgroundcolour

@@ -8,7 +8,7 @@ Public Class MenuSetupUsersRights
 
     Private Sub frmOBDAREX_MainMenuDisplay_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim graphicsobject As Graphics = Me.CreateGraphics
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, graphicsobject)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, graphicsobject)
         graphicsobject.Dispose()
         Me.BackColor = globals.backgroundcolour
 

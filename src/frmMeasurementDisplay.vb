@@ -80,7 +80,7 @@ Public Class frmMeasurementDisplay
 
     Private Sub frmMeasurementDisplay_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
         Dim g As Graphics = Me.CreateGraphics
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
         setsoftkeybackcolour()
         g.Dispose()
         globalheadercolour = COLOUR_HEADER_SUCCESS

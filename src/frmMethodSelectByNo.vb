@@ -37,7 +37,7 @@ Public Class frmMethodSelectByNo
         Dim g As Graphics
         g = Me.CreateGraphics
 
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
 
         g.Dispose()
 

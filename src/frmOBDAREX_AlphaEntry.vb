@@ -160,7 +160,7 @@ Partial Public Class frmOBDAREX_AlphaEntry
         keydownvalue = 0
         Dim g As Graphics
         g = Me.CreateGraphics
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
         tweakf = g.MeasureString(alphain.caption, stdfont)
         g.Dispose()
 

@@ -20,7 +20,7 @@ Public Class frmOBDAREX_IPEntry
         ' load values passed by ipaddress in
         Dim filefont As Font = New Font(stdfontface, 12, FontStyle.Regular)
         Dim g As Graphics = Me.CreateGraphics
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
         g.Dispose()
         Me.BackColor = backgroundcolour
         ' initdisplay reads indexes 0 to 3, so the incoming address must have four dot-separated

@@ -67,7 +67,7 @@ Public Class frmOBDAREX_Msgpopup
         keydownvalue = 0
         Me.BackColor = globals.backgroundcolour
         Dim g As Graphics = Me.CreateGraphics
-        globals.layoutstdobjection(Me.picboxSoftA, Me.picboxSoftB, Me.picboxSoftC, Me.picboxSoftD, Me.labTitle, Me.picboxHeaderInfo, g)
+        globals.layoutstdobjects(Me.picboxSoftA, Me.picboxSoftB, Me.picboxSoftC, Me.picboxSoftD, Me.labTitle, Me.picboxHeaderInfo, g)
         g.Dispose()
         ' Draws the header once straight away; otherwise it would stay blank until the first
         ' one-second tick.

@@ -22,7 +22,7 @@ Public Class frmOBDAREX_NumericalEntry
     Private Sub frmOBDAREX_NumericalEntry_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim filefont As Font = New Font(stdfontface, 12, FontStyle.Regular)
         Dim g As Graphics = Me.CreateGraphics
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
         g.Dispose()
         Me.BackColor = backgroundcolour
         labTitle.Text = numin.title

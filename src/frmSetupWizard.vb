@@ -21,7 +21,7 @@ Public Class frmSetupWizard
 
     Private Sub frmOBDAREX_MainMenuDisplay_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim formgraphics As Graphics = CreateGraphics()
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, formgraphics)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, formgraphics)
         formgraphics.Dispose()
         labTitle.Font = stdfont
         labTitle.Text = lang.titles(32)

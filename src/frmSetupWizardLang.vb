@@ -12,7 +12,7 @@ Public Class frmSetupWizardLang
         ' The layout helper is given a Graphics taken from the form, which is disposed as soon as
         ' the layout is done.
         g = Me.CreateGraphics
-        Call layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
+        Call layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
         g.Dispose()
 
         Dim i As Integer

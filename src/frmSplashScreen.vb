@@ -13,7 +13,7 @@ Public Class frmSplashScreen
 
         Dim formgraphic As Graphics
         formgraphic = Me.CreateGraphics
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, formgraphic)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, formgraphic)
         formgraphic.Dispose()
 
         globalheadercolour = COLOUR_HEADER_SUCCESS

@@ -11,7 +11,7 @@ Public Class frmUnlockScreen
     Private Sub frmOBDAREX_MainMenuDisplay_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         'lay out page
         Dim g As Graphics = Me.CreateGraphics
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
         g.Dispose()
 
         'set the background colour :

@@ -17,7 +17,7 @@ Public Class MenuSetupRecording
 
         g = CreateGraphics()
 
-        layoutstdobjection(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
+        layoutstdobjects(picboxSoftA, picboxSoftB, picboxSoftC, picboxSoftD, labTitle, picboxHeaderInfo, g)
 
         g.Dispose()
 
