@@ -1,5 +1,5 @@
-Imports optics.globals
-Imports optics.colourandconnect
+Imports PRILATEC.globals
+Imports PRILATEC.colourandconnect
 
 Public Class MenuDataSaved
     Dim _noofsavedresults As Long
