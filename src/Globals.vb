@@ -498,9 +498,7 @@ Module globals
 
     '-------------------------------------------------------------
     Public Function disablingpin() As String
-        Dim localstring As String
-        localstring = StrDup(users.pinlength, "0")
-        Return localstring
+        Return StrDup(users.pinlength, "0")
     End Function
     '-------------------------------------------------------------
     Public Sub layoutstdobjects(ByRef objpicboxSoftA As PictureBox, ByRef objpicboxSoftB As PictureBox, ByRef objpicboxSoftC As PictureBox, ByRef objpicboxSoftD As PictureBox, ByRef objlabTitle As Label, ByRef objpicboxHeaderInfo As PictureBox, ByRef g As Graphics) '20121116a

@@ -50,7 +50,7 @@ Public Class MenuSetupMethodItem
     Private Function equation() As Integer
         Dim i As Integer = scales.findindex(methodtoedit.scale, True)
         If i < 0 Then Return 0
-        Return CInt(scales.items(i).equation)
+        Return scales.items(i).equation
     End Function
 
     Private Function scalenames() As String()

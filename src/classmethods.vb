@@ -92,7 +92,7 @@ Public Class classmethods
             Return scales.items(scales.findindex(Me.scale, True))
         End Function
         Public Function scaleequation() As Integer
-            Return CInt(scales.items(scales.findindex(Me.scale, True)).equation)
+            Return scales.items(scales.findindex(Me.scale, True)).equation
         End Function
         Public Function returntubelentext(Optional ByVal inenglish As Boolean = False, Optional ByVal showunits As Boolean = True) As String
             Dim s As String = ""
@@ -316,7 +316,7 @@ Public Class classmethods
             End If
             s = s & stabs(stability.mode) & ","
             If limits.items.Count = 0 Then s = s & "none," Else s = s & "set,"
-            Dim eq As Integer = CInt(scales.items(scales.findindex(Me.scale, True)).equation)
+            Dim eq As Integer = scales.items(scales.findindex(Me.scale, True)).equation
             ' Equations 100 and 1 add the multiplier. Only equation 100 also adds the range text.
             If eq = 100 Or eq = 1 Then
                 s = s & Me.multi.ToString & ","
@@ -384,8 +384,8 @@ Public Class classmethods
             For i = 0 To numrecords - 1
                 newmethod = New classmethod
                 newmethod.name = tablevalues(0, i)
-                newmethod.scale = CStr(tablevalues(1, i))
-                newmethod.tc = CStr(tablevalues(2, i))
+                newmethod.scale = tablevalues(1, i)
+                newmethod.tc = tablevalues(2, i)
                 newmethod.settemp = CSng(tablevalues(3, i))
                 newmethod.stability.mode = CByte(tablevalues(4, i))
                 newmethod.stability.parameter = CByte(tablevalues(5, i))

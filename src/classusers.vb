@@ -935,8 +935,7 @@ Public Class classusers
     End Sub
 
     Public Function disablingpin() As String
-        Dim disablepin As String = New String("0"c, CType(users.pinlength, Int32))
-        Return disablepin
+        Return New String("0"c, users.pinlength)
     End Function
 
     Public Function pinsdisabled() As Boolean

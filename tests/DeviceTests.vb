@@ -309,15 +309,15 @@ Public Class DeviceTests
         rfidpurge()
         presenttag("0A1B2C3D4E")
         md("TimeHalfSecond_Tick", Nothing, EventArgs.Empty)
-        Assert.Equal(4, CInt(users.loggedin))
+        Assert.Equal(4, users.loggedin)
         ' Nothing pending: no change.
         md("TimeHalfSecond_Tick", Nothing, EventArgs.Empty)
-        Assert.Equal(4, CInt(users.loggedin))
+        Assert.Equal(4, users.loggedin)
         presenttag("0A1B2C3D4E")
         md("TimeHalfSecond_Tick", Nothing, EventArgs.Empty)
         ' Each tick starts the display's timer again, which would take the tags of later tests.
         Global.PRILATEC.My.MyProject.Forms.frmMeasurementDisplay.TimerHalfSecond.Enabled = False
-        Assert.Equal(0, CInt(users.loggedin))
+        Assert.Equal(0, users.loggedin)
         ' A tag that is pending is thrown away when the display returns.
         presenttag("0A1B2C3D4E")
         rfidpurge()

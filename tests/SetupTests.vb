@@ -312,7 +312,7 @@ Public Class SetupTests
         users.setpresetprotectionlevel()
         Assert.Equal(classusers.selectiontypes.userpin, CType(users.selectiontype, classusers.selectiontypes))
         Assert.Equal(4, CInt(users.pinlength))
-        Assert.Equal(0, CInt(users.keeploggedin))
+        Assert.Equal(0, users.keeploggedin)
         users.protectionlevel = classusers.protectionlevels.custom
         users.maxage = 30 : users.userlockout = 1 : users.pinlength = 5
         users.savesettingtodatabase()
