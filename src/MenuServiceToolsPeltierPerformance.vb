@@ -111,7 +111,7 @@ Public Class MenuServiceToolsPeltierPerformance
             'Start the peltier cycling...
             fail = 0
             peaktemp = 0
-            progress = 0
+            progress = PROGRESS_START
             timerCheckProgress.Enabled = True
             timerUpdateHeader.Enabled = True
         Else
@@ -312,12 +312,12 @@ Public Class MenuServiceToolsPeltierPerformance
             peaktemp = tec.teccontrol.tempdegc(4)
         End If
 
-        If progress = 0 Then
+        If progress = PROGRESS_START Then
             panelProgress.Visible = True
             labProgress.Text = "Waiting to reach tick."
             panelResultsA.Visible = False
             panelResultsB.Visible = False
-            progress = 1
+            progress = PROGRESS_WAITREACHTICK70
         ElseIf progress = PROGRESS_WAITREACHTICK70 Then
             'Drawimg
             'First time round need to display

@@ -86,7 +86,7 @@ Public Class MenuServiceToolsPeltiercheck
 
     Private Sub MenuServiceToolsPeltiercheck_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.GotFocus
         ' progress is reset only when the test is not already running.
-        If Not timerCheckProgress.Enabled Then progress = 0
+        If Not timerCheckProgress.Enabled Then progress = PROGRESS_START
         timerCheckProgress.Enabled = True
         timerUpdateHeader.Enabled = True
         ' Only progress is reset here. fail, sumcount and the sums keep the values they had from
@@ -111,7 +111,7 @@ Public Class MenuServiceToolsPeltiercheck
         sumcount = 0
         fail = 0
 
-        progress = 0
+        progress = PROGRESS_START
         panelResultsA.Visible = False
         panelResultsB.Visible = False
         ' Both result panels are moved onto the progress panel so they replace it in the same

@@ -96,7 +96,7 @@ Public Class frmMeasurementDisplay
         rfidpurge()
         timerBackgroundTasksOneSecond.Enabled = True
         TimerHalfSecond.Enabled = True
-        autozero = 0
+        autozero = AUTOZERODETECT
         result.saved = 0
         statresults.count = 0
         picboxSoftA_Tag = ""
@@ -123,7 +123,7 @@ Public Class frmMeasurementDisplay
         Static busy As Boolean = False
         If Not busy Then
             busy = True
-            If autozero = 2 And softKeys(0) <> "" Then
+            If autozero = AUTOZERODONE And softKeys(0) <> "" Then
                 Dim bm() As Bitmap
                 Dim g As Graphics = Me.CreateGraphics
                 pol.pause = True
@@ -1041,7 +1041,7 @@ Public Class frmMeasurementDisplay
                         dispstatus = DISPSTATUSCURRENT
                     End If
                 Case 67, 99 ' C or c
-                    If autozero = 2 Then
+                    If autozero = AUTOZERODONE Then
                         serialinterface_writeline(port, "Calibrate(Z/S)=?")
                         instr = serialinterface_readbyte(port)
                         If instr = 122 Or instr = 90 Then ' z or Z
@@ -1237,7 +1237,7 @@ Public Class frmMeasurementDisplay
         ' This draws the measurement display.
         If _redrawheader = True Then redrawheader()
 
-        If autozero <> 2 Then
+        If autozero <> AUTOZERODONE Then
             ' Force the subroutine to redraw itself.
             If ondisplay <> ONDISPLAY_STABILISING Then
                 drawMeasAutoCalibWait(g)
@@ -1722,7 +1722,7 @@ Public Class frmMeasurementDisplay
         For i = 0 To UBound(softKeys)
             prevsoftkeys(i) = softKeys(i)
         Next
-        If autozero = 2 And pol.polbufstatus > 1 Then
+        If autozero = AUTOZERODONE And pol.polbufstatus > 1 Then
             If methods.selectedmethod().stability.mode = 0 Then
                 softKeys(0) = lang.names(6)
             Else

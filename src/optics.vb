@@ -583,7 +583,7 @@ Partial Module optics
 
         ' And binds tighter than Or, so this reads: blocked, or (not forced and autozero not 2).
         If (polsensor.pol.polbufstatus = classPol.polbufstatuses.blocked _
-            Or Not force And polsensor.autozero <> 2) Then
+            Or Not force And polsensor.autozero <> polsensor.AUTOZERODONE) Then
             'or Not force means don't flash stab status for  reading just after typing finished editing a scale parameter
 
             result.stabstatus = stabstatusvalue(STABSTATUS_NO)
