@@ -105,14 +105,12 @@ Module Declare_RFM340_DLL
         Dim absX, absY As Long
         Const screenX As Double = 136.53125
         Const screenY As Double = 240.9375
-        Const left_down As Long = &H2
-        Const left_up As Long = &H4
         Const absolute_move As Long = &H8001
 
         absX = x * screenX
         absY = y * screenY
-        Call mouse_event(left_down Or absolute_move, absX, absY, 0, 0)
-        Call mouse_event(left_up Or absolute_move, absX, absY, 0, 0)
+        Call mouse_event(MOUSEEVENTF_LEFTDOWN Or absolute_move, absX, absY, 0, 0)
+        Call mouse_event(MOUSEEVENTF_LEFTUP Or absolute_move, absX, absY, 0, 0)
     End Sub
 
     <DllImport("coredll.dll", CharSet:= CharSet.Ansi, ExactSpelling:=True, SetLastError:=True)> _

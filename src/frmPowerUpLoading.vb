@@ -219,14 +219,14 @@ Public Class frmPowerUpLoading
         strResult = CType(objTASoft.GetValue("BaseDir", ""), String)
         ' Stored paths have no trailing backslash, so one is added before comparing.
         ' "\SDMemory\PRILATEC" therefore matches and is left unchanged.
-        If strResult & "\" <> "\SDMemory\PRILATEC\" Then
+        If strResult & "\" <> appPath Then
             ' Substring drops the trailing backslash, which keeps the stored value in that form.
-            objTASoft.SetValue("BaseDir", "\SDMemory\PRILATEC\".Substring(0, "\SDMemory\PRILATEC\".Length - 1))
+            objTASoft.SetValue("BaseDir", appPath.Substring(0, appPath.Length - 1))
             changedhappened = True
         End If
         strResult = CType(objTASoft.GetValue("DefaultDir", ""), String)
-        If strResult & "\" <> "\SDMemory\PRILATEC\User\" Then
-            objTASoft.SetValue("DefaultDir", "\SDMemory\PRILATEC\User\".Substring(0, "\SDMemory\PRILATEC\User\".Length - 1))
+        If strResult & "\" <> userPath Then
+            objTASoft.SetValue("DefaultDir", userPath.Substring(0, userPath.Length - 1))
             changedhappened = True
         End If
         objTASoft.Close()

@@ -12,7 +12,6 @@ Module tec
     Const RXLENGTH As Short = 44
     Const CYCLEMS As Integer = 1000
     Const NOOFHISTORY As Integer = 240
-    Const INSTRUMENTDB As String = "\SDMemory\PRILATEC\Databases\instrument.sdf"
 
     Public teccontrol As New classteccontrol
     Public tempconsts As New classtempconsts
@@ -198,8 +197,8 @@ Module tec
             End If
 
             If config.service.recordtempdata = 1 Then
-                Directory.CreateDirectory("\SDMemory\PRILATEC\User")
-                File.AppendAllText("\SDMemory\PRILATEC\User\tempdata.csv", Now.ToString("yyyy-MM-dd HH:mm:ss") & "," & setpoint.ToString() & "," & taim.ToString() & "," & _
+                Directory.CreateDirectory(userPath)
+                File.AppendAllText(userPath & "tempdata.csv", Now.ToString("yyyy-MM-dd HH:mm:ss") & "," & setpoint.ToString() & "," & taim.ToString() & "," & _
                                    String.Join(",", tempdegc.Take(7)) & "," & tecdatablocktx.fanpower.ToString() & "," & tecdatablockrx.pcbtemp.ToString() & "," & _
                                    tecdatablockrx.volt(0).ToString() & "," & tecdatablockrx.volt(1).ToString() & vbCrLf)
             End If
@@ -225,7 +224,7 @@ Module tec
             Dim data(1, 40) As String
             Dim columns, records, i As Integer
             Dim values As New Dictionary(Of String, Double)
-            SQL.DB_Open(True, INSTRUMENTDB, "<db-password>")
+            SQL.DB_Open(True, classinstrument.INSTRUMENTDB, "<db-password>")
             If SQL.Get_Table("tempconsts", data, columns, records, "", "lookup,value", "") Then
                 For i = 0 To records - 1
                     values(data(0, i)) = Val(data(1, i))
@@ -252,7 +251,7 @@ Module tec
 
         Public Sub save()
             Dim i As Integer
-            SQL.DB_Open(True, INSTRUMENTDB, "<db-password>")
+            SQL.DB_Open(True, classinstrument.INSTRUMENTDB, "<db-password>")
             For i = 0 To scalefactor.Length - 1
                 SQL.Set_Text_Generic("value", "tempconsts", "lookup='scalefactor" & i & "'", scalefactor(i).ToString())
             Next
