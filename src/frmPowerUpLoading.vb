@@ -196,47 +196,47 @@ Public Class frmPowerUpLoading
 
     Private Sub setupregistry()
         Dim changedhappened As Boolean = False
-        Dim objTASoft As Microsoft.Win32.RegistryKey
+        Dim regkey As Microsoft.Win32.RegistryKey
         Dim strResult As String
 
 
-        objTASoft = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Comm\FTPD", True)
-        strResult = CType(objTASoft.GetValue("UseAuthentication", ""), String)
+        regkey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Comm\FTPD", True)
+        strResult = CType(regkey.GetValue("UseAuthentication", ""), String)
         If strResult = "" OrElse CInt(strResult) <> 1 Then
-            objTASoft.SetValue("UseAuthentication", "1")
+            regkey.SetValue("UseAuthentication", "1")
             changedhappened = True
         End If
-        strResult = CType(objTASoft.GetValue("AllowAnonymous", ""), String)
+        strResult = CType(regkey.GetValue("AllowAnonymous", ""), String)
         If strResult = "" OrElse CInt(strResult) <> 0 Then
-            objTASoft.SetValue("AllowAnonymous", "0")
+            regkey.SetValue("AllowAnonymous", "0")
             changedhappened = True
         End If
-        strResult = CType(objTASoft.GetValue("AllowAnonymousUpload", ""), String)
+        strResult = CType(regkey.GetValue("AllowAnonymousUpload", ""), String)
         If strResult = "" OrElse CInt(strResult) <> 0 Then
-            objTASoft.SetValue("AllowAnonymousUpload", "0")
+            regkey.SetValue("AllowAnonymousUpload", "0")
             changedhappened = True
         End If
-        strResult = CType(objTASoft.GetValue("BaseDir", ""), String)
+        strResult = CType(regkey.GetValue("BaseDir", ""), String)
         ' Stored paths have no trailing backslash, so one is added before comparing.
         ' "\SDMemory\PRILATEC" therefore matches and is left unchanged.
         If strResult & "\" <> appPath Then
             ' Substring drops the trailing backslash, which keeps the stored value in that form.
-            objTASoft.SetValue("BaseDir", appPath.Substring(0, appPath.Length - 1))
+            regkey.SetValue("BaseDir", appPath.Substring(0, appPath.Length - 1))
             changedhappened = True
         End If
-        strResult = CType(objTASoft.GetValue("DefaultDir", ""), String)
+        strResult = CType(regkey.GetValue("DefaultDir", ""), String)
         If strResult & "\" <> userPath Then
-            objTASoft.SetValue("DefaultDir", userPath.Substring(0, userPath.Length - 1))
+            regkey.SetValue("DefaultDir", userPath.Substring(0, userPath.Length - 1))
             changedhappened = True
         End If
-        objTASoft.Close()
+        regkey.Close()
 
-        objTASoft = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("ControlPanel\Keybd", True)
-        strResult = CType(objTASoft.GetValue("RepeatRate", ""), String)
+        regkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("ControlPanel\Keybd", True)
+        strResult = CType(regkey.GetValue("RepeatRate", ""), String)
         If strResult <> "0" Then
-            objTASoft.SetValue("RepeatRate", "0")
+            regkey.SetValue("RepeatRate", "0")
         End If
-        objTASoft.Close()
+        regkey.Close()
 
         ' Only the FTP values set changedhappened. The keyboard and FPGA values never trigger the
         ' FTP refresh.
@@ -256,12 +256,12 @@ Public Class frmPowerUpLoading
             globals.config.service.activesyncenableupdateregistry()
         End If
 
-        objTASoft = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Ident", True)
-        strResult = CType(objTASoft.GetValue("FPGAFILENAME", ""), String)
+        regkey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Ident", True)
+        strResult = CType(regkey.GetValue("FPGAFILENAME", ""), String)
         If strResult <> "\sdmemory\firmware\fpga.rbf" Then
-            objTASoft.SetValue("FPGAFILENAME", "\sdmemory\firmware\fpga.rbf")
+            regkey.SetValue("FPGAFILENAME", "\sdmemory\firmware\fpga.rbf")
         End If
-        objTASoft.Close()
+        regkey.Close()
 
     End Sub
 
