@@ -87,10 +87,10 @@ Public Class MenuSetupMethodItem
         kinds.Add(itemkinds.tubelength)
         ' Multiplier for equations 1, 100 and 101; range for 100 only; a fixed concentration or
         ' specific rotation for 102 and 103 (optics.vb).
-        If equation() = 1 Or equation() = 100 Or equation() = 101 Then kinds.Add(itemkinds.multi)
-        If equation() = 100 Then kinds.Add(itemkinds.range)
+        If equation() = SCALEI_UDS Or equation() = SCALEI_A Or equation() = SCALEI_Z Then kinds.Add(itemkinds.multi)
+        If equation() = SCALEI_A Then kinds.Add(itemkinds.range)
         If allowadvanced Then
-            If equation() = 102 Or equation() = 103 Then kinds.Add(itemkinds.eqconst)
+            If equation() = SCALEI_SR Or equation() = SCALEI_CON Then kinds.Add(itemkinds.eqconst)
             kinds.Add(itemkinds.stability)
             kinds.Add(itemkinds.limits)
             kinds.Add(itemkinds.secondary)
@@ -107,7 +107,7 @@ Public Class MenuSetupMethodItem
                 Case itemkinds.multi : menus.item(n).setup(lang.names(175), 1, "")
                 Case itemkinds.range : menus.item(n).setup(lang.names(176), 3, "")
                 Case itemkinds.eqconst
-                    If equation() = 102 Then
+                    If equation() = SCALEI_SR Then
                         menus.item(n).setup(lang.names(191).TrimEnd(":"c), 1, "")
                     Else
                         menus.item(n).setup(lang.names(193).TrimEnd(":"c), 1, "")
@@ -138,7 +138,7 @@ Public Class MenuSetupMethodItem
                     Case itemkinds.range : menus.item(n).value = lang.values(90 + .range)
                     Case itemkinds.eqconst
                         If .eqconsts(optics.EQCONTS_OFFSET) = 1 Then
-                            If equation() = 102 Then
+                            If equation() = SCALEI_SR Then
                                 menus.item(n).value = .eqconsts(optics.EQCONTS_SPARE0).ToString("0.0000")
                             Else
                                 menus.item(n).value = .eqconsts(optics.EQCONTS_SCALER).ToString("0.00")
@@ -283,7 +283,7 @@ Public Class MenuSetupMethodItem
                         alist.autolist(methodtoedit.range, menus.item(menus.curpos).name, 90, 7)
                     Case itemkinds.eqconst
                         ' 0 switches the fixed value off, so it is asked at each reading again.
-                        If equation() = 102 Then
+                        If equation() = SCALEI_SR Then
                             enternumber(methodtoedit.eqconsts(optics.EQCONTS_SPARE0), 74, 0, 500)
                             value = methodtoedit.eqconsts(optics.EQCONTS_SPARE0)
                         Else

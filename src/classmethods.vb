@@ -318,10 +318,10 @@ Public Class classmethods
             If limits.items.Count = 0 Then s = s & "none," Else s = s & "set,"
             Dim eq As Integer = scales.items(scales.findindex(Me.scale, True)).equation
             ' Equations 100 and 1 add the multiplier. Only equation 100 also adds the range text.
-            If eq = 100 Or eq = 1 Then
+            If eq = SCALEI_A Or eq = SCALEI_UDS Then
                 s = s & Me.multi.ToString & ","
             End If
-            If eq = 100 Then s = s & ranges(range)
+            If eq = SCALEI_A Then s = s & ranges(range)
             Return s
         End Function
         Public Function stabilitysummary() As String
