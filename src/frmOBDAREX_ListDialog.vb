@@ -48,7 +48,6 @@ Public Class frmOBDAREX_ListDialog
                 Case 96 To 105
                     'For the numeric keypad
                     lastkeydown = Chr(e.KeyCode - Keys.D0)
-                    'GLOB060 DO IT COHESIVELY
                     Dim index As Byte
                     ' NumPad0 to NumPad9 use the same item mapping as the top-row digits.
                     index = e.KeyValue - Keys.NumPad0
@@ -104,7 +103,7 @@ Public Class frmOBDAREX_ListDialog
                         ' Confirms through the soft key D release path, so the select happens only
                         ' if the long-press timer has not fired yet.
                         picboxSoftD_MouseUp(sender, dummyMouse)
-                        'GLOB061 replicate actions for numberic keypad
+                        'replicate actions for numberic keypad
                     End If
                 Case 96 To 105
                     Dim index As Byte
@@ -114,7 +113,7 @@ Public Class frmOBDAREX_ListDialog
                         alist.curpos = index - 1
                         If alist.curpos < alist.topitem Then alist.topitem = (alist.curpos \ 5) * 5
                         picboxSoftD_MouseUp(sender, dummyMouse)
-                        'GLOB061 replicate actions for numberic keypad
+                        'replicate actions for numberic keypad
                     End If
             End Select
             g.Dispose()
@@ -373,7 +372,7 @@ Public Class frmOBDAREX_ListDialog
         timerUpdateHeader.Enabled = True
     End Sub
     Private Sub labTitle_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles labTitle.TextChanged
-        'GLOB050 Sub just makes sure that the title doesn't flow outside the box
+        'Sub just makes sure that the title doesn't flow outside the box
         Dim g As Graphics = Me.CreateGraphics
         ' Shortens the title to 2 pixels less than the label width so it does not overflow.
         If g.MeasureString(labTitle.Text, labTitle.Font).Width > labTitle.Width Then
