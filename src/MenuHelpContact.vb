@@ -38,21 +38,13 @@ Public Class MenuHelpContact
             End If
             If System.IO.File.Exists("\SDMemory\PRILATEC\User\Pictures\contactinfo1.png") Then
                 bmcustom1 = New Bitmap("\SDMemory\PRILATEC\User\Pictures\contactinfo1.png")
-                If custombitmap And bmcustom1.Width = My.Resources.Resources.bm_contactinfo1.Width And bmcustom1.Height = My.Resources.Resources.bm_contactinfo1.Height Then
-                    custombitmap = True
-                Else
-                    custombitmap = False
-                End If
+                custombitmap = custombitmap And bmcustom1.Width = My.Resources.Resources.bm_contactinfo1.Width And bmcustom1.Height = My.Resources.Resources.bm_contactinfo1.Height
             Else
                 custombitmap = False
             End If
             If System.IO.File.Exists("\SDMemory\PRILATEC\User\Pictures\contactinfo2.png") Then
                 bmcustom2 = New Bitmap("\SDMemory\PRILATEC\User\Pictures\contactinfo2.png")
-                If custombitmap And bmcustom2.Width = My.Resources.Resources.bm_contactinfo2.Width And bmcustom2.Height = My.Resources.Resources.bm_contactinfo2.Height Then
-                    custombitmap = True
-                Else
-                    custombitmap = False
-                End If
+                custombitmap = custombitmap And bmcustom2.Width = My.Resources.Resources.bm_contactinfo2.Width And bmcustom2.Height = My.Resources.Resources.bm_contactinfo2.Height
             Else
                 custombitmap = False
             End If
@@ -67,21 +59,13 @@ Public Class MenuHelpContact
                 End If
                 If System.IO.File.Exists("\SDMemory\PRILATEC\Pictures\contactinfo1.png") Then
                     bmcustom1 = New Bitmap("\SDMemory\PRILATEC\Pictures\contactinfo1.png")
-                    If custombitmap And bmcustom1.Width = My.Resources.Resources.bm_contactinfo1.Width And bmcustom1.Height = My.Resources.Resources.bm_contactinfo1.Height Then
-                        custombitmap = True
-                    Else
-                        custombitmap = False
-                    End If
+                    custombitmap = custombitmap And bmcustom1.Width = My.Resources.Resources.bm_contactinfo1.Width And bmcustom1.Height = My.Resources.Resources.bm_contactinfo1.Height
                 Else
                     custombitmap = False
                 End If
                 If System.IO.File.Exists("\SDMemory\PRILATEC\Pictures\contactinfo2.png") Then
                     bmcustom2 = New Bitmap("\SDMemory\PRILATEC\Pictures\contactinfo2.png")
-                    If custombitmap And bmcustom2.Width = My.Resources.Resources.bm_contactinfo2.Width And bmcustom2.Height = My.Resources.Resources.bm_contactinfo2.Height Then
-                        custombitmap = True
-                    Else
-                        custombitmap = False
-                    End If
+                    custombitmap = custombitmap And bmcustom2.Width = My.Resources.Resources.bm_contactinfo2.Width And bmcustom2.Height = My.Resources.Resources.bm_contactinfo2.Height
                 Else
                     custombitmap = False
                 End If
