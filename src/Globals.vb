@@ -567,7 +567,7 @@ Module globals
         Catch ex As System.TimeoutException
             ErrString = "NO ECHO"
         Catch ex As Exception
-            ErrString = ""
+            ErrString = ex.Message
         Finally
             ComPort.Close()
             ComPort = Nothing
@@ -2209,8 +2209,8 @@ Module globals
     '-------------------------------------------------------------
     Public Function TCPReadData() As String
         Dim bytesread As Integer
-        ' buffer(2048) holds 2049 bytes. Bytes read are decoded as ASCII, and the buffer is
-        ' written back to the client.
+        ' buffer(2048) holds 2049 bytes. Bytes read are decoded as ASCII and written back to the
+        ' client.
         Dim buffer(2048) As Byte
         Dim locdataread As String
 
@@ -2219,7 +2219,7 @@ Module globals
             bytesread = mytcpstream.Read(buffer, 0, buffer.Length)
             If bytesread <> 0 Then
                 locdataread = Text.Encoding.ASCII.GetString(buffer, 0, bytesread)
-                mytcpstream.Write(buffer, 0, buffer.Length)
+                mytcpstream.Write(buffer, 0, bytesread)
             End If
         End If
         ' Turning the timer off and on restarts its 10 s interval, so each read or write keeps the

@@ -19,9 +19,9 @@ Public Class MenuSetupRecordingPortsNetwork
 
     ' TCP Comms Variables - MUST BE VARIABLES OF THE FORM
     Dim dhcpenabled As Boolean
-    Dim ipadd As IPAddress
-    Dim subnet As IPAddress
-    Dim gateway As IPAddress
+    Dim ipadd As New IPAddress(0)
+    Dim subnet As New IPAddress(0)
+    Dim gateway As New IPAddress(0)
     Dim backupdhcpenabled As Boolean
     Dim backupipaddress As IPAddress
     Dim backupsubnet As IPAddress
@@ -455,7 +455,8 @@ Public Class MenuSetupRecordingPortsNetwork
             End If
         Else
             ' A static value may be stored as a single string or a multi-string, and only the
-            ' first entry of a multi-string is used. A missing value leaves the field unchanged.
+            ' first entry of a multi-string is used. A missing value leaves the field unchanged
+            ' (0.0.0.0 until one is read).
             Dim value As Object = key.GetValue("IPAddress")
             If TypeOf value Is String Then
                 Dim ipstring As String = CStr(value)

@@ -758,15 +758,18 @@ Public Class frmMeasurementDisplay
             ininteger = 0
         End Try
     End Sub
-    Public Sub serialinterface_inputsingle(ByRef port As Object, ByRef insingle As Single)
+    ' True when the line read is a number; otherwise insingle is 0.
+    Public Function serialinterface_inputsingle(ByRef port As Object, ByRef insingle As Single) As Boolean
         Dim instring As String = ""
         serialinterface_inputstring(port, instring)
         Try
             insingle = Convert.ToSingle(instring)
+            Return True
         Catch ex As Exception
             insingle = 0
         End Try
-    End Sub
+        Return False
+    End Function
     Public Sub serialinterface_inputdouble(ByRef port As Object, ByRef indouble As Double)
         Dim instring As String = ""
         serialinterface_inputstring(port, instring)
@@ -942,13 +945,16 @@ Public Class frmMeasurementDisplay
                         instr = serialinterface_readbyte(port)
                         If Chr(instr) = "S" Or Chr(instr) = "s" Then ' Spanned selected.
                             serialinterface_writeline(port, "Factory Span Aim=?")
-                            serialinterface_inputsingle(port, d)
-                            executespan(d)
-                            calib.save()
-                            calib.factory = calib.current
-                            serialinterface_writeline(port, "Spanned, constant = " & calib.current.spanconst.ToString())
-                            serialinterface_writeline(port, "           vledsp = " & calib.current.vledsp.ToString())
-                            sendpolcalib()
+                            If serialinterface_inputsingle(port, d) Then
+                                executespan(d)
+                                calib.save()
+                                calib.factory = calib.current
+                                serialinterface_writeline(port, "Spanned, constant = " & calib.current.spanconst.ToString())
+                                serialinterface_writeline(port, "           vledsp = " & calib.current.vledsp.ToString())
+                                sendpolcalib()
+                            Else
+                                serialinterface_writeline(port, "Cancelled")
+                            End If
                         End If
                     ElseIf Chr(instr) = "D" Or Chr(instr) = "d" Then ' Driftrun
                         serialinterface_writeline(port, "Factory driftrun, interval (secs)=?")
@@ -1056,7 +1062,10 @@ Public Class frmMeasurementDisplay
                                 prevresponse = config.read.response
                                 scaleOK = True
                                 serialinterface_writeline(port, "Span Aim=?")
-                                serialinterface_inputsingle(port, d)
+                                If Not serialinterface_inputsingle(port, d) Then
+                                    serialinterface_writeline(port, "Cancelled")
+                                    scaleOK = False
+                                End If
                                 If methods.usemethods <> 0 Then methods.selected = 1
                                 If config.read.response < 2 Then
                                     config.read.response = 2
@@ -1064,7 +1073,7 @@ Public Class frmMeasurementDisplay
                                 End If
                                 calib.backup()
                                 pol.collect()
-                                If pol.polbufstatus < 3 Then
+                                If scaleOK And pol.polbufstatus < 3 Then
                                     serialinterface_writeline(port, "Stabilising...")
                                     Do While pol.polbufstatus < 3 And Not serialinterface_dataavailable(port)
                                         Thread.Sleep(100)
@@ -1191,7 +1200,7 @@ Public Class frmMeasurementDisplay
                     instr = serialinterface_readbyte(port)
                     If instr = 67 Then
                         serialinterface_inputshort(port, method)
-                        If method <= methods.items.Count Then
+                        If method >= 1 And method <= methods.items.Count Then
                             methods.selected = method - 1
                             serialinterface_writeline(port, "profile=" & methods.items(methods.selected).name & " (" & scales.items(scales.findindex(methods.items(methods.selected).scale, True)).id & "," & tcs.items(tcs.findindex(methods.items(methods.selected).tc, True)).id & ")")
                             result.saved = 0
@@ -1475,6 +1484,8 @@ Public Class frmMeasurementDisplay
         End Select
         drawMeasDispCommonItems(g2)
         g.DrawImage(bm, 0, headerheight + 4)
+        bm.Dispose()
+        g2.Dispose()
     End Sub
 
     Public Sub drawMeasDisp3Para(ByRef g As Graphics)
@@ -1521,6 +1532,8 @@ Public Class frmMeasurementDisplay
         End If
         drawMeasDispCommonItems(g2)
         g.DrawImage(bm, 0, headerheight + 4)
+        bm.Dispose()
+        g2.Dispose()
         Exit Sub
     End Sub
 
@@ -1555,6 +1568,8 @@ Public Class frmMeasurementDisplay
         DrawStringRightAlign(g2, result.tubelength.ToString("0") & "mm", stdfont, stdbrushblack, rect4)
         drawMeasDispCommonItems(g2)
         g.DrawImage(bm, 0, headerheight + 4)
+        bm.Dispose()
+        g2.Dispose()
 
     End Sub
 
@@ -2350,7 +2365,18 @@ Public Class frmMeasurementDisplay
             serialinterface(ComPort1)
         End If
         If TCPDataAvailable() Then
-            serialinterface("TCP")
+            Try
+                serialinterface("TCP")
+            Catch ex As IO.IOException
+                ' The network client went while a command waited for its bytes: it is let go, as
+                ' end of transmission does, and measuring and temperature control go on.
+                mytcpstream.Close()
+                mytcpstream = Nothing
+                mytcpclient.Close()
+                mytcpclient = Nothing
+                pol.pause = False
+                tec.teccontrol.pause = False
+            End Try
         End If
         If USBCommsDataAvailable() Then
             serialinterface("USB")
@@ -2571,7 +2597,9 @@ Public Class frmMeasurementDisplay
             available = False
         Else
             Try
-                available = mytcpstream.DataAvailable
+                ' A client that has gone reads as the end of its stream, which Poll reports as
+                ' readable, so a wait for its bytes ends.
+                available = mytcpstream.DataAvailable OrElse mytcpclient.Client.Poll(0, SelectMode.SelectRead)
             Catch ex As NullReferenceException
                 available = False
             End Try
@@ -2599,9 +2627,10 @@ Public Class frmMeasurementDisplay
         Dim data As String
         Dim buffer(1) As Byte
         data = ""
-        Do While Not mytcpstream.DataAvailable
+        Do While Not TCPDataAvailable()
         Loop
         bytesread = mytcpstream.Read(buffer, 0, 1)
+        If bytesread = 0 Then Throw New IO.IOException("The network client has gone.")
         tcpservertimertimeout.Enabled = False
         tcpservertimertimeout.Enabled = True
         Return buffer(0)

@@ -59,9 +59,11 @@ Public Class frmSetupWizardLang
     Private Sub menu_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles Me.KeyPress
         'This is for number buttons, not keycode sensitivity.
         Dim selection As Integer
-        ' Digit keys map to list positions: '1' gives 0 and '9' gives 8. Characters below '1',
-        ' including '0', give a negative value and are ignored by the range check.
+        ' Digit keys map to list positions: '1' gives 0, '9' gives 8 and '0' gives 9, the entry
+        ' numbered 10. Other characters below '1' give a negative value and are ignored by the
+        ' range check.
         selection = Asc(e.KeyChar) - Asc("1")
+        If e.KeyChar = "0"c Then selection = 9
 
         If selection >= 0 And selection < availablelanguagesinenglish.Count Then
             '49 is the ascii code at which the menu starts. 
@@ -242,7 +244,7 @@ Public Class frmSetupWizardLang
                 fontofchoice = westfont
             End If
             ' The number shown is the index plus one, which matches the digit that selects it in
-            ' menu_KeyPress.
+            ' menu_KeyPress (0 for 10).
             e.Graphics.DrawString((selectable_no + 1).ToString & ". " & availablelanguages(selectable_no), fontofchoice, stdbrushblack, fcolpos, frowpos)
 
             If availablelanguages.Count > 8 Then

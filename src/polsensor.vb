@@ -434,8 +434,10 @@ Module polsensor
       DozeMS(1000)
       Return True
     End If
-    ' This repeats with no attempt limit until the sensor answers "status=on" or replies "waking
-    ' up..." to S1.
+    ' This repeats until the sensor answers "status=on" or replies "waking up..." to S1, for 10
+    ' s at most: a sensor that never answers leaves pol.running False.
+    Dim asking As New System.Diagnostics.Stopwatch
+    asking.Start()
     Do
       flushcompol()
       ComPol.Write("S?")
@@ -451,7 +453,7 @@ Module polsensor
         IsOn = True
         pol.running = True
       End If
-    Loop Until IsOn
+    Loop Until IsOn Or asking.Elapsed.TotalSeconds >= 10
     'send null => returns sensor status
     If indata = "waking up..." Then
       IsOn = False

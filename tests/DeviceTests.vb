@@ -274,6 +274,7 @@ Public Class DeviceTests
         Try
             tcpservertimercheckconnection.Interval = 100
             tcpservertimercheckconnection.Enabled = True
+            tcpservertimertimeout.Interval = 10000
             Using client As New TcpClient()
                 client.Connect(IPAddress.Loopback, CType(tcpserver.LocalEndpoint, IPEndPoint).Port)
                 Assert.True(waitfor(Function() mytcpstream IsNot Nothing, 3000))
@@ -291,6 +292,20 @@ Public Class DeviceTests
                 Assert.Null(mytcpclient)
                 Assert.Null(reader.ReadLine())
             End Using
+            ' A client that goes while a command waits for its number is let go, and the display's
+            ' timer goes on.
+            Using client As New TcpClient()
+                client.Connect(IPAddress.Loopback, CType(tcpserver.LocalEndpoint, IPEndPoint).Port)
+                Assert.True(waitfor(Function() mytcpstream IsNot Nothing, 3000))
+                client.GetStream().Write({80, 67}, 0, 2)
+                Assert.True(waitfor(Function() md("TCPDataAvailable"), 2000))
+            End Using
+            If Not ComPort1.IsOpen Then ComPort1.Open()
+            pol.status = classPol.statuses.paused
+            md("TimeHalfSecond_Tick", Nothing, EventArgs.Empty)
+            Global.PRILATEC.My.MyProject.Forms.frmMeasurementDisplay.TimerHalfSecond.Enabled = False
+            Assert.Null(mytcpclient)
+            Assert.False(pol.pause)
         Finally
             tcpservertimercheckconnection.Enabled = False
             tcpservertimertimeout.Enabled = False

@@ -110,6 +110,31 @@ Public Class MeasurementTests
     End Sub
 
     <Fact>
+    Public Sub switching_on_gives_up_on_a_sensor_that_never_answers()
+        loadall()
+        ' A line with nothing at its far end stands for the sensor.
+        Dim line As String = Path.Combine(stubs, "silent")
+        Dim relay As Process = Process.Start("socat", "PTY,link=" & line & ",rawer PTY,link=" & line & "-far,rawer")
+        Dim sensor As IO.Ports.SerialPort = ComPol
+        Try
+            Do Until File.Exists(line)
+                Threading.Thread.Sleep(50)
+            Loop
+            ComPol = New IO.Ports.SerialPort(line, 19200)
+            ComPol.Open()
+            pol.running = False
+            Dim gaveup As Boolean
+            Dim switching As New Threading.Thread(Sub() gaveup = Not switchpolon()) With {.IsBackground = True}
+            switching.Start()
+            Assert.True(switching.Join(60000) AndAlso gaveup)
+        Finally
+            ComPol.Close()
+            ComPol = sensor
+            relay.Kill()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub readings_of_the_main_scales()
         loadall()
         Assert.Equal(10.0, readingof("angular (°a)", 10), 3)
@@ -284,7 +309,9 @@ Public Class MeasurementTests
                            pol.status = classPol.statuses.paused
                            md("serialinterface", ComPort1)
                        End Sub
-            send(vbCr & "R" & ChrW(18) & "1" & "S2")
+            Dim spanconst As Double = calib.current.spanconst
+            ' A profile number below 1 and a span aim that is not a number are refused.
+            send(vbCr & "R" & ChrW(18) & "1" & "S2" & "PC0" & vbCrLf & ChrW(27) & "CSx" & vbCrLf)
             send(ChrW(2) & ChrW(2))
             Dim received As String = hostread(host)
             Dim lines() As String = received.Replace(vbCr, "").Split(ChrW(10))
@@ -294,6 +321,9 @@ Public Class MeasurementTests
             Assert.Equal("Scale(1..9)=?", lines(3))
             Assert.Equal("Scale: (2) 'z", lines(4))
             Assert.Equal("iss (°z)", methods.items(0).scale)
+            Assert.Equal({"P", "Incorrect", "Factory calibrate(S)=?", "Factory Span Aim=?", "Cancelled"}, lines.Skip(5).Take(5))
+            Assert.Equal(0, methods.selected)
+            Assert.Equal(spanconst, calib.current.spanconst)
             ' The terminal bypass ends with its marker and one line end.
             Dim eol As String = ComPort1.NewLine
             Assert.EndsWith(eol & ">Terminal On>" & eol & "<Terminal Off<" & eol, received)

@@ -364,6 +364,50 @@ Public Class SetupTests
     End Sub
 
     <Fact>
+    Public Sub set_up_wizard_takes_the_tenth_language_with_the_0_key()
+        DB_Open(True, structlang.languagefile, "")
+        For i As Integer = 2 To 10
+            Add_To_Table("language", "lang,arr,i,text", "'Language" & i & "','info',0,'Language" & i & "'")
+        Next
+        DB_Open(False, "", "")
+        lang.loadavailable(False)
+        Try
+            runscreens(Sub() Call New frmSetupWizardLang().ShowDialog(),
+                on_(Of frmSetupWizardLang)(Sub(f) presskey(f, Keys.D0, "0"c)))
+            Assert.Equal("Language10", config.disp.language)
+        Finally
+            testsupport.freshdatabases()
+            lang.loadavailable(False)
+            lang.loadlanguage("ENGLISH")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub network_settings_show_a_static_address_without_a_stored_mask_or_gateway()
+        Dim tcpip As String = "Comm\FEC1\Parms\Tcpip"
+        Using key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(tcpip, True)
+            key.SetValue("EnableDHCP", 0)
+            key.DeleteValue("SubnetMask", False)
+            key.DeleteValue("DefaultGateway", False)
+        End Using
+        Dim shown As String = ""
+        Try
+            runscreens(Sub() Call New MenuSetupRecordingPortsNetwork().ShowDialog(),
+                on_(Of MenuSetupRecordingPortsNetwork)(Sub(f)
+                                                           shown = menus.item(2).value & " " & menus.item(3).value
+                                                           presskey(f, Keys.Escape)
+                                                       End Sub))
+        Finally
+            Using key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(tcpip, True)
+                key.SetValue("EnableDHCP", 1)
+                key.SetValue("SubnetMask", {"0.0.0.0"})
+                key.SetValue("DefaultGateway", {"0.0.0.0"})
+            End Using
+        End Try
+        Assert.Equal("0.0.0.0 0.0.0.0", shown)
+    End Sub
+
+    <Fact>
     Public Sub setting_groups_are_saved_and_reloaded_unchanged()
         config.loadfromdatabase()
         config.record.mode = 3 : config.record.printer = 4 : config.record.printeripaddress = Net.IPAddress.Parse("192.168.1.50")
